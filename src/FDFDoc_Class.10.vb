@@ -95,9 +95,9 @@ Partial Public Class FDFDoc_Class
         ' Flexible case sensitivity.
         Dim bErrorTrap As Boolean = False
         Dim myForm As New FDFDoc
-        ' get_XDPForm runs outside the Try. An exception it throws reaches the caller and is not
+        ' XDPForm runs outside the Try. An exception it throws reaches the caller and is not
         ' recorded in _FDFErrors.
-        myForm = get_XDPForm(xdpFormName)
+        myForm = XDPForm(xdpFormName)
         Try
             ' An empty form returns Nothing without a FieldNotFound record. Only a form that has
             ' fields but no matching name reaches the record after the Try.
@@ -146,7 +146,7 @@ GetNextField:
         Dim myForm As New FDFDoc
         ' As in XDPGetValue, the form lookup runs outside the Try, so its exceptions are not
         ' recorded.
-        myForm = get_XDPForm_FormLevel(xmlFormLevel)
+        myForm = XDPForm_FormLevel(xmlFormLevel)
         Try
             If (myForm.struc_FDFFields.Count > 0) Then
                 If myForm.struc_FDFFields.Count >= 1 Then
@@ -187,7 +187,7 @@ GetNextField:
         Dim myForm As New FDFDoc
         ' Form lookup by name happens outside the Try; only failures while scanning the fields are
         ' recorded.
-        myForm = get_XDPForm(xdpFormName)
+        myForm = XDPForm(xdpFormName)
         Try
             If (myForm.struc_FDFFields.Count > 0) Then
                 If myForm.struc_FDFFields.Count >= 1 Then
@@ -234,7 +234,7 @@ GetNextField:
         Dim myForm As New FDFDoc
         ' Form lookup by number happens outside the Try; only failures while scanning the fields
         ' are recorded.
-        myForm = get_XDPForm(xdpFormNumber)
+        myForm = XDPForm(xdpFormNumber)
         Try
             If (myForm.struc_FDFFields.Count > 0) Then
                 If myForm.struc_FDFFields.Count >= 1 Then
@@ -267,7 +267,7 @@ GetNextField:
         _FDFErrors.FDFAddError(FDFErrors.FDFErc.FDFErcFieldNotFound, "Error: Field Not Found.", "FDFDoc.FDFGetValue", 1)
         Return Nothing
     End Function
-    Public Function XDPGetValue(ByVal FieldName As String, ByVal CaseSensitive As Boolean) As String
+    Public Function XDPGetValue(ByVal FieldName As String, Optional ByVal CaseSensitive As Boolean = False) As String
         ' returns the value of the requested field name
         ' The first occurence of the fieldname in any form is returned.
         ' Flexible case sensitivity.
@@ -482,13 +482,13 @@ GetNextField:
         Dim bErrorTrap As Boolean = False
         Dim rtnArrayStringValue(0) As String
         Try
-            ' get_XDPForm runs inside the Try here, so a failed form lookup is caught and returns
+            ' XDPForm runs inside the Try here, so a failed form lookup is caught and returns
             ' the initial one-element array, with nothing recorded.
-            If (get_XDPForm(FormNumber).struc_FDFFields.Count > 0) Then
-                ' get_XDPForm is called again rather than reusing the form from the count check.
+            If (XDPForm(FormNumber).struc_FDFFields.Count > 0) Then
+                ' XDPForm is called again rather than reusing the form from the count check.
                 ' Both calls must resolve to the same form for that check to describe the fields
                 ' being walked.
-                For Each pdfField In get_XDPForm(FormNumber).struc_FDFFields
+                For Each pdfField In XDPForm(FormNumber).struc_FDFFields
                     If CaseSensitive Then
                         If Not (pdfField.FieldName = FieldName) Then
                             GoTo GetNextField
@@ -566,8 +566,8 @@ GetNextField:
         Dim bErrorTrap As Boolean = False
         Dim rtnArrayStringValue(0) As String
         Try
-            If (get_XDPForm(FormName).struc_FDFFields.Count > 0) Then
-                For Each pdfField In get_XDPForm(FormName).struc_FDFFields
+            If (XDPForm(FormName).struc_FDFFields.Count > 0) Then
+                For Each pdfField In XDPForm(FormName).struc_FDFFields
                     If CaseSensitive Then
                         If Not (String_IsNullOrEmpty(pdfField.FieldName) = True) Then
                             ' Unlike the case-insensitive branch, this one has no value-count

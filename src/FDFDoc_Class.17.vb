@@ -552,9 +552,9 @@ Implements IDisposable
         End Get
         Set(ByVal Value As FDFDocType)
             ' The entry is copied out, changed and stored back, so the change reaches the list
-            ' even when stuFDFData is a value type. Both get and set throw if _FDF is empty or
+            ' even when FDFDoc is a value type. Both get and set throw if _FDF is empty or
             ' _CurFDFDoc is out of range.
-            Dim sFDFData As stuFDFData = _FDF(_CurFDFDoc)
+            Dim sFDFData As FDFDoc = _FDF(_CurFDFDoc)
             sFDFData.DocType = Value
             _FDF(_CurFDFDoc) = sFDFData
         End Set
@@ -562,14 +562,14 @@ Implements IDisposable
     ''' <summary>
     ''' ToArray returns a new array, so replacing its elements does not alter _FDF.
     ''' </summary>
-    Public Function GetXDPForms() As stuFDFData()
+    Public Function GetXDPForms() As FDFDoc()
         Return _FDF.ToArray
     End Function
 
     Public Sub XDPAddForm(ByVal bstrFormName As String, ByVal bstrFileName As String)
         Dim sFormLevel As String = ""
 
-        Dim sFDFData As New stuFDFData
+        Dim sFDFData As New FDFDoc
 
         If (_FDF.Count > 0) Then
             ' If the last entry is an XDP form, the new form is nested under that entry's
@@ -627,7 +627,7 @@ Implements IDisposable
         ' example, {"form1","page1"} with "sub" gives "form1/page1/sub".
         Dim FormPath As String = String.Join("/", ParentFormNames) & "/" & SubFormName
 
-        Dim sFDFData As New stuFDFData
+        Dim sFDFData As New FDFDoc
 
         If (String_IsNullOrEmpty(SubFormName) = False) Then
             Try
@@ -655,7 +655,7 @@ Implements IDisposable
 
     Public Function XDPAddSubForm(ByVal SubFormName As String, ByVal PDFFilePath As String) As Integer
 
-        Dim sFDFData As New stuFDFData
+        Dim sFDFData As New FDFDoc
 
         If (_FDF.Count >= 1) Then
             ' The type check is made on the current entry, but the new subform is nested under the

@@ -675,7 +675,7 @@ CloseHere:
         Try
             If _FDF.Count > 0 Then
                 Dim FormCount As Integer = 0
-                For Each FDFDoc As FDF_Classes In _FDF
+                For Each FDFDoc As FDFDoc In _FDF
                     FormCount = FormCount + 1
                     Dim xField As FDFField
                     ' Forms with no fields are skipped entirely and produce no element.

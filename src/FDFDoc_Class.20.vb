@@ -27,7 +27,7 @@ Partial Public Class FDFDoc_Class
         Try
             If _FDF.Count > 0 Then
                 i = 0
-                For Each f As FDFData In _FDF
+                For Each f As FDFDoc In _FDF
                     i = i + 1
                     ' Forms without fields produce no element at all.
                     If f.struc_FDFFields.Count > 0 AndAlso f.struc_FDFFields.Count >= 1 Then
@@ -85,7 +85,7 @@ Partial Public Class FDFDoc_Class
         Try
             If _FDF.Count > 0 Then
                 i = 0
-                For Each f As FDFData In _FDF
+                For Each f As FDFDoc In _FDF
                     i = i + 1
                     If f.struc_FDFFields.Count > 0 AndAlso f.struc_FDFFields.Count >= 1 Then
                         If (String.Concat(f.FormName, "") = "") Then
@@ -150,7 +150,7 @@ Partial Public Class FDFDoc_Class
         Dim sEndLevel As String()
 
         For iLevel = 0 To _FDF.Count - 1
-            Dim tmp As FDFData = _FDF.Item(iLevel)
+            Dim tmp As FDFDoc = _FDF.Item(iLevel)
             tmp.WrittenXDP = False
             _FDF.Item(iLevel) = tmp
         Next
@@ -161,7 +161,7 @@ Partial Public Class FDFDoc_Class
         iPrevLevel = 0
 
         sXDP = ""
-        Dim locForm As FDFData
+        Dim locForm As FDFDoc
 
         Try
             If _FDF.Count > 0 Then
@@ -171,7 +171,7 @@ Partial Public Class FDFDoc_Class
                 sPrevForm = New String() {}
                 sPrevLevel = New String() {}
 
-                For Each f As FDFData In _FDF
+                For Each f As FDFDoc In _FDF
                     ' Unnamed forms become "form1", "form2" and so on by list position. i counts
                     ' every entry, written or not.
                     If String_IsNullOrEmpty(String.Concat(f.FormName, "")) Then
@@ -311,7 +311,7 @@ Partial Public Class FDFDoc_Class
             For iLevel As Integer = 0 To _FDF.Count - 1
                 ' Reading into a local and storing it back changes the list entry whether FDFData
                 ' is a class or a structure.
-                Dim tmp As FDFData = _FDF.Item(iLevel)
+                Dim tmp As FDFDoc = _FDF.Item(iLevel)
                 tmp.WrittenXDP = False
                 _FDF.Item(iLevel) = tmp
             Next

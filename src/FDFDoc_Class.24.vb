@@ -72,7 +72,7 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
 					If (xfaForm.XfaPresent) Then
 						If xfaForm IsNot Nothing Then
 							xfaForm.Changed = True
-							iTextSharp.text.pdf.XfaForm.SetXfa(iTextSharp.text.pdf.XfaForm.SerializeDoc(xfaDataElement), pdfStamper.Reader, pdfStamper.Writer)
+							xfaForm.SetXfa(iTextSharp.text.pdf.XfaForm.SerializeDoc(xfaDataElement), pdfStamper.Reader, pdfStamper.Writer)
 						End If
 					End If
 				End If
@@ -174,7 +174,7 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
 					If (xfaForm.XfaPresent) Then
 						If xfaForm IsNot Nothing Then
 							xfaForm.Changed = True
-							iTextSharp.text.pdf.XfaForm.SetXfa(iTextSharp.text.pdf.XfaForm.SerializeDoc(xfaDataElement), pdfStamper.Reader, pdfStamper.Writer)
+							xfaForm.SetXfa(iTextSharp.text.pdf.XfaForm.SerializeDoc(xfaDataElement), pdfStamper.Reader, pdfStamper.Writer)
 						End If
 					End If
 				End If
@@ -348,7 +348,7 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
 					If (xfaForm.XfaPresent) Then
 						If xfaForm IsNot Nothing Then
 							xfaForm.Changed = True
-							iTextSharp.text.pdf.XfaForm.SetXfa(iTextSharp.text.pdf.XfaForm.SerializeDoc(xfaDataElement), pdfStamper.Reader, pdfStamper.Writer)
+							xfaForm.SetXfa(iTextSharp.text.pdf.XfaForm.SerializeDoc(xfaDataElement), pdfStamper.Reader, pdfStamper.Writer)
 						End If
 					End If
 				End If
@@ -442,7 +442,7 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
 					If (xfaForm.XfaPresent) Then
 						If xfaForm IsNot Nothing Then
 							xfaForm.Changed = True
-							iTextSharp.text.pdf.XfaForm.SetXfa(iTextSharp.text.pdf.XfaForm.SerializeDoc(xfaDataElement), pdfStamper.Reader, pdfStamper.Writer)
+							xfaForm.SetXfa(iTextSharp.text.pdf.XfaForm.SerializeDoc(xfaDataElement), pdfStamper.Reader, pdfStamper.Writer)
 						End If
 					End If
 				End If
@@ -530,7 +530,7 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
 					If (xfaForm.XfaPresent) Then
 						If xfaForm IsNot Nothing Then
 							xfaForm.Changed = True
-							iTextSharp.text.pdf.XfaForm.SetXfa(iTextSharp.text.pdf.XfaForm.SerializeDoc(xfaDataElement), pdfStamper.Reader, pdfStamper.Writer)
+							xfaForm.SetXfa(iTextSharp.text.pdf.XfaForm.SerializeDoc(xfaDataElement), pdfStamper.Reader, pdfStamper.Writer)
 						End If
 					End If
 				End If
@@ -610,7 +610,7 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
 					If (xfaForm.XfaPresent) Then
 						If xfaForm IsNot Nothing Then
 							xfaForm.Changed = True
-							iTextSharp.text.pdf.XfaForm.SetXfa(iTextSharp.text.pdf.XfaForm.SerializeDoc(xfaDataElement), pdfStamper.Reader, pdfStamper.Writer)
+							xfaForm.SetXfa(iTextSharp.text.pdf.XfaForm.SerializeDoc(xfaDataElement), pdfStamper.Reader, pdfStamper.Writer)
 						End If
 					End If
 				End If
@@ -692,7 +692,7 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
 					If (xfaForm.XfaPresent) Then
 						If xfaForm IsNot Nothing Then
 							xfaForm.Changed = True
-							iTextSharp.text.pdf.XfaForm.SetXfa(iTextSharp.text.pdf.XfaForm.SerializeDoc(xfaDataElement), pdfStamper.Reader, pdfStamper.Writer)
+							xfaForm.SetXfa(iTextSharp.text.pdf.XfaForm.SerializeDoc(xfaDataElement), pdfStamper.Reader, pdfStamper.Writer)
 						End If
 					End If
 				End If

@@ -15,7 +15,7 @@ Partial Public Class FDFDoc_Class
         Dim _xdpBase64Doc As FDFDoc = New FDFDoc_Class.FDFDoc
         ' The new FDFDoc is replaced by the lookup result. If that result is Nothing, the Count
         ' access below throws inside the Try and is logged as an internal error.
-        _xdpBase64Doc = Me.get_XDPForm(xdpFormName)
+        _xdpBase64Doc = Me.XDPForm(xdpFormName)
         Try
             If _xdpBase64Doc.struc_FDFFields.Count > 0 Then
                 If _xdpBase64Doc.struc_FDFFields.Count >= 1 Then
@@ -69,7 +69,7 @@ Partial Public Class FDFDoc_Class
     Public Function XDP_GetImageBase64(ByVal FieldName As String, ByVal FieldNumber As Int32, ByVal xdpFormName As String, Optional ByVal CaseSensitive As Boolean = False) As String
         Dim blnCutShort As Boolean = False
         Dim _xdpBase64Doc As FDFDoc = New FDFDoc_Class.FDFDoc
-        _xdpBase64Doc = Me.get_XDPForm(xdpFormName)
+        _xdpBase64Doc = Me.XDPForm(xdpFormName)
         Try
             If _xdpBase64Doc.struc_FDFFields.Count > 0 Then
                 If _xdpBase64Doc.struc_FDFFields.Count >= 1 Then
@@ -114,12 +114,12 @@ Partial Public Class FDFDoc_Class
     End Function
 
     ''' <summary>
-    ''' Same search as the form-name overload, but the form is picked by number through get_XDPForm.
+    ''' Same search as the form-name overload, but the form is picked by number through XDPForm.
     ''' </summary>
     Public Function XDP_GetImageBase64(ByVal FieldName As String, ByVal xdpFormNumber As Int32, Optional ByVal CaseSensitive As Boolean = False) As String
         Dim blnCutShort As Boolean = False
         Dim _xdpBase64Doc As FDFDoc = New FDFDoc_Class.FDFDoc
-        _xdpBase64Doc = Me.get_XDPForm(xdpFormNumber)
+        _xdpBase64Doc = Me.XDPForm(xdpFormNumber)
         Try
             If _xdpBase64Doc.struc_FDFFields.Count > 0 Then
                 If _xdpBase64Doc.struc_FDFFields.Count >= 1 Then
@@ -245,7 +245,7 @@ Partial Public Class FDFDoc_Class
     Public Function XDP_GetImageMime(ByVal FieldName As String, ByVal xdpFormName As String, Optional ByVal CaseSensitive As Boolean = False) As ImageFieldMime
         Dim blnCutShort As Boolean = False
         Dim _xdpBase64Doc As FDFDoc = New FDFDoc_Class.FDFDoc
-        _xdpBase64Doc = Me.get_XDPForm(xdpFormName)
+        _xdpBase64Doc = Me.XDPForm(xdpFormName)
         Try
             If _xdpBase64Doc.struc_FDFFields.Count > 0 Then
                 If _xdpBase64Doc.struc_FDFFields.Count >= 1 Then
@@ -292,7 +292,7 @@ Partial Public Class FDFDoc_Class
     Public Function XDP_GetImageMime(ByVal FieldName As String, ByVal FieldNumber As Int32, ByVal xdpFormName As String, Optional ByVal CaseSensitive As Boolean = False) As ImageFieldMime
         Dim blnCutShort As Boolean = False
         Dim _xdpBase64Doc As FDFDoc = New FDFDoc_Class.FDFDoc
-        _xdpBase64Doc = Me.get_XDPForm(xdpFormName)
+        _xdpBase64Doc = Me.XDPForm(xdpFormName)
         Try
             If _xdpBase64Doc.struc_FDFFields.Count > 0 Then
                 If _xdpBase64Doc.struc_FDFFields.Count >= 1 Then
@@ -337,12 +337,12 @@ Partial Public Class FDFDoc_Class
     End Function
 
     ''' <summary>
-    ''' Same as the form-name overload, but the form is picked by number through get_XDPForm.
+    ''' Same as the form-name overload, but the form is picked by number through XDPForm.
     ''' </summary>
     Public Function XDP_GetImageMime(ByVal FieldName As String, ByVal xdpFormNumber As Int32, Optional ByVal CaseSensitive As Boolean = False) As ImageFieldMime
         Dim blnCutShort As Boolean = False
         Dim _xdpBase64Doc As FDFDoc = New FDFDoc_Class.FDFDoc
-        _xdpBase64Doc = Me.get_XDPForm(xdpFormNumber)
+        _xdpBase64Doc = Me.XDPForm(xdpFormNumber)
         Try
             If _xdpBase64Doc.struc_FDFFields.Count > 0 Then
                 If _xdpBase64Doc.struc_FDFFields.Count >= 1 Then

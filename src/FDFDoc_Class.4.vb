@@ -406,14 +406,6 @@ Partial Public Class FDFDoc_Class
         End Get
     End Property
 
-    Private Property FDFErrors() As FDFErrors
-        Set(value As FDFErrors)
-            _FDFErrors = value
-        End Set
-        Get
-            Return _FDFErrors
-        End Get
-    End Property
     Public Function FDFHasErrors() As Boolean
         ' Return if the erros need to be writterb
         Return _FDFErrors.FDFHasErrors
@@ -834,7 +826,7 @@ Partial Public Class FDFDoc_Class
         If strINPUT.Length > 0 Then
             ' Convert into FDF Chars
             strINPUT = strINPUT.Replace("\(", "(")
-            strINPUT = strINPUT.Replace("\)", "\")
+            strINPUT = strINPUT.Replace("\)", ")")
             strINPUT = strINPUT.Replace("\'", "'")
             strINPUT = strINPUT.Replace("\’", "'")
 

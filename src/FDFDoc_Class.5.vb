@@ -214,10 +214,10 @@ Partial Public Class FDFDoc_Class
     End Sub
     Public Sub XDPSetValue(FieldName As String, FieldValue As String, FormName As String, Optional FDFEmpty As Boolean = False, Optional FieldEnabled As Boolean = True)
         Dim Found As Boolean = False
-        Dim tmpStruc_XDPForms As FDFDocumentData
+        Dim tmpStruc_XDPForms As FDFDoc
         Dim tmpCount As Integer
         Try
-            tmpStruc_XDPForms = New FDFDocumentData
+            tmpStruc_XDPForms = New FDFDoc
             tmpStruc_XDPForms = XDPForm(FormName)
             ' When the returned form has no FormName, nothing is set or added and no error is
             ' recorded.
@@ -252,11 +252,11 @@ Partial Public Class FDFDoc_Class
     End Sub
     Public Sub XDPSetValue(FieldName As String, FieldValue As String, Optional FDFEmpty As Boolean = False, Optional FieldEnabled As Boolean = True)
         Dim Found As Boolean = False
-        Dim tmpStruc_XDPForms As FDFDocumentData
+        Dim tmpStruc_XDPForms As FDFDoc
         Dim tmpCountForms As Integer
         Dim StartIndex As Integer
         Try
-            tmpStruc_XDPForms = New FDFDocumentData
+            tmpStruc_XDPForms = New FDFDoc
             tmpCountForms = 0
 
 
@@ -308,11 +308,11 @@ Partial Public Class FDFDoc_Class
     End Sub
     Public Sub XDPSetValue(FieldName As String, FieldNumber As Integer, FieldValue As String, Optional FDFEmpty As Boolean = False, Optional FieldEnabled As Boolean = True)
         Dim Found As Boolean = False
-        Dim tmpStruc_XDPForms As FDFDocumentData
+        Dim tmpStruc_XDPForms As FDFDoc
         Dim tmpCountForms As Integer
         Dim StartIndex As Integer
         Try
-            tmpStruc_XDPForms = New FDFDocumentData
+            tmpStruc_XDPForms = New FDFDoc
             tmpCountForms = 0
 
             If _FDF.Count > 0 Then
@@ -378,10 +378,10 @@ skip2:
 
     Public Sub XDPSetValue(FieldName As String, FieldValue As String, FormNumber As Integer, Optional FDFEmpty As Boolean = False, Optional FieldEnabled As Boolean = True)
         Dim Found As Boolean = False
-        Dim tmpStruc_XDPForms As FDFDocumentData
+        Dim tmpStruc_XDPForms As FDFDoc
         Dim tmpCount As Integer
         Try
-            tmpStruc_XDPForms = New FDFDocumentData
+            tmpStruc_XDPForms = New FDFDoc
 
             ' This method works like the FormName version but looks the form up by number.
             tmpStruc_XDPForms = XDPForm(FormNumber)
@@ -411,10 +411,10 @@ skip2:
     End Sub
     Public Sub XDPSetAllSubformValues(FieldName As String, FieldValue As String, FormLevel As String, Optional FDFEmpty As Boolean = False, Optional FieldEnabled As Boolean = True)
         Dim Found As Boolean = False
-        Dim tmpStruc_XDPForms As FDFDocumentData
+        Dim tmpStruc_XDPForms As FDFDoc
         Dim tmpCount As Integer
         Try
-            tmpStruc_XDPForms = New FDFDocumentData
+            tmpStruc_XDPForms = New FDFDoc
 
             For Each tmpStruc_XDPForms In XDPGetAllForms_FormLevel(FormLevel)
                 If tmpStruc_XDPForms.FormName IsNot Nothing Then

@@ -19,14 +19,6 @@ Partial Public Class FDFDoc_Class
 #Region "Member Variables"
 #End Region
 
-    Private Property FDFErrors() As FDFErrors
-        Get
-            Return _FDFErrors
-        End Get
-        Set(ByVal value As FDFErrors)
-            _FDFErrors = value
-        End Set
-    End Property
 
 #Region "Public Functions And Subs"
 

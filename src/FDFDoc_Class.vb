@@ -8,7 +8,7 @@ Partial Public Class FDFDoc_Class
     ''' <summary>
     ''' Entry 0 supplies the form file name when a merge is given no form.
     ''' </summary>
-    Private _FDF As List(Of FDF_Struc)
+    Private _FDF As List(Of FDFDoc)
     ''' <summary>
     ''' Used to turn owner passwords into bytes for PdfReader.
     ''' </summary>
@@ -333,7 +333,7 @@ Partial Public Class FDFDoc_Class
         Try
 
             Dim xAcro As iTextSharp.text.pdf.AcroFields = stamper.AcroFields
-            Dim xFDFDoc As FDF_Struc = _FDF(0)
+            Dim xFDFDoc As FDFDoc = _FDF(0)
             Dim FDFAppX As New FDFApp_Class
 
             Dim xDocFields() As FDFField = FDFGetFields("")

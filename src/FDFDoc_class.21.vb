@@ -56,7 +56,7 @@ Partial Public Class FDFDoc_Class
                 ' Clearing WrittenXDP first lets the export run again after an earlier call left
                 ' every record flagged. Each record is read, changed and stored back, so the list
                 ' entry holds the updated record.
-                Dim TempFDFForm As FDFRec = _FDF(FormCounter)
+                Dim TempFDFForm As FDFDoc = _FDF(FormCounter)
                 TempFDFForm.WrittenXDP = False
                 _FDF(FormCounter) = TempFDFForm
 
@@ -194,7 +194,7 @@ Partial Public Class FDFDoc_Class
                 ' "form1" and records no branch reached. The next call clears the flags at the
                 ' start.
                 For b = 0 To _FDF.Count - 1
-                    Dim TempFDFForm As FDFRec = _FDF(b)
+                    Dim TempFDFForm As FDFDoc = _FDF(b)
                     TempFDFForm.WrittenXDP = True
                     _FDF(b) = TempFDFForm
 
@@ -256,7 +256,7 @@ Partial Public Class FDFDoc_Class
 
                 For FormCounter = 0 To _FDF.Count - 1
 
-                    Dim TempFDFForm As FDFRec = _FDF(FormCounter)
+                    Dim TempFDFForm As FDFDoc = _FDF(FormCounter)
                     TempFDFForm.WrittenXDP = False
                     _FDF(FormCounter) = TempFDFForm
 
@@ -352,7 +352,7 @@ Partial Public Class FDFDoc_Class
 
                 Try
                     For b = 0 To _FDF.Count - 1
-                        Dim TempFDFForm As FDFRec = _FDF(b)
+                        Dim TempFDFForm As FDFDoc = _FDF(b)
                         TempFDFForm.WrittenXDP = True
                         _FDF(b) = TempFDFForm
 
@@ -401,7 +401,7 @@ Partial Public Class FDFDoc_Class
                 For i = 0 To _FDF.Count - 1
                     ' Reset the written flag on every form
 
-                    Dim TempFDFForm As FDFRec = _FDF(i)
+                    Dim TempFDFForm As FDFDoc = _FDF(i)
                     TempFDFForm.WrittenXDP = False
                     _FDF(i) = TempFDFForm
 
@@ -412,7 +412,7 @@ Partial Public Class FDFDoc_Class
                 FormLevelName = ""
                 If _FDF.Count > 0 Then
                     ' Start at the root
-                    For Each TempFDFForm As FDFRec In _FDF
+                    For Each TempFDFForm As FDFDoc In _FDF
                         ' After the first written form, only records whose FormLevel equals the
                         ' last written level pass this check.
                         If LastFormName = "" Or LastFormName = TempFDFForm.FormLevel Then
@@ -491,7 +491,7 @@ Partial Public Class FDFDoc_Class
 
                 Try
                     For b = 0 To _FDF.Count - 1
-                        Dim TempFDFForm As FDFRec = _FDF(b)
+                        Dim TempFDFForm As FDFDoc = _FDF(b)
                         TempFDFForm.WrittenXDP = True
                         _FDF(b) = TempFDFForm
 
@@ -541,7 +541,7 @@ Partial Public Class FDFDoc_Class
 
                 ' Trailing slashes are trimmed and one is added, so "form1" and "form1/" both
                 ' query the children of "form1/".
-                For Each TempFDFForm As FDFRec In XDPGetAllForms_FormLevel(formLevel.TrimEnd("/"c) & "/")
+                For Each TempFDFForm As FDFDoc In XDPGetAllForms_FormLevel(formLevel.TrimEnd("/"c) & "/")
                     ' find the subform
                     If String_IsNullOrEmpty((TempFDFForm.FormName & "")) Then TempFDFForm.FormName = "subform1"
                     ' StartsWith compares case-sensitively, unlike the level comparisons in

@@ -1,0 +1,70 @@
+Imports System.Text
+Imports System.Xml
+Imports FDFApp
+Imports iTextSharp.text.pdf
+
+Public Class SaveTests
+
+    Private Shared ReadOnly Latin1 As Encoding = Encoding.GetEncoding("iso-8859-1")
+
+    Private Shared Function SampleDoc() As FDFDoc_Class
+        Dim doc As New FDFDoc_Class
+        doc.FDFAddField("name", "Ann (B) \ C")
+        doc.FDFAddField("colors", "red|blue", FDFDoc_Class.FieldType.FldMultiSelect)
+        doc.FDFAddOptField("state", "CA", "California")
+        doc.FDFAddOptField("state", "MA", "Massachusetts")
+        doc.FDFSetValue("state", "MA")
+        Return doc
+    End Function
+
+    <Fact>
+    Public Sub FdfSaveIsReadBackByFdfReader()
+        Dim doc As FDFDoc_Class = SampleDoc()
+        doc.FDFSetFile("form.pdf")
+        Dim fdf As String = doc.FDFSavetoStr(FDFDoc_Class.FDFType.FDF)
+        Dim reader As New FdfReader(Latin1.GetBytes(fdf))
+        Assert.Equal("Ann (B) \ C", reader.GetFieldValue("name"))
+        Assert.Equal("MA", reader.GetFieldValue("state"))
+        Assert.Equal(2, reader.GetField("state").GetAsArray(PdfName.Opt).Size)
+        Assert.Equal(2, reader.GetField("colors").GetAsArray(PdfName.V).Size)
+        Assert.Equal("form.pdf", reader.FileSpec)
+        Assert.Equal(fdf, doc.FDFSavetoStr(FDFDoc_Class.FDFType.FDF))
+    End Sub
+
+    <Fact>
+    Public Sub XmlSavesParseAndHoldEveryField()
+        Dim doc As FDFDoc_Class = SampleDoc()
+        Dim xfdf As New XfdfReader(Latin1.GetBytes(doc.FDFSavetoStr(FDFDoc_Class.FDFType.xFDF)))
+        Assert.Equal("Ann (B) \ C", xfdf.GetFieldValue("name"))
+        Assert.Equal("MA", xfdf.GetFieldValue("state"))
+
+        For Each xType In {FDFDoc_Class.FDFType.XML, FDFDoc_Class.FDFType.XDP}
+            Dim xml As New XmlDocument
+            xml.LoadXml(doc.FDFSavetoStr(xType))
+            Dim root As XmlNode = If(xType = FDFDoc_Class.FDFType.XDP, xml.GetElementsByTagName("xfa:data")(0).FirstChild, xml.DocumentElement)
+            Assert.Equal("form1", root.Name)
+            Assert.Equal("Ann (B) \ C", root("name").InnerText)
+            Assert.Equal("MA", root("state").InnerText)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub ActionsAndScriptsAreSavedInTheFdf()
+        Dim doc As New FDFDoc_Class
+        doc.FDFAddField("total", "0")
+        doc.FDFSetJavaScriptAction("total", FDFDoc_Class.FDFActionTrigger.FDFUp, "app.alert('hi');")
+        doc.FDFSetSubmitFormAction("send", FDFDoc_Class.FDFActionTrigger.FDFUp, "http://127.0.0.1/submit")
+        doc.FDFAddDocJavaScript("init", "var x = 1;")
+        doc.FDFSetOnImportJavaScript("var y = 2;", True)
+
+        Dim reader As New FdfReader(Latin1.GetBytes(doc.FDFSavetoStr(FDFDoc_Class.FDFType.FDF)))
+        Dim action As PdfDictionary = reader.GetField("total").GetAsDict(PdfName.A)
+        Assert.Equal("app.alert('hi');", action.GetAsString(PdfName.Js).ToUnicodeString())
+        Dim submit As PdfDictionary = reader.GetField("send").GetAsDict(PdfName.A)
+        Assert.Equal(PdfName.Submitform, submit.GetAsName(PdfName.S))
+        Dim scripts As PdfDictionary = reader.Catalog.GetAsDict(PdfName.Fdf).GetAsDict(PdfName.Javascript)
+        Assert.Equal("var x = 1;", scripts.GetAsArray(New PdfName("Doc")).GetAsString(1).ToUnicodeString())
+        Assert.Equal("var y = 2;", scripts.GetAsString(New PdfName("Before")).ToUnicodeString())
+    End Sub
+
+End Class
