@@ -89,7 +89,7 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
         ' replaced by the merged result.
         Select Case Determine_Type(FDFGetFile)
             Case FDFType.PDF 'FDF PDF Merge
-                PDFData = PDFMergeFDF2Buf(FDFGetFile, False, "")
+                PDFData = PDFMergeFDF2Buf(FDFGetFile, False, "", PreserveUsageRights, RemoveUsageRights)
                 Dim st As IO.Stream = ByteArray2Stream(PDFData)
                 Return st
 
@@ -127,7 +127,7 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
         Select Case Determine_Type(FDFGetFile)
 
             Case FDFType.PDF 'FDF PDF Merge
-                PDFData = PDFMergeFDF2Buf(FDFGetFile, False, "")
+                PDFData = PDFMergeFDF2Buf(FDFGetFile, False, "", PreserveUsageRights, RemoveUsageRights)
                 Return PDFData
 
             Case FDFType.XPDF 'XDP PDF Merge
@@ -147,7 +147,7 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
         Select Case Determine_Type(FDFGetFile)
 
             Case FDFType.PDF 'FDF PDF Merge
-                PDFData = PDFMergeFDF2Buf(FDFGetFile, False, "")
+                PDFData = PDFMergeFDF2Buf(FDFGetFile, False, "", PreserveUsageRights, RemoveUsageRights)
                 Return PDFData
 
             Case FDFType.XPDF 'XDP PDF Merge
@@ -705,6 +705,8 @@ exitFunction:
                     FSdata = PDFExportString()
                 Else
                     Select Case eFDFType
+                        Case FDFType.PDF, FDFType.XPDF
+                            FSdata = PDFExportString()
                         Case FDFType.FDF
                             FSdata = FDFExportString(AppendSaves)
                         Case FDFType.xFDF
@@ -717,6 +719,8 @@ exitFunction:
                 End If
             Else
                 Select Case eFDFType
+                    Case FDFType.PDF, FDFType.XPDF
+                        FSdata = PDFExportString()
                     Case FDFType.FDF
                         FSdata = FDFExportString(AppendSaves)
                     Case FDFType.xFDF
@@ -740,12 +744,7 @@ exitFunction:
         Dim psData As String = ""
         Try
             Select Case eFDFType
-                Case FDFType.PDF
-                    ' PDF goes straight to the merge-to-file call and returns its result, so
-                    ' the encoding and write below are skipped. XPDF writes the PDF export
-                    ' text instead.
-                    Return PDFMergeFDF2File(FileName, FDFGetFile, False, "")
-                Case FDFType.XPDF
+                Case FDFType.PDF, FDFType.XPDF
                     psData = PDFExportString()
                 Case FDFType.FDF
                     psData = FDFExportString(True)

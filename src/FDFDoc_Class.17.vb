@@ -271,10 +271,10 @@ Implements IDisposable
 
     Public Function PDFSavetoBuf(Optional ByVal eFDFType As FDFType = FDFType.PDF, Optional ByVal AppendSaves As Boolean = True) As Byte()
         Try
-            ' Only PDF or XPDF data produces output. Any other type falls through to Nothing.
-            If Determine_Type(FDFData) = FDFDoc_Class.FDFType.PDF Then
+            ' Only a PDF or XPDF template (FDFGetFile) produces output. Any other type falls through to Nothing.
+            If Determine_Type(FDFGetFile) = FDFDoc_Class.FDFType.PDF Then
                 Return PDFExportByte()
-            ElseIf Determine_Type(FDFData) = FDFDoc_Class.FDFType.XPDF Then
+            ElseIf Determine_Type(FDFGetFile) = FDFDoc_Class.FDFType.XPDF Then
                 Return PDFExportByte()
             End If
         Catch excp As Exception
@@ -286,9 +286,9 @@ Implements IDisposable
 
     Public Function PDFSavetoStream(Optional ByVal eFDFType As FDFType = FDFType.PDF, Optional ByVal AppendSaves As Boolean = True) As Stream
         Try
-            If Determine_Type(FDFData) = FDFDoc_Class.FDFType.PDF Then
+            If Determine_Type(FDFGetFile) = FDFDoc_Class.FDFType.PDF Then
                 Return New IO.MemoryStream(PDFExportByte)
-            ElseIf Determine_Type(FDFData) = FDFDoc_Class.FDFType.XPDF Then
+            ElseIf Determine_Type(FDFGetFile) = FDFDoc_Class.FDFType.XPDF Then
                 Return New IO.MemoryStream(PDFExportByte)
             End If
         Catch excp As Exception
@@ -324,11 +324,12 @@ Implements IDisposable
         Try
             If FDFData IsNot Nothing Then
                 If Determine_Type(FDFData) = FDFDoc_Class.FDFType.PDF Then
-                    strExport = New String(PDFExportBuffer(True))
+                    strExport = PDFExportString()
                 ElseIf Determine_Type(FDFData) = FDFDoc_Class.FDFType.XPDF Then
-                    strExport = New String(PDFExportBuffer(True))
+                    strExport = PDFExportString()
                 Else
                     Select Case eFDFType                                       ' Depending on the specified file export format
+                        Case FDFType.PDF, FDFType.XPDF : strExport = PDFExportString()
                         Case FDFType.FDF : strExport = New String(FDFExportBuffer(AppendSaves))
                         Case FDFType.xFDF : strExport = New String(XFDFExportBuffer())
                         Case FDFType.XML : strExport = New String(XMLExportBuffer())
@@ -338,6 +339,7 @@ Implements IDisposable
                 End If
             Else
                 Select Case eFDFType                                       ' Depending on the specified file export format
+                    Case FDFType.PDF, FDFType.XPDF : strExport = PDFExportString()
                     Case FDFType.FDF : strExport = New String(FDFExportBuffer(AppendSaves))
                     Case FDFType.xFDF : strExport = New String(XFDFExportBuffer())
                     Case FDFType.XML : strExport = New String(XMLExportBuffer())

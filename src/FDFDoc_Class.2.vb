@@ -171,7 +171,7 @@ Partial Public Class FDFDoc_Class
                 stamp = New PdfStamper(reader, output)
             End If
             Dim form As AcroFields = stamp.AcroFields
-            Dim fields As Hashtable = form.Fields
+            Dim fields = form.Fields
             Dim field As PushbuttonField
             Dim field2 As PdfFormField
 
@@ -241,7 +241,7 @@ Partial Public Class FDFDoc_Class
                 stamp = New PdfStamper(reader, output)
             End If
             Dim form As AcroFields = stamp.AcroFields
-            Dim fields As Hashtable = form.Fields
+            Dim fields = form.Fields
             Dim field As PushbuttonField
             Dim field2 As PdfFormField
             Try
@@ -305,7 +305,7 @@ Partial Public Class FDFDoc_Class
                 stamp = New PdfStamper(reader, output)
             End If
             Dim form As AcroFields = stamp.AcroFields
-            Dim fields As Hashtable = form.Fields
+            Dim fields = form.Fields
             Dim field As PushbuttonField
             Dim field2 As PdfFormField
             Try

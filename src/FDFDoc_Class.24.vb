@@ -218,7 +218,7 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
 
 						Try
 							Dim af As iTextSharp.text.pdf.AcroFields = myPDFStamer.AcroFields
-							Dim ht_AcroFields As Hashtable = af.Fields
+							Dim ht_AcroFields = af.Fields
 							' Adding "" keeps a Nothing field name from failing the concatenation.
 							' An unknown name leaves oFI as Nothing, the next line throws, and
 							' that action is skipped while the loop goes on.
@@ -275,7 +275,7 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
 		'Get the AcroFields object and find the button
 		af = myPDFStamer.AcroFields
 		Dim fi As AcroFields.Item
-		Dim ht As Hashtable = af.Fields
+		Dim ht = af.Fields
 		' There is no error handling here, so an unknown button name makes the next line throw to
 		' the caller.
 		fi = af.GetFieldItem(buttonName)

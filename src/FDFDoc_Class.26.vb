@@ -67,6 +67,8 @@ Partial Public Class FDFDoc_Class
 
 
     Public Function HasUsageRights_PDF(ByVal PDFFile As Stream) As Boolean
+        ' Callers have often read the stream already.
+        If PDFFile.CanSeek Then PDFFile.Position = 0
         Dim reader As New PdfReader(PDFFile)
         Return reader.HasUsageRights()
     End Function

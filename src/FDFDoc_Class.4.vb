@@ -193,14 +193,14 @@ Partial Public Class FDFDoc_Class
                     tmpJS &= GetDocJavaScripts(True)
                     If HasDocOnImportJavaScripts() Then
                         tmpJS &= FDFGetImportJSActions(False, False)
-                        tmpJS = FDFCheckCharReverse(tmpJS)
-                        Dim pdfWriter = SW.Writer
-                        ' The document scripts and the import scripts are joined into one string,
-                        ' so they are added as a single JavaScript action.
-                        Dim pdfActions = PdfAction.JavaScript(tmpJS, pdfWriter)
-
-                        pdfWriter.AddJavaScript(pdfActions)
                     End If
+                    tmpJS = FDFCheckCharReverse(tmpJS)
+                    Dim pdfWriter = SW.Writer
+                    ' The document scripts and the import scripts are joined into one string,
+                    ' so they are added as a single JavaScript action.
+                    Dim pdfActions = PdfAction.JavaScript(tmpJS, pdfWriter)
+
+                    pdfWriter.AddJavaScript(pdfActions)
                 Else
                     If HasDocOnImportJavaScripts() Then
                         tmpJS = FDFGetImportJSActions(True, True)
@@ -280,8 +280,7 @@ Partial Public Class FDFDoc_Class
                             Else
                                 If fFDFField.DisplayValue.Count > 0 And fFDFField.DisplayName.Count > 0 Then
                                     If fFDFField.DisplayName.Count = fFDFField.DisplayValue.Count Then
-                                        If (SWAF.GetFieldType(fFDFField.FieldName) = AcroFields.FIELD_TYPE_LIST Or SWAF.GetFieldType(fFDFField.FieldName) = AcroFields.FIELD_TYPE_COMBO) And fFDFField.FieldValue.Count = fFDFField.DisplayName.Count And fFDFField.FieldValue.Count >= 1 Then SWAF.SetListOption(TmpFieldName & "", FDFCheckCharReverse2(fFDFField.DisplayValue.ToArray), FDFCheckCharReverse2(fFDFField.DisplayName.ToArray))
-                                        SWAF.SetField(TmpFieldName & "", FDFCheckCharReverse(fFDFField.FieldValue(0)))
+                                        If (SWAF.GetFieldType(fFDFField.FieldName) = AcroFields.FIELD_TYPE_LIST Or SWAF.GetFieldType(fFDFField.FieldName) = AcroFields.FIELD_TYPE_COMBO) And fFDFField.DisplayValue.Count = fFDFField.DisplayName.Count And fFDFField.DisplayValue.Count >= 1 Then SWAF.SetListOption(TmpFieldName & "", FDFCheckCharReverse2(fFDFField.DisplayValue.ToArray), FDFCheckCharReverse2(fFDFField.DisplayName.ToArray))
                                     Else
                                         If fFDFField.FieldValue.Count > 0 Then
                                             If fFDFField.FieldValue.Count = 1 Then
@@ -754,11 +753,13 @@ Partial Public Class FDFDoc_Class
     End Property
 
     ''' <summary>
-    ''' The file name is stored on _PDF, not on the entries in _FDF. FDFGetFile reads the same
-    ''' value, and the concatenate method uses it as the template path.
+    ''' The file name is stored on _PDF and on entry 0 of _FDF. FDFGetFile reads the first, the
+    ''' concatenate method uses it as the template path, and the merges given no form read the
+    ''' second.
     ''' </summary>
     Public Sub FDFSetFile(ByVal bstrNewFile As String)
         _PDF.FileName = bstrNewFile & ""
+        _FDF(0).FileName = _PDF.FileName
 
     End Sub
 

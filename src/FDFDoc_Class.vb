@@ -348,13 +348,13 @@ Partial Public Class FDFDoc_Class
                         DocJsScript &= GetDocJavaScripts(True)
                         If HasDocOnImportJavaScripts() Then
                             DocJsScript &= FDFGetImportJSActions(False, False)
-                            DocJsScript = FDFCheckCharReverse(DocJsScript)
-                            ' The combined document and import scripts go in as a single
-                            ' document-level JavaScript action through the stamper's writer.
-                            Dim xpdfwrt As iTextSharp.text.pdf.PdfWriter = stamper.Writer
-                            Dim xEvent As iTextSharp.text.pdf.PdfAction = iTextSharp.text.pdf.PdfAction.JavaScript(DocJsScript, xpdfwrt)
-                            xpdfwrt.AddJavaScript(xEvent)
                         End If
+                        DocJsScript = FDFCheckCharReverse(DocJsScript)
+                        ' The combined document and import scripts go in as a single
+                        ' document-level JavaScript action through the stamper's writer.
+                        Dim xpdfwrt As iTextSharp.text.pdf.PdfWriter = stamper.Writer
+                        Dim xEvent As iTextSharp.text.pdf.PdfAction = iTextSharp.text.pdf.PdfAction.JavaScript(DocJsScript, xpdfwrt)
+                        xpdfwrt.AddJavaScript(xEvent)
 
                     ElseIf HasDocOnImportJavaScripts() Then
                         ' Import-only scripts are embedded as one document-level JavaScript
@@ -452,11 +452,10 @@ Partial Public Class FDFDoc_Class
                             If xField.DisplayValue.Count > 0 And xField.DisplayName.Count > 0 Then
                                 If xField.DisplayName.Count = xField.DisplayValue.Count Then
                                     If (xAcro.GetFieldType(xField.FieldName) = 5 Or xAcro.GetFieldType(xField.FieldName) = 6) _
-                                    And xField.FieldValue.Count = xField.DisplayName.Count _
-                                    And xField.FieldValue.Count >= 1 Then
-                                        xAcro.SetListOption(xField.FieldName & "", FDFCheckCharReverse2(xField.FieldValue.ToArray()), FDFCheckCharReverse2(xField.DisplayName.ToArray()))
+                                    And xField.DisplayValue.Count = xField.DisplayName.Count _
+                                    And xField.DisplayValue.Count >= 1 Then
+                                        xAcro.SetListOption(xField.FieldName & "", FDFCheckCharReverse2(xField.DisplayValue.ToArray()), FDFCheckCharReverse2(xField.DisplayName.ToArray()))
                                     End If
-                                    xAcro.SetField(xField.FieldName & "", FDFCheckCharReverse(xField.FieldValue.Item(0)))
                                 Else
                                     If xField.FieldValue.Count > 0 Then
                                         If xField.FieldValue.Count = 1 Then
@@ -519,11 +518,11 @@ Partial Public Class FDFDoc_Class
                         DocJsScript &= FDFDocX.GetDocJavaScripts(True)
                         If FDFDocX.HasDocOnImportJavaScripts() Then
                             DocJsScript &= FDFDocX.FDFGetImportJSActions(False, False)
-                            DocJsScript = FDFDocX.FDFCheckCharReverse(DocJsScript)
-                            Dim xpdfwrt As iTextSharp.text.pdf.PdfWriter = stamper.Writer
-                            Dim xEvent As iTextSharp.text.pdf.PdfAction = iTextSharp.text.pdf.PdfAction.JavaScript(DocJsScript, xpdfwrt)
-                            xpdfwrt.AddJavaScript(xEvent)
                         End If
+                        DocJsScript = FDFDocX.FDFCheckCharReverse(DocJsScript)
+                        Dim xpdfwrt As iTextSharp.text.pdf.PdfWriter = stamper.Writer
+                        Dim xEvent As iTextSharp.text.pdf.PdfAction = iTextSharp.text.pdf.PdfAction.JavaScript(DocJsScript, xpdfwrt)
+                        xpdfwrt.AddJavaScript(xEvent)
 
                     ElseIf FDFDocX.HasDocOnImportJavaScripts() Then
                         DocJsScript = FDFDocX.FDFGetImportJSActions(True, True)
@@ -614,11 +613,10 @@ Partial Public Class FDFDoc_Class
                             If xField.DisplayValue.Count > 0 And xField.DisplayName.Count > 0 Then
                                 If xField.DisplayName.Count = xField.DisplayValue.Count Then
                                     If (xAcro.GetFieldType(xField.FieldName) = 5 Or xAcro.GetFieldType(xField.FieldName) = 6) _
-                                    And xField.FieldValue.Count = xField.DisplayName.ToArray.Length _
-                                    And xField.FieldValue.Count >= 1 Then
-                                        xAcro.SetListOption(xField.FieldName & "", FDFCheckCharReverse2(xField.FieldValue.ToArray()), FDFCheckCharReverse2(xField.DisplayName.ToArray()))
+                                    And xField.DisplayValue.Count = xField.DisplayName.ToArray.Length _
+                                    And xField.DisplayValue.Count >= 1 Then
+                                        xAcro.SetListOption(xField.FieldName & "", FDFCheckCharReverse2(xField.DisplayValue.ToArray()), FDFCheckCharReverse2(xField.DisplayName.ToArray()))
                                     End If
-                                    xAcro.SetField(xField.FieldName & "", FDFCheckCharReverse(xField.FieldValue.Item(0)))
                                 Else
                                     If xField.FieldValue.Count > 0 Then
                                         If xField.FieldValue.Count = 1 Then

@@ -1,0 +1,67 @@
+Imports iTextSharp.text
+Imports iTextSharp.text.pdf
+
+''' <summary>
+''' Small AcroForm PDFs made with iTextSharp for the tests.
+''' </summary>
+Public Module TestPdfs
+
+    Public Const SubmitButton As String = "send"
+
+    ''' <summary>
+    ''' Text fields "name" and "city", a combo box "state" (CA, MA), a check box "agree" and a push
+    ''' button "send" that submits to a URL.
+    ''' </summary>
+    Public Function AcroForm() As Byte()
+        Using ms As New MemoryStream
+            Dim document As New Document(PageSize.A4)
+            Dim writer As PdfWriter = PdfWriter.GetInstance(document, ms)
+            document.Open()
+            document.Add(New Paragraph("Test form"))
+            For Each name In {"name", "city"}
+                Dim text As New TextField(writer, New Rectangle(50, If(name = "name", 700, 670), 250, If(name = "name", 720, 690)), name)
+                writer.AddAnnotation(text.GetTextField())
+            Next
+            Dim state As New TextField(writer, New Rectangle(50, 640, 250, 660), "state")
+            state.Choices = {"California", "Massachusetts"}
+            state.ChoiceExports = {"CA", "MA"}
+            writer.AddAnnotation(state.GetComboField())
+            Dim agree As New RadioCheckField(writer, New Rectangle(50, 610, 70, 630), "agree", "Yes")
+            writer.AddAnnotation(agree.CheckField)
+            Dim button As New PushbuttonField(writer, New Rectangle(50, 570, 150, 600), SubmitButton)
+            button.Text = "Send"
+            Dim buttonField As PdfFormField = button.Field
+            buttonField.Action = PdfAction.CreateSubmitForm("http://127.0.0.1/old", Nothing, PdfAction.SUBMIT_HTML_FORMAT)
+            writer.AddAnnotation(buttonField)
+            document.Close()
+            Return ms.ToArray()
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' The PDF with a usage rights entry (/Perms /UR3) in its catalog.
+    ''' </summary>
+    Public Function WithUsageRights(ByVal pdf As Byte()) As Byte()
+        Dim reader As New PdfReader(pdf)
+        Dim perms As New PdfDictionary
+        perms.Put(New PdfName("UR3"), New PdfDictionary)
+        reader.Catalog.Put(PdfName.Perms, perms)
+        Using ms As New MemoryStream
+            Dim stamper As New PdfStamper(reader, ms)
+            stamper.Close()
+            Return ms.ToArray()
+        End Using
+    End Function
+
+    Public Function SaveTemp(ByVal pdf As Byte(), Optional ByVal extension As String = ".pdf") As String
+        Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N") & extension)
+        File.WriteAllBytes(path, pdf)
+        Return path
+    End Function
+
+    Public Function Fields(ByVal pdf As Byte(), Optional ByVal password As String = Nothing) As AcroFields
+        Dim reader As PdfReader = If(password Is Nothing, New PdfReader(pdf), New PdfReader(pdf, Text.Encoding.ASCII.GetBytes(password)))
+        Return reader.AcroFields
+    End Function
+
+End Module
