@@ -47,10 +47,10 @@ Partial Public Class FDFDoc_Class
             Dim pdfStamper As New PdfStamper(pdfReader, stream) ' create the stamper
             Dim strName As String
             If ExcludedFields IsNot Nothing Then
-                For Each strName In ExcludedFields
-                    ' Null or empty names in ExcludedFields are skipped. Every other name is
-                    ' passed to PartialFormFlattening.
-                    If Not (String_IsNullOrEmpty(strName)) Then
+                For Each strName In pdfStamper.AcroFields.Fields.Keys
+                    ' PartialFormFlattening names the fields to flatten, so every field that
+                    ' ExcludedFields does not name is passed to it.
+                    If Not ExcludedFields.Contains(strName) Then
                         pdfStamper.PartialFormFlattening(strName)
                     End If
                 Next
@@ -348,8 +348,8 @@ Partial Public Class FDFDoc_Class
         Try
             Dim client As WebClient = New WebClient()
             Dim networkCredential As New Net.NetworkCredential(Username, Password)
-            client.Credentials = networkCredential
             client.UseDefaultCredentials = False
+            client.Credentials = networkCredential
             Dim myBuffer As Byte() = client.DownloadData(PDF_URL)
             stream.Write(myBuffer, 0, myBuffer.Length)
             stream.Position = 0

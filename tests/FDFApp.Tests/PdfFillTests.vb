@@ -11,13 +11,6 @@ Public Class PdfFillTests
         Return doc
     End Function
 
-    Private Shared Function ReadAll(ByVal s As Stream) As Byte()
-        Using ms As New MemoryStream
-            s.CopyTo(ms)
-            Return ms.ToArray()
-        End Using
-    End Function
-
     <Fact>
     Public Sub SetFileThenToPdfFillsTheForm()
         Dim doc As FDFDoc_Class = FilledDoc()

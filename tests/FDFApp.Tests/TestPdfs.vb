@@ -9,17 +9,17 @@ Public Module TestPdfs
     Public Const SubmitButton As String = "send"
 
     ''' <summary>
-    ''' Text fields "name" and "city", a combo box "state" (CA, MA), a check box "agree" and a push
+    ''' Text fields "name" and "city" (after prefix), a combo box "state" (CA, MA), a check box "agree" and a push
     ''' button "send" that submits to a URL.
     ''' </summary>
-    Public Function AcroForm() As Byte()
+    Public Function AcroForm(Optional ByVal prefix As String = "") As Byte()
         Using ms As New MemoryStream
             Dim document As New Document(PageSize.A4)
             Dim writer As PdfWriter = PdfWriter.GetInstance(document, ms)
             document.Open()
             document.Add(New Paragraph("Test form"))
             For Each name In {"name", "city"}
-                Dim text As New TextField(writer, New Rectangle(50, If(name = "name", 700, 670), 250, If(name = "name", 720, 690)), name)
+                Dim text As New TextField(writer, New Rectangle(50, If(name = "name", 700, 670), 250, If(name = "name", 720, 690)), prefix & name)
                 writer.AddAnnotation(text.GetTextField())
             Next
             Dim state As New TextField(writer, New Rectangle(50, 640, 250, 660), "state")
@@ -49,6 +49,31 @@ Public Module TestPdfs
         Using ms As New MemoryStream
             Dim stamper As New PdfStamper(reader, ms)
             stamper.Close()
+            Return ms.ToArray()
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' The AcroForm with an XFA packet whose template has a root subform "form1" holding fields
+    ''' "name" and "city", and empty datasets.
+    ''' </summary>
+    Public Function XfaForm() As Byte()
+        Dim xdp As String = "<xdp:xdp xmlns:xdp=""http://ns.adobe.com/xdp/"">" &
+            "<template xmlns=""http://www.xfa.org/schema/xfa-template/2.5/""><subform name=""form1""><field name=""name""/><field name=""city""/></subform></template>" &
+            "<xfa:datasets xmlns:xfa=""http://www.xfa.org/schema/xfa-data/1.0/""><xfa:data><form1><name/><city/></form1></xfa:data></xfa:datasets></xdp:xdp>"
+        Dim reader As New PdfReader(AcroForm())
+        Using ms As New MemoryStream
+            Dim stamper As New PdfStamper(reader, ms)
+            Dim packet As PdfIndirectReference = stamper.Writer.AddToBody(New PdfStream(Text.Encoding.UTF8.GetBytes(xdp))).IndirectReference
+            reader.Catalog.GetAsDict(PdfName.Acroform).Put(PdfName.Xfa, packet)
+            stamper.Close()
+            Return ms.ToArray()
+        End Using
+    End Function
+
+    Public Function ReadAll(ByVal s As Stream) As Byte()
+        Using ms As New MemoryStream
+            s.CopyTo(ms)
             Return ms.ToArray()
         End Using
     End Function
