@@ -596,6 +596,7 @@ Implements IDisposable
                 Catch
 
                 End Try
+                sFDFData.FormNumber = _FDF.Count
                 _FDF.Add(sFDFData)
                 _CurFDFDoc = _FDF.Count - 1
                 Exit Sub
@@ -618,6 +619,7 @@ Implements IDisposable
             sFormLevel = bstrFormName
         End Try
         sFDFData.FormLevel = sFormLevel
+        sFDFData.FormNumber = _FDF.Count
         _FDF.Add(sFDFData)
         ' Both paths leave _CurFDFDoc on the new entry. _PDF.FileName always holds the file of the
         ' most recently added form.
@@ -645,6 +647,7 @@ Implements IDisposable
             Catch
 
             End Try
+            sFDFData.FormNumber = _FDF.Count
             _FDF.Add(sFDFData)
             _CurFDFDoc = _FDF.Count - 1
             Return _CurFDFDoc
@@ -692,6 +695,7 @@ Implements IDisposable
                     Catch
 
                     End Try
+                    sFDFData.FormNumber = _FDF.Count
                     _FDF.Add(sFDFData)
                     _CurFDFDoc = _FDF.Count - 1
                     Return _CurFDFDoc

@@ -92,6 +92,7 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
 
         ' Unlike XDPAddSubForm3D, the new form joins _FDF and becomes current, and the caller gets
         ' its index.
+        TempFDFDoc.FormNumber = _FDF.Count
         _FDF.Add(TempFDFDoc)
         _CurFDFDoc = _FDF.Count - 1
         Return _CurFDFDoc
@@ -255,7 +256,7 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
                 For Each XDPDoc As FDFDoc In _FDF
                     ' The comparison ignores case. With no match the Get ends without Return and
                     ' yields 0, the same value as the first form.
-                    If XDPDoc.FormName.ToLower = FormName.ToLower Then _CurFDFDoc = CurrentFDFDoc : Return _CurFDFDoc
+                    If (XDPDoc.FormName & "").ToLower = FormName.ToLower Then _CurFDFDoc = CurrentFDFDoc : Return _CurFDFDoc
                     CurrentFDFDoc += 1
                 Next
             End If

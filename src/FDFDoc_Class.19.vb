@@ -626,6 +626,8 @@ CloseHere:
         '> 	None 	&gt; 	62 	3E 	0x3e 	&gt; 	U+003E
         '" 	None 	&quot; 	34 	22 	0x22 	&quot; 	U+0022
         '' 	None 	&apos; 	39 	27 	0x27 	&apos; 	U+0027
+        ' Values stored already escaped are collapsed first, so they are not escaped twice.
+        strINPUT = XDPCheckCharReverse(strINPUT)
         strINPUT = strINPUT.Replace("&", "&amp;")
         ' The ampersand is replaced first, on the line above, so the entities added below are not
         ' escaped again. For example, "a<b" becomes "a&lt;b", whereas escaping "&" afterwards
@@ -644,7 +646,9 @@ CloseHere:
 
     Private Function XDPCheckCharReverse(ByVal strINPUT As String) As String
         If strINPUT.Length <= 0 Then Return ""
-
+        ' The ampersand goes last, so "&amp;lt;" becomes "&lt;", not "<".
+        strINPUT = strINPUT.Replace("&lt;", "<").Replace("&gt;", ">").Replace("&quot;", Chr(34)).Replace("&apos;", "'")
+        strINPUT = strINPUT.Replace("&amp;", "&")
         Return strINPUT & ""
     End Function
 

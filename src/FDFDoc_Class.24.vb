@@ -158,9 +158,8 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
 				pdfStamper = New iTextSharp.text.pdf.PdfStamper(pdfReader, outStream)
 			End If
 
-			' XFA data always come from this instance, not from FDFDocument, which only supplies
-			' the fallback form path.
-			Dim xfaDataElement As XmlElement = Me.getXFADataElement(Me.FDFSavetoStr(FDFType.XDP, False))
+			' XFA data come from FDFDocument, which also supplies the fallback form path.
+			Dim xfaDataElement As XmlElement = Me.getXFADataElement(FDFDocument.FDFSavetoStr(FDFType.XDP, False))
 			If xfaDataElement Is Nothing Then Return Nothing
 
 			Try
@@ -332,9 +331,8 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
 				pdfStamper = New iTextSharp.text.pdf.PdfStamper(pdfReader, outStream)
 			End If
 
-			' The data come from this instance's own XDP; an empty result returns Nothing with no
-			' error recorded.
-			Dim xfaDataElement As XmlElement = Me.getXFADataElement(Me.FDFSavetoStr(FDFType.XDP, False))
+			' The data come from XDPData; an empty result returns Nothing with no error recorded.
+			Dim xfaDataElement As XmlElement = Me.getXFADataElement(XDPData)
 			If xfaDataElement Is Nothing Then Return Nothing
 
 			Try
@@ -514,7 +512,7 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
 				pdfStamper = New iTextSharp.text.pdf.PdfStamper(pdfReader, outStream)
 			End If
 
-			Dim xfaDataElement As XmlElement = Me.getXFADataElement(Me.FDFSavetoStr(FDFType.XDP, False))
+			Dim xfaDataElement As XmlElement = Me.getXFADataElement(XDPData)
 			' No data element means Nothing is returned with no error recorded.
 			If xfaDataElement Is Nothing Then Return Nothing
 
@@ -597,7 +595,7 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
 				pdfStamper = New iTextSharp.text.pdf.PdfStamper(pdfReader, outStream)
 			End If
 
-			Dim xfaDataElement As XmlElement = Me.getXFADataElement(Me.FDFSavetoStr(FDFType.XDP, False))
+			Dim xfaDataElement As XmlElement = Me.getXFADataElement(FDFDocument.FDFSavetoStr(FDFType.XDP, False))
 			If xfaDataElement Is Nothing Then Return Nothing
 			Try
 				If pdfStamper.AcroFields.Fields.Count > 0 Then
@@ -679,7 +677,7 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
 				pdfStamper = New iTextSharp.text.pdf.PdfStamper(pdfReader, outStream)
 			End If
 
-			Dim xfaDataElement As XmlElement = Me.getXFADataElement(Me.FDFSavetoStr(FDFType.XDP, False))
+			Dim xfaDataElement As XmlElement = Me.getXFADataElement(XDPData)
 			If xfaDataElement Is Nothing Then Return Nothing
 			Try
 				If pdfStamper.AcroFields.Fields.Count > 0 Then

@@ -713,7 +713,7 @@ Partial Public Class FDFDoc_Class
 
             ElseIf File.Exists(ImagePathOrUrl) Then
                 Dim SourceFileStream As New FileStream(ImagePathOrUrl, FileMode.Open, FileAccess.Read)
-                Dim FileBuffer(CInt(SourceFileStream.Length)) As Byte
+                Dim FileBuffer(CInt(SourceFileStream.Length) - 1) As Byte
                 SourceFileStream.Read(FileBuffer, 0, FileBuffer.Length)
                 SourceFileStream.Close()
 
@@ -747,7 +747,7 @@ Partial Public Class FDFDoc_Class
                 Return Convert.ToBase64String(bytes)
             ElseIf File.Exists(ImagePathOrUrl) Then
                 Dim SourceFileStream As New FileStream(ImagePathOrUrl, FileMode.Open, FileAccess.Read)
-                Dim FileBuffer(CInt(SourceFileStream.Length)) As Byte
+                Dim FileBuffer(CInt(SourceFileStream.Length) - 1) As Byte
                 SourceFileStream.Read(FileBuffer, 0, FileBuffer.Length)
                 SourceFileStream.Close()
                 Return Convert.ToBase64String(FileBuffer)
@@ -793,7 +793,7 @@ Partial Public Class FDFDoc_Class
         ' Otherwise Read would return no bytes.
         image.Save(stream, newFormat)
         If stream.CanSeek Then stream.Position = 0
-        ReDim data(CInt(stream.Length))
+        ReDim data(CInt(stream.Length) - 1)
         stream.Read(data, 0, CInt(stream.Length))
         strBase64 = System.Convert.ToBase64String(data)
         Return strBase64
@@ -814,7 +814,7 @@ Partial Public Class FDFDoc_Class
         image.Save(stream, image.RawFormat)
         If stream.CanSeek Then stream.Position = 0
 
-        ReDim data(CInt(stream.Length))
+        ReDim data(CInt(stream.Length) - 1)
         stream.Read(data, 0, CInt(stream.Length))
         strBase64 = System.Convert.ToBase64String(data)
         Return strBase64

@@ -317,7 +317,7 @@ Partial Public Class FDFDoc_Class
 
             If _FDF.Count > 0 Then
                 ' When the current document has a FormName and is an XDP form, no search is made:
-                ' control falls through to skip2 and the field is always added.
+                ' control falls through to skip2, where the current form is updated or added to.
                 If Not String_IsNullOrEmpty(_FDF(_CurFDFDoc).FormName) Then
                     If (_FDF(_CurFDFDoc).DocType <> FDFDocType.XDPForm) Then
                         GoTo skip
@@ -341,9 +341,9 @@ Partial Public Class FDFDoc_Class
                                             Else
                                                 ' Only the first field whose name matches is
                                                 ' examined: if its FieldNum differs, the search
-                                                ' stops and the new field goes into that field's
-                                                ' form, even when a later field with the same name
-                                                ' has the right number. The changed _CurFDFDoc is
+                                                ' stops and skip2 updates or adds the field in that
+                                                ' field's form, where it is matched by number.
+                                                ' The changed _CurFDFDoc is
                                                 ' not restored, so later calls that use the current
                                                 ' document act on this form.
                                                 _CurFDFDoc = StartIndex 'this will set the current reference object to the index of this foreach loop to add a new field
@@ -367,9 +367,9 @@ skip:
                 Return
             End If
 skip2:
-            '--- reached only if the field needs to be added .. not updated
+            ' Updates the field of this name and number in the current form, or adds it there.
             If (Found = False) Then
-                XDPAddField(FieldName, FieldValue, _FDF(_CurFDFDoc).FormName, FieldType.FldTextual, True, True)
+                XDPAddField(FieldName, FieldNumber, FieldValue)
             End If
         Catch ex As Exception
             _FDFErrors.FDFAddError(FDFApp.FDFErrors.FDFErc.FDFErcInternalError, ex)

@@ -2,24 +2,24 @@ Imports iTextSharp.text
 Imports iTextSharp.text.pdf
 
 ''' <summary>
-''' Small AcroForm PDFs made with iTextSharp for the tests.
+''' Small PDF forms made with iTextSharp for the tests.
 ''' </summary>
 Public Module TestPdfs
 
     Public Const SubmitButton As String = "send"
 
     ''' <summary>
-    ''' Text fields "name" and "city" (after prefix), a combo box "state" (CA, MA), a check box "agree" and a push
-    ''' button "send" that submits to a URL.
+    ''' Text fields "name" and "city" (between prefix and suffix), a combo box "state" (CA, MA), a
+    ''' check box "agree" and a push button "send" that submits to a URL.
     ''' </summary>
-    Public Function AcroForm(Optional ByVal prefix As String = "") As Byte()
+    Public Function AcroForm(Optional ByVal prefix As String = "", Optional ByVal suffix As String = "") As Byte()
         Using ms As New MemoryStream
             Dim document As New Document(PageSize.A4)
             Dim writer As PdfWriter = PdfWriter.GetInstance(document, ms)
             document.Open()
             document.Add(New Paragraph("Test form"))
             For Each name In {"name", "city"}
-                Dim text As New TextField(writer, New Rectangle(50, If(name = "name", 700, 670), 250, If(name = "name", 720, 690)), prefix & name)
+                Dim text As New TextField(writer, New Rectangle(50, If(name = "name", 700, 670), 250, If(name = "name", 720, 690)), prefix & name & suffix)
                 writer.AddAnnotation(text.GetTextField())
             Next
             Dim state As New TextField(writer, New Rectangle(50, 640, 250, 660), "state")
@@ -33,6 +33,17 @@ Public Module TestPdfs
             Dim buttonField As PdfFormField = button.Field
             buttonField.Action = PdfAction.CreateSubmitForm("http://127.0.0.1/old", Nothing, PdfAction.SUBMIT_HTML_FORMAT)
             writer.AddAnnotation(buttonField)
+            document.Close()
+            Return ms.ToArray()
+        End Using
+    End Function
+
+    Private Function Blank() As Byte()
+        Using ms As New MemoryStream
+            Dim document As New Document(PageSize.A4)
+            PdfWriter.GetInstance(document, ms)
+            document.Open()
+            document.Add(New Paragraph("XFA form"))
             document.Close()
             Return ms.ToArray()
         End Using
@@ -54,21 +65,36 @@ Public Module TestPdfs
     End Function
 
     ''' <summary>
-    ''' The AcroForm with an XFA packet whose template has a root subform "form1" holding fields
-    ''' "name" and "city", and empty datasets.
+    ''' A PDF with an XFA packet whose template has a root subform "form1" holding fields "name" and
+    ''' "city", and empty datasets; its AcroForm holds the fields of AcroForm() or none.
     ''' </summary>
-    Public Function XfaForm() As Byte()
+    Public Function XfaForm(Optional ByVal withAcroFields As Boolean = True) As Byte()
         Dim xdp As String = "<xdp:xdp xmlns:xdp=""http://ns.adobe.com/xdp/"">" &
             "<template xmlns=""http://www.xfa.org/schema/xfa-template/2.5/""><subform name=""form1""><field name=""name""/><field name=""city""/></subform></template>" &
             "<xfa:datasets xmlns:xfa=""http://www.xfa.org/schema/xfa-data/1.0/""><xfa:data><form1><name/><city/></form1></xfa:data></xfa:datasets></xdp:xdp>"
-        Dim reader As New PdfReader(AcroForm())
+        Dim reader As New PdfReader(If(withAcroFields, AcroForm(), Blank()))
         Using ms As New MemoryStream
             Dim stamper As New PdfStamper(reader, ms)
             Dim packet As PdfIndirectReference = stamper.Writer.AddToBody(New PdfStream(Text.Encoding.UTF8.GetBytes(xdp))).IndirectReference
-            reader.Catalog.GetAsDict(PdfName.Acroform).Put(PdfName.Xfa, packet)
+            Dim form As PdfDictionary = reader.Catalog.GetAsDict(PdfName.Acroform)
+            If form Is Nothing Then
+                form = New PdfDictionary
+                form.Put(PdfName.Fields, New PdfArray)
+                reader.Catalog.Put(PdfName.Acroform, form)
+            End If
+            form.Put(PdfName.Xfa, packet)
             stamper.Close()
             Return ms.ToArray()
         End Using
+    End Function
+
+    ''' <summary>
+    ''' The root data element (form1) of the PDF's XFA datasets.
+    ''' </summary>
+    Public Function XfaData(ByVal pdf As Byte(), Optional ByVal password As String = Nothing) As System.Xml.XmlNode
+        Dim reader As PdfReader = If(password Is Nothing, New PdfReader(pdf), New PdfReader(pdf, Text.Encoding.ASCII.GetBytes(password)))
+        Dim datasets As System.Xml.XmlNode = New XfaForm(reader).DatasetsNode
+        Return datasets.ChildNodes.Cast(Of System.Xml.XmlNode).First(Function(n) n.LocalName = "data").FirstChild
     End Function
 
     Public Function ReadAll(ByVal s As Stream) As Byte()

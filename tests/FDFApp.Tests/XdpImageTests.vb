@@ -1,0 +1,70 @@
+Imports System.Drawing
+Imports System.Xml
+Imports FDFApp
+
+Public Class XdpImageTests
+
+    Private Shared Function Png() As Byte()
+        Using bitmap As New Bitmap(2, 3), ms As New MemoryStream
+            bitmap.SetPixel(1, 1, Color.Red)
+            bitmap.Save(ms, Imaging.ImageFormat.Png)
+            Return ms.ToArray()
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub ImageFieldsAreAddedAndSaved()
+        Dim png As Byte() = XdpImageTests.Png()
+        Dim base64 As String = Convert.ToBase64String(png)
+        Dim path As String = SaveTemp(png, ".png")
+        Dim doc As New FDFDoc_Class
+        doc.XDPAddForm("form1", "form.pdf")
+        doc.XDP_Add_ImageField("logo", "form1", FDFDoc_Class.ImageFieldMime.PNG, png)
+        doc.XDP_Add_ImageField("photo", "form1", FDFDoc_Class.ImageFieldMime.GIF, base64)
+        doc.XDP_Add_ImageField("drawn", "form1", FDFDoc_Class.ImageFieldMime.PNG, Image.FromStream(New MemoryStream(png)))
+        doc.XDP_Add_ImageField("file", "form1", path)
+        doc.XDP_Add_ImageField("badge", FDFDoc_Class.ImageFieldMime.BMP, png)
+        doc.XDP_Add_ImageField("stamp", FDFDoc_Class.ImageFieldMime.EMF, base64)
+        Using server As New TestServer(png)
+            doc.XDP_Add_ImageField("remote", "form1", server.Url.Replace(".pdf", ".png"))
+            Assert.Equal(base64, doc.XDP_OpenImageToBase64String(server.Url))
+            Assert.Equal(png, doc.XDP_OpenImageToBuf(server.Url, False))
+        End Using
+
+        For Each name In {"logo", "photo", "file", "badge", "stamp", "remote"}
+            Assert.Equal(base64, doc.XDP_GetImageBase64(name, "form1"))
+        Next
+        Using drawn As Image = Image.FromStream(New MemoryStream(Convert.FromBase64String(doc.XDP_GetImageBase64("drawn", "form1"))))
+            Assert.Equal(New Size(2, 3), drawn.Size)
+        End Using
+        Assert.Equal(FDFDoc_Class.ImageFieldMime.GIF, doc.XDP_GetImageMime("photo", "form1"))
+        Assert.Equal(FDFDoc_Class.ImageFieldMime.PNG, doc.XDP_GetImageMime("file"))
+
+        Dim xdp As New XmlDocument
+        xdp.LoadXml(doc.FDFSavetoStr(FDFDoc_Class.FDFType.XDP))
+        Dim logo As XmlElement = xdp.GetElementsByTagName("xfa:data")(0).FirstChild("logo")
+        Assert.Equal(base64, logo.InnerText)
+        Assert.Equal("image/png", logo.GetAttribute("contentType", "http://www.xfa.org/schema/xfa-data/1.0/"))
+        Assert.False(doc.FDFHasErrors(), doc.FDFDocErrorsStr())
+    End Sub
+
+    <Fact>
+    Public Sub ImagesAreReadAndConvertedThroughBase64()
+        Dim png As Byte() = XdpImageTests.Png()
+        Dim path As String = SaveTemp(png, ".png")
+        Dim doc As New FDFDoc_Class
+        Assert.Equal(png, doc.XDP_OpenImageToBuf(path, False))
+        Assert.Equal(Convert.ToBase64String(png), doc.XDP_OpenImageToBase64String(path))
+        Assert.Equal(doc.ConvertToBase64Byte(png), doc.XDP_OpenImageToBuf(path))
+        Assert.Equal(Convert.ToBase64String(png), doc.ConvertToBase64String(png))
+        Using image As Image = Image.FromStream(New MemoryStream(png)),
+              copy As Image = Image.FromStream(New MemoryStream(Convert.FromBase64String(doc.ConvertToBase64String(image))))
+            Assert.Equal(image.Size, copy.Size)
+        End Using
+        Dim encoded As String = Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes("Grüße"))
+        Assert.Equal("Grüße", doc.ConvertFromBase64ToString(encoded, System.Text.Encoding.UTF8))
+        Assert.Equal(System.Text.Encoding.Unicode.GetBytes("Grüße"), doc.ConvertFromBase64ToByte(encoded, System.Text.Encoding.Unicode))
+        Assert.Null(doc.XDP_OpenImageToBuf(path & ".missing"))
+    End Sub
+
+End Class

@@ -1,0 +1,123 @@
+Imports System.Xml
+Imports FDFApp
+
+Public Class XdpTests
+
+    Private Shared Function DataRoot(ByVal doc As FDFDoc_Class) As XmlNode
+        Dim xdp As New XmlDocument
+        xdp.LoadXml(doc.FDFSavetoStr(FDFDoc_Class.FDFType.XDP))
+        Return xdp.GetElementsByTagName("xfa:data")(0).FirstChild
+    End Function
+
+    ''' <summary>
+    ''' form1 (name) holding page1 (city), which holds detail (item).
+    ''' </summary>
+    Private Shared Function NestedDoc() As FDFDoc_Class
+        Dim doc As New FDFDoc_Class
+        doc.XDPAddForm("form1", "form.pdf")
+        doc.XDPAddField("name", "Ann & Bo", "form1")
+        doc.XDPAddSubForm("page1", "form.pdf")
+        doc.XDPAddField("city", "Oslo", "page1")
+        doc.XDPAddSubForm({"form1", "page1"}, "detail", "form.pdf")
+        doc.XDPAddField("item", "Pen", "detail")
+        Return doc
+    End Function
+
+    <Fact>
+    Public Sub FormsAndSubformsNestInTheSavedData()
+        Dim doc As FDFDoc_Class = NestedDoc()
+        Assert.Equal("Ann & Bo", doc.XDPGetValue("name", "form1"))
+        Assert.Equal("Oslo", doc.XDPGetValue("city"))
+        Assert.Equal("Pen", doc.XDPGetValue_FormLevel("item", "form1/page1/detail"))
+        Dim root As XmlNode = DataRoot(doc)
+        Assert.Equal("form1", root.Name)
+        Assert.Equal("Ann & Bo", root("name").InnerText)
+        Assert.Equal("Oslo", root("page1")("city").InnerText)
+        Assert.Equal("Pen", root("page1")("detail")("item").InnerText)
+
+        Dim xml As New XmlDocument
+        xml.LoadXml(doc.FDFSavetoStr(FDFDoc_Class.FDFType.XML))
+        Assert.Equal("Pen", xml.DocumentElement("page1")("detail")("item").InnerText)
+
+        Assert.Equal("form.pdf", doc.XDPGetFile)
+        Assert.False(doc.FDFHasErrors(), doc.FDFDocErrorsStr())
+    End Sub
+
+    <Fact>
+    Public Sub FormsAreFoundByNameNumberAndLevel()
+        Dim doc As FDFDoc_Class = NestedDoc()
+        Dim page As Integer = doc.XDPFormNumber("page1")
+        Assert.Equal(page, doc.XDPFormNumber({"form1", "page1"}))
+        Assert.Equal("page1", doc.XDPForm(page).FormName)
+        Assert.Equal("form1/page1", doc.XDPForm("PAGE1").FormLevel)
+        Assert.Equal("page1", doc.XDPFormName)
+        Assert.Equal("detail", doc.XDPForm_FormLevel("form1/page1/detail").FormName)
+        Assert.Equal({"page1"}, doc.XDPGetForms({"page1"}).Select(Function(f) f.FormName))
+        Assert.Equal({"form1/page1"}, doc.XDPGetForm("form1/page1").Select(Function(f) f.FormLevel))
+        Assert.Equal(2, doc.XDPGetForm("form1/page1", True).Length)
+        Assert.Equal(2, doc.XDPGetAllForms_FormLevel("form1/page1").Length)
+        Assert.Equal(doc.GetXDPForms().Length, doc.XDPGetForms().Length)
+        Assert.Equal({"city"}, doc.XDPGetFields("page1").Select(Function(f) f.FieldName))
+        Assert.Equal(3, doc.XDPFieldCount())
+        Assert.Equal({"Oslo"}, doc.FDFGetValues("city", "page1"))
+        Assert.Equal({"Oslo"}, doc.FDFGetValues("city", page))
+    End Sub
+
+    <Fact>
+    Public Sub IndexedFieldsKeepTheirNumbers()
+        Dim doc As New FDFDoc_Class
+        doc.XDPAddForm("form1", "form.pdf")
+        doc.XDPAddField("line[0]", "first", "form1", FDFDoc_Class.FieldType.FldTextual, True, False)
+        doc.XDPAddField("line[1]", "second", "form1", FDFDoc_Class.FieldType.FldTextual, True, False)
+        doc.XDPAddField("line", "third", doc.XDPFormNumber("form1"), FDFDoc_Class.FieldType.FldTextual, True, False)
+        Assert.Equal(2, doc.XDPGetLastFieldNumber("line"))
+        Assert.Equal("second", doc.XDPGetValue("line", 1, "form1"))
+        Assert.Equal("third", doc.XDPGetValue("line", 2, "form1"))
+
+        doc.XDPAddField("line", 3, "fourth", FDFDoc_Class.FieldType.FldTextual, True, False)
+        Assert.Equal(3, doc.XDPGetLastFieldNumber("line"))
+        doc.XDPSetValue("line", 1, "SECOND")
+        Assert.Equal("SECOND", doc.XDPGetValue("line", 1, "form1"))
+        Assert.Equal("first", doc.XDPGetValue("line", 0, "form1"))
+
+        ' Replacing overwrites the first field of the name; adding appends another.
+        doc.XDPAddField("line", "new first", "form1")
+        Assert.Equal("new first", doc.XDPGetValue("line", 0, "form1"))
+        Assert.Equal(4, doc.XDPGetFields("form1", "line").Length)
+    End Sub
+
+    <Fact>
+    Public Sub SetValueUpdatesOrAddsFields()
+        Dim doc As FDFDoc_Class = NestedDoc()
+        doc.XDPSetValue("city", "Bergen", "page1")
+        Assert.Equal("Bergen", doc.XDPGetValue("city", "page1"))
+        doc.XDPSetValue("zip", "5003", "page1")
+        Assert.Equal("5003", doc.XDPGetValue("zip", "page1"))
+        doc.XDPSetValue("item", "Ink", doc.XDPFormNumber("detail"))
+        Assert.Equal("Ink", doc.XDPGetValue("item", "detail"))
+        doc.XDPSetValue("name", "Cy")
+        Assert.Equal("Cy", doc.XDPGetValue("name", "form1"))
+        doc.XDPSetAllSubformValues("item", "Pad", "form1/page1")
+        Assert.Equal("Pad", doc.XDPGetValue("item", "detail"))
+        Assert.Equal("Pad", DataRoot(doc)("page1")("detail")("item").InnerText)
+    End Sub
+
+    <Fact>
+    Public Sub FieldsAndSubformsAreAddedThroughEachOverload()
+        Dim doc As FDFDoc_Class = NestedDoc()
+        doc.XDPAddField("qty", "2", "detail", {"form1", "page1"})
+        Assert.Equal("2", doc.XDPGetValue("qty", "detail"))
+        doc.XDPAddField("note", "hi")
+        Assert.Equal("hi", doc.XDPGetValue("note", "detail"))
+        doc.XDPAddSubForm({"form1", "page2"}, "form.pdf")
+        Assert.Equal("form1/page2", doc.XDPForm("page2").FormLevel)
+        doc.XDPFileName = "other.pdf"
+        Assert.Equal("other.pdf", doc.XDPFileName)
+
+        Dim detail As FDFDoc_Class.FDFDoc = doc.XDPForm("detail")
+        Assert.Equal(doc.XDPFormNumber("detail"), doc.XDPAddSubForm3D(detail, "extra", "form.pdf"))
+        Assert.Equal("extra", detail.XDPSubForms(0).FormName)
+        Assert.False(doc.FDFHasErrors(), doc.FDFDocErrorsStr())
+    End Sub
+
+End Class
