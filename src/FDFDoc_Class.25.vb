@@ -81,9 +81,8 @@ Partial Public Class FDFDoc_Class
     Public Function XDPGetFields(Optional ByVal FormName As String = "", Optional ByVal FieldNames As String = "") As FDFField()
         Dim c As Int32 = 0
         Dim FFieldsWritten As Boolean = False
-        ' xfields starts with one slot, so when nothing matches the result is a one-element array
-        ' holding Nothing rather than an empty array.
-        Dim xfields(0) As FDFField
+        ' xfields starts empty, so when nothing matches the result is an empty array.
+        Dim xfields(-1) As FDFField
         Try
             ' Appending "" turns Nothing into an empty string, so Nothing and "" both select the
             ' all-fields branches.

@@ -48,7 +48,7 @@ Partial Public Class FDFDoc_Class
                             Dim flds As FDFField() = Me.FDFGetFields(FieldName)
                             ' Only the first field returned for the name decides whether the
                             ' column is filled.
-                            If Not flds Is Nothing AndAlso flds(0).FieldEnabled = True Then
+                            If flds.Length > 0 AndAlso flds(0).FieldEnabled = True Then
                                 ' DataType.ToString gives the full type name, for example
                                 ' "System.Int32". It is lower-cased so it matches the case labels.
                                 Select Case LCase(col.DataType.ToString & "")
@@ -202,7 +202,7 @@ Partial Public Class FDFDoc_Class
                     If Not FDFGetValue(FieldName) Is Nothing Then
                         If Not col.DataType Is Nothing Then
                             Dim flds As FDFField() = Me.FDFGetFields(FieldName)
-                            If Not flds Is Nothing AndAlso flds(0).FieldEnabled = True Then
+                            If flds.Length > 0 AndAlso flds(0).FieldEnabled = True Then
                                 Select Case LCase(col.DataType.ToString & "")
                                     Case "system.dbnull"
                                         Dr(FieldName) = FDFGetValue(FieldName) & ""
