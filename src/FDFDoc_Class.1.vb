@@ -131,12 +131,20 @@ Partial Public Class FDFDoc_Class
         Public ImageBase64 As String
     End Class
 
+    ''' <summary>
+    ''' Sorted by field name, as FDFAddSubmitAction sorts them.
+    ''' </summary>
     Public Class FDFActions
+        Implements IComparable
         Public FieldName As String
         Public ActionType As ActionTypes
         Public Exported As Boolean
         Public JavaScript_URL As String
         Public Trigger As FDFActionTrigger
+
+        Public Function CompareTo(ByVal other As Object) As Integer Implements IComparable.CompareTo
+            Return String.Compare(FieldName, DirectCast(other, FDFActions).FieldName, StringComparison.Ordinal)
+        End Function
     End Class
 
     Public Class XDPActions

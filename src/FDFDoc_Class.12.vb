@@ -335,11 +335,11 @@ Partial Public Class FDFDoc_Class
 
                                 ' The name is written as a PDF name after /N, so it must hold no
                                 ' spaces or delimiter characters.
-                                strXFDFActionString += IIf(IncludeTrigger, " /" & IIf(whichFDFAction.Trigger = FDFActionTrigger.FDFUp, "A", "AA") & "", "") & " << /S /Named /N /" & whichFDFAction.Name & ") >> "
+                                strXFDFActionString += IIf(IncludeTrigger, " /" & IIf(whichFDFAction.Trigger = FDFActionTrigger.FDFUp, "A", "AA") & "", "") & " << /S /Named /N /" & whichFDFAction.Name & " >> "
 
                             Case Else
 
-                                strXFDFActionString += IIf(IncludeTrigger, " /" & IIf(whichFDFAction.Trigger = FDFActionTrigger.FDFUp, "A", "AA") & "" & " << /" & ReturnTriggerString(whichFDFAction.Trigger), "") & " << /S /Named /N /" & whichFDFAction.Name & ") >> " & IIf(IncludeTrigger, ">> ", "")
+                                strXFDFActionString += IIf(IncludeTrigger, " /" & IIf(whichFDFAction.Trigger = FDFActionTrigger.FDFUp, "A", "AA") & "" & " << /" & ReturnTriggerString(whichFDFAction.Trigger), "") & " << /S /Named /N /" & whichFDFAction.Name & " >> " & IIf(IncludeTrigger, ">> ", "")
 
                         End Select
 
@@ -378,11 +378,11 @@ Partial Public Class FDFDoc_Class
                     Select Case whichFDFAction.Trigger
                         Case FDFActionTrigger.FDFUp
 
-                            strXFDFActionString += IIf(IncludeTrigger, " /" & IIf(whichFDFAction.Trigger = FDFActionTrigger.FDFUp, "A", "AA") & "", "") & " << /S /Named /N /" & whichFDFAction.Name & ") >> "
+                            strXFDFActionString += IIf(IncludeTrigger, " /" & IIf(whichFDFAction.Trigger = FDFActionTrigger.FDFUp, "A", "AA") & "", "") & " << /S /Named /N /" & whichFDFAction.Name & " >> "
 
                         Case Else
 
-                            strXFDFActionString += IIf(IncludeTrigger, " /" & IIf(whichFDFAction.Trigger = FDFActionTrigger.FDFUp, "A", "AA") & "" & " << /" & ReturnTriggerString(whichFDFAction.Trigger), "") & " << /S /Named /N /" & whichFDFAction.Name & ") >> " & IIf(IncludeTrigger, ">>", "")
+                            strXFDFActionString += IIf(IncludeTrigger, " /" & IIf(whichFDFAction.Trigger = FDFActionTrigger.FDFUp, "A", "AA") & "" & " << /" & ReturnTriggerString(whichFDFAction.Trigger), "") & " << /S /Named /N /" & whichFDFAction.Name & " >> " & IIf(IncludeTrigger, ">>", "")
 
                     End Select
                     whichFDFAction.Exported = True

@@ -423,7 +423,7 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
             '*****************************************************************
             ' Process a FDF file
             '*****************************************************************
-            If _FDFObjects IsNot Nothing Then
+            If FDFObjectCount() > 0 Then
                 ' append changes string 
                 Dim xObject As New FDFObjects
                 '*****************************************************************

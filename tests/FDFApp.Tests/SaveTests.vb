@@ -54,8 +54,12 @@ Public Class SaveTests
         doc.FDFAddField("total", "0")
         doc.FDFSetJavaScriptAction("total", FDFDoc_Class.FDFActionTrigger.FDFUp, "app.alert('hi');")
         doc.FDFSetSubmitFormAction("send", FDFDoc_Class.FDFActionTrigger.FDFUp, "http://127.0.0.1/submit")
+        doc.FDFSetSubmitFormAction("other", FDFDoc_Class.FDFActionTrigger.FDFExit, "http://127.0.0.1/other")
+        doc.FDFSetNamedAction("total", FDFDoc_Class.FDFActionTrigger.FDFDown, "NextPage")
+        doc.FDFSetHideAction("total", FDFDoc_Class.FDFActionTrigger.FDFOnFocus, "send")
         doc.FDFAddDocJavaScript("init", "var x = 1;")
         doc.FDFSetOnImportJavaScript("var y = 2;", True)
+        doc.FDFAddObject("2 0 obj", "<< /Extra true >>" & vbCrLf & "endobj")
 
         Dim reader As New FdfReader(Latin1.GetBytes(doc.FDFSavetoStr(FDFDoc_Class.FDFType.FDF)))
         Dim action As PdfDictionary = reader.GetField("total").GetAsDict(PdfName.A)
@@ -65,6 +69,11 @@ Public Class SaveTests
         Dim scripts As PdfDictionary = reader.Catalog.GetAsDict(PdfName.Fdf).GetAsDict(PdfName.Javascript)
         Assert.Equal("var x = 1;", scripts.GetAsArray(New PdfName("Doc")).GetAsString(1).ToUnicodeString())
         Assert.Equal("var y = 2;", scripts.GetAsString(New PdfName("Before")).ToUnicodeString())
+        Dim fdf As String = doc.FDFSavetoStr(FDFDoc_Class.FDFType.FDF)
+        Assert.Contains("/AA << /D << /S /Named /N /NextPage >> >>", fdf)
+        Assert.Contains("/AA << /Fo << /S /Hide /T (send)", fdf)
+        Assert.Contains(vbCrLf & "2 0 obj<< /Extra true >>" & vbCrLf & "endobj", fdf)
+        Assert.False(doc.FDFHasErrors(), doc.FDFDocErrorsStr())
     End Sub
 
 End Class
