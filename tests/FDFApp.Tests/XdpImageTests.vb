@@ -37,8 +37,16 @@ Public Class XdpImageTests
         Using drawn As Image = Image.FromStream(New MemoryStream(Convert.FromBase64String(doc.XDP_GetImageBase64("drawn", "form1"))))
             Assert.Equal(New Size(2, 3), drawn.Size)
         End Using
+        doc.XDP_Add_ImageField("logo[2]", "form1", FDFDoc_Class.ImageFieldMime.JPG, {1, 2, 3})
+        Dim form As Integer = doc.XDPFormNumber("form1")
+        Assert.Equal("AQID", doc.XDP_GetImageBase64("logo", 2, "form1"))
+        Assert.Equal(base64, doc.XDP_GetImageBase64("logo", form))
+        Assert.Equal(base64, doc.XDP_GetImageBase64("photo"))
         Assert.Equal(FDFDoc_Class.ImageFieldMime.GIF, doc.XDP_GetImageMime("photo", "form1"))
         Assert.Equal(FDFDoc_Class.ImageFieldMime.PNG, doc.XDP_GetImageMime("file"))
+        Assert.Equal(FDFDoc_Class.ImageFieldMime.BMP, doc.XDP_GetImageMime("badge", form))
+        Assert.Equal(FDFDoc_Class.ImageFieldMime.JPG, doc.XDP_GetImageMime("logo", 2, "form1"))
+        Assert.Equal(FDFDoc_Class.ImageFieldMime.PNG, doc.XDP_GetImageMime("logo", 0, "form1"))
 
         Dim xdp As New XmlDocument
         xdp.LoadXml(doc.FDFSavetoStr(FDFDoc_Class.FDFType.XDP))

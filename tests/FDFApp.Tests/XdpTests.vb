@@ -61,6 +61,7 @@ Public Class XdpTests
         Assert.Equal(3, doc.XDPFieldCount())
         Assert.Equal({"Oslo"}, doc.FDFGetValues("city", "page1"))
         Assert.Equal({"Oslo"}, doc.FDFGetValues("city", page))
+        Assert.Equal("Oslo", doc.XDPGetValue("city", page))
     End Sub
 
     <Fact>
