@@ -4,7 +4,7 @@ Imports iTextSharp.text.pdf
 Public Class PdfJoinTests
 
     Private Shared Function Pages(ByVal pdf As Byte(), Optional ByVal password As String = Nothing) As Integer
-        Return If(password Is Nothing, New PdfReader(pdf), New PdfReader(pdf, Text.Encoding.ASCII.GetBytes(password))).NumberOfPages
+        Return OpenPdf(pdf, password).NumberOfPages
     End Function
 
     <Fact>

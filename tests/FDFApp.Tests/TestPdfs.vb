@@ -92,8 +92,7 @@ Public Module TestPdfs
     ''' The root data element (form1) of the PDF's XFA datasets.
     ''' </summary>
     Public Function XfaData(ByVal pdf As Byte(), Optional ByVal password As String = Nothing) As System.Xml.XmlNode
-        Dim reader As PdfReader = If(password Is Nothing, New PdfReader(pdf), New PdfReader(pdf, Text.Encoding.ASCII.GetBytes(password)))
-        Dim datasets As System.Xml.XmlNode = New XfaForm(reader).DatasetsNode
+        Dim datasets As System.Xml.XmlNode = New XfaForm(OpenPdf(pdf, password)).DatasetsNode
         Return datasets.ChildNodes.Cast(Of System.Xml.XmlNode).First(Function(n) n.LocalName = "data").FirstChild
     End Function
 
@@ -111,8 +110,11 @@ Public Module TestPdfs
     End Function
 
     Public Function Fields(ByVal pdf As Byte(), Optional ByVal password As String = Nothing) As AcroFields
-        Dim reader As PdfReader = If(password Is Nothing, New PdfReader(pdf), New PdfReader(pdf, Text.Encoding.ASCII.GetBytes(password)))
-        Return reader.AcroFields
+        Return OpenPdf(pdf, password).AcroFields
+    End Function
+
+    Public Function OpenPdf(ByVal pdf As Byte(), Optional ByVal password As String = Nothing) As PdfReader
+        Return If(password Is Nothing, New PdfReader(pdf), New PdfReader(pdf, Text.Encoding.ASCII.GetBytes(password)))
     End Function
 
 End Module
