@@ -401,11 +401,7 @@ GetNextField:
                             ' *** Don't add if ArraySize <1: may be okay to add empty values
                             Return rtnArrayStringValue
                         ElseIf rtnArrayStringValue.Length > 1 Then
-                            ' redimension the array to account for the openning and closing parenthesis
-                            ReDim Preserve rtnArrayStringValue(rtnArrayStringValue.Length - 2)
-                            ' The ReDim Preserve above keeps Length - 1 elements, so the last
-                            ' element is dropped. Four values "(a)", "(b)", "(c)", "(d)" come back
-                            ' as "a", "b", "c". Elements can be reassigned by index inside For
+                            ' Elements can be reassigned by index inside For
                             ' Each because the loop walks a fixed-size array. v starts at 0 and is
                             ' used by this one loop only, since the function returns right after
                             ' it.
@@ -441,11 +437,8 @@ GetNextField:
                                 ' *** Don't add if ArraySize <1: may be okay to add empty values
                                 Return rtnArrayStringValue
                             ElseIf rtnArrayStringValue.Length > 1 Then
-                                ' redimension the array to account for the openning and closing parenthesis
-                                ReDim Preserve rtnArrayStringValue(rtnArrayStringValue.Length - 2)
-                                ' Same trimming as the case-sensitive branch: the last element is
-                                ' dropped and each remaining element loses its leading "(" and
-                                ' trailing ")" characters.
+                                ' Same trimming as the case-sensitive branch: each element loses
+                                ' its leading "(" and trailing ")" characters.
                                 For Each strTrim In rtnArrayStringValue
                                     ' trim parentheses
                                     rtnArrayStringValue(v) = rtnArrayStringValue(v).TrimStart("(".ToCharArray)
@@ -502,10 +495,6 @@ GetNextField:
                             ' *** Don't add if ArraySize <1: may be okay to add empty values
                             Return rtnArrayStringValue
                         ElseIf rtnArrayStringValue.Length > 1 Then
-                            ' redimension the array to account for the openning and closing parenthesis
-                            ReDim Preserve rtnArrayStringValue(rtnArrayStringValue.Length - 2)
-                            ' The ReDim above keeps Length - 1 elements: three values "(a)",
-                            ' "(b)", "(c)" come back as "a", "b".
                             For Each strTrim In rtnArrayStringValue
                                 ' trim parentheses
                                 rtnArrayStringValue(v) = rtnArrayStringValue(v).TrimStart("(".ToCharArray)
@@ -532,8 +521,6 @@ GetNextField:
                                 ' *** Don't add if ArraySize <1: may be okay to add empty values
                                 Return rtnArrayStringValue
                             ElseIf rtnArrayStringValue.Length > 1 Then
-                                ' redimension the array to account for the openning and closing parenthesis
-                                ReDim Preserve rtnArrayStringValue(rtnArrayStringValue.Length - 2)
                                 For Each strTrim In rtnArrayStringValue
                                     ' trim parentheses
                                     rtnArrayStringValue(v) = rtnArrayStringValue(v).TrimStart("(".ToCharArray)
@@ -583,8 +570,6 @@ GetNextField:
                                     ' *** Don't add if ArraySize <1: may be okay to add empty values
                                     Return rtnArrayStringValue
                                 ElseIf rtnArrayStringValue.Length > 1 Then
-                                    ' redimension the array to account for the openning and closing parenthesis
-                                    ReDim Preserve rtnArrayStringValue(rtnArrayStringValue.Length - 2)
                                     For Each strTrim In rtnArrayStringValue
                                         ' trim parentheses
                                         rtnArrayStringValue(v) = rtnArrayStringValue(v).TrimStart("(".ToCharArray)
@@ -614,10 +599,6 @@ GetNextField:
                                         ' *** Don't add if ArraySize <1: may be okay to add empty values
                                         Return rtnArrayStringValue
                                     ElseIf rtnArrayStringValue.Length > 1 Then
-                                        ' redimension the array to account for the openning and closing parenthesis
-                                        ReDim Preserve rtnArrayStringValue(rtnArrayStringValue.Length - 2)
-                                        ' The ReDim above drops the last element before the
-                                        ' remaining ones are trimmed.
                                         For Each strTrim In rtnArrayStringValue
                                             ' trim parentheses
                                             rtnArrayStringValue(v) = rtnArrayStringValue(v).TrimStart("(".ToCharArray)

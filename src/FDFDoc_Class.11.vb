@@ -573,9 +573,8 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
         Try
             ' Returns True if a document script was found
             If _FDF(_CurFDFDoc).struc_DocScript.Count > 0 Then
-                ' True only when exactly one document script exists and its code is not empty. Two
-                ' or more scripts return False.
-                If _FDF(_CurFDFDoc).struc_DocScript.Count = 1 And (Not String_IsNullOrEmpty(_FDF(_CurFDFDoc).struc_DocScript(0).ScriptCode)) And (Not String_IsNullOrEmpty(_FDF(_CurFDFDoc).struc_DocScript(0).ScriptCode)) Then
+                ' True when the first document script's code is not empty.
+                If _FDF(_CurFDFDoc).struc_DocScript.Count >= 1 And (Not String_IsNullOrEmpty(_FDF(_CurFDFDoc).struc_DocScript(0).ScriptCode)) And (Not String_IsNullOrEmpty(_FDF(_CurFDFDoc).struc_DocScript(0).ScriptCode)) Then
                     Return True
                 End If
                 Return False

@@ -217,6 +217,7 @@ Partial Public Class FDFDoc_Class
                                 FDFGetResetAction(Field.FieldName, fTrigger) & _
                                 FDFGetURlAction(Field.FieldName, fTrigger) & _
                                 FDFGetNamedAction(Field.FieldName, fTrigger) & _
+                                FDFGetImportDataAction(Field.FieldName, fTrigger) & _
                                 FDFGetHideAction(Field.FieldName, fTrigger)
                 Next
                 Res = Res & IIf(FieldName <> "", "", " >> ")

@@ -739,7 +739,7 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
                         & vbCrLf & "%âãÏÓ" _
                         & vbCrLf & "1 0 obj << /Version" & "/" _
                         & IIf(_FDF(_CurFDFDoc).Version <> "", _FDF(_CurFDFDoc).Version, "1.4") & " /FDF " _
-                        & IIf(_FDF(_CurFDFDoc).Annotations <> "" And AppendSaves, "<< /Annots [" & _FDF(_CurFDFDoc).Annotations & "] >>", " << ")
+                        & IIf(_FDF(_CurFDFDoc).Annotations <> "" And AppendSaves, "<< /Annots [" & _FDF(_CurFDFDoc).Annotations & "] ", " << ")
 
                     Else
                         ' the FDF version can be modified here

@@ -236,6 +236,7 @@ Partial Public Class FDFDoc_Class
                                             ' or 0 when the name has none.
                                             xField.FieldNum = RepetableFieldNum
                                             xField.FieldType = FieldType.FldLiveCycleImage
+                                            xField.FieldValue.Clear()
                                             xField.FieldValue.Add(Me.XDP_IMAGE_MIME_TYPES(ImageMIME))
                                             bProcessed = True
                                             Exit For
@@ -361,6 +362,7 @@ Partial Public Class FDFDoc_Class
                                             xField.FieldEnabled = True
                                             xField.FieldNum = RepetableFieldNum
                                             xField.FieldType = FieldType.FldLiveCycleImage
+                                            xField.FieldValue.Clear()
                                             xField.FieldValue.Add(Me.XDP_IMAGE_MIME_TYPES(ImageMIME))
                                             bProcessed = True
                                             Exit For
@@ -506,6 +508,7 @@ Partial Public Class FDFDoc_Class
                                             xField.FieldEnabled = True
                                             xField.FieldNum = RepetableFieldNum
                                             xField.FieldType = FieldType.FldLiveCycleImage
+                                            xField.FieldValue.Clear()
                                             xField.FieldValue.Add(Me.XDP_IMAGE_MIME_TYPES(ImageMIME))
                                             bProcessed = True
                                             Exit For
@@ -649,6 +652,7 @@ Partial Public Class FDFDoc_Class
                                             xField.FieldEnabled = True
                                             xField.FieldNum = RepetableFieldNum
                                             xField.FieldType = FieldType.FldLiveCycleImage
+                                            xField.FieldValue.Clear()
                                             xField.FieldValue.Add(Me.XDP_IMAGE_MIME_TYPES(ImageMIME))
                                             bProcessed = True
                                             Exit For

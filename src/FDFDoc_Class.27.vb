@@ -435,6 +435,7 @@ Partial Public Class FDFDoc_Class
                                                 xField.FieldEnabled = True
                                                 xField.FieldNum = _FieldIndice
                                                 xField.FieldType = FDFDoc_Class.FieldType.FldLiveCycleImage
+                                                xField.FieldValue.Clear()
                                                 xField.FieldValue.Add(XDP_IMAGE_MIME_TYPES(ImageMIME))
                                                 blnReplacedField = True
                                                 Exit For
@@ -526,6 +527,7 @@ Partial Public Class FDFDoc_Class
                                                 xField.FieldEnabled = True
                                                 xField.FieldNum = _FieldIndice
                                                 xField.FieldType = FDFDoc_Class.FieldType.FldLiveCycleImage
+                                                xField.FieldValue.Clear()
                                                 xField.FieldValue.Add(XDP_IMAGE_MIME_TYPES(ImageMIME))
                                                 blnReplacedField = True
                                                 Exit For

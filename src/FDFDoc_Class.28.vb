@@ -131,8 +131,8 @@ Partial Public Class FDFDoc_Class
                         s &= "/JavaScript << " & IIf(docScripts = "", "", "/Doc [" & docScripts & "] ") & importScripts & ">> "
                     End If
                     If FDFGetFile <> "" Then s &= "/F (" & FDFCheckChar(FDFGetFile) & ") "
-                    If _FDF(0).Status & "" <> "" Then s &= "/Status (" & _FDF(0).Status & ") "
-                    If FDFGetTargetFrame <> "" Then s &= "/Target (" & FDFGetTargetFrame & ") "
+                    If _FDF(0).Status & "" <> "" Then s &= "/Status (" & FDFCheckChar(_FDF(0).Status) & ") "
+                    If FDFGetTargetFrame <> "" Then s &= "/Target (" & FDFCheckChar(FDFGetTargetFrame) & ") "
                     s &= ">> >>" & vbCrLf & "endobj" & vbCrLf
                     If AppendSaves Then s &= WriteAppendSaves(xType) & vbCrLf
                     s &= "trailer" & vbCrLf & "<< /Root 1 0 R >>" & vbCrLf & "%%EOF" & vbCrLf

@@ -417,6 +417,7 @@ skip2:
             tmpStruc_XDPForms = New FDFDoc
 
             For Each tmpStruc_XDPForms In XDPGetAllForms_FormLevel(FormLevel)
+                Found = False
                 If tmpStruc_XDPForms.FormName IsNot Nothing Then
                     If tmpStruc_XDPForms.struc_FDFFields IsNot Nothing Then
                         If tmpStruc_XDPForms.struc_FDFFields.Count >= 1 Then
@@ -440,9 +441,8 @@ skip2:
                             End If
                         End If ''' if the count >=1 thing is not executed in case it is 0 then adds the new field ---
                     End If
-                    ' Found is never reset between forms. Each form visited before the first match
-                    ' gets a new field, including forms whose FormLevel fails the prefix test, and
-                    ' no form after a match gets one.
+                    ' A form without the field gets a new one, including forms whose FormLevel
+                    ' fails the prefix test.
                     If Found = False Then
                         XDPAddField(FieldName, FieldValue, XDPForm(tmpStruc_XDPForms.FormNumber).FormName, FieldType.FldTextual, True, True)
                     End If
@@ -548,7 +548,7 @@ skip2:
                         ' entries. Otherwise FDFAddOptField is called even when a field of that
                         ' name exists.
                         If (f.DisplayValue.Count > 0) Then
-                            f.FieldValue.Add(FieldValue)
+                            f.DisplayValue.Add(FieldValue)
                             f.DisplayName.Add(DisplayName)
                             f.FieldEnabled = FieldEnabled
                             f.FieldType = FieldType.FldOption

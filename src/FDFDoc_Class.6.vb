@@ -167,7 +167,7 @@ Partial Public Class FDFDoc_Class
                                         If FDFGetValue(FieldName) = "" Then
                                             Ds.Tables(0).Rows(Row_Number)(FieldName) = DBNull.Value
                                         Else
-                                            Ds.Tables(0).Rows(Row_Number)(FieldName) = CInt(IIf(IsNumeric(FDFGetValue(FieldName)) = True, FDFGetValue(FieldName), 0) + 0)
+                                            Ds.Tables(0).Rows(Row_Number)(FieldName) = CDec(IIf(IsNumeric(FDFGetValue(FieldName)) = True, FDFGetValue(FieldName), 0) + 0)
                                         End If
                                 End Select
                             End If
@@ -300,7 +300,7 @@ Partial Public Class FDFDoc_Class
                                         If FDFGetValue(FieldName) = "" Then
                                             Dr(FieldName) = DBNull.Value
                                         Else
-                                            Dr(FieldName) = CInt(IIf(IsNumeric(FDFGetValue(FieldName)) = True, FDFGetValue(FieldName), 0) + 0)
+                                            Dr(FieldName) = CDec(IIf(IsNumeric(FDFGetValue(FieldName)) = True, FDFGetValue(FieldName), 0) + 0)
                                         End If
                                 End Select
                             End If

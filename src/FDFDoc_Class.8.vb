@@ -125,7 +125,7 @@ Partial Public Class FDFDoc_Class
                                     If Me.XDPGetValue(CurFieldName) = "" Then
                                         Dr(CurFieldName) = DBNull.Value
                                     Else
-                                        Dr(CurFieldName) = CInt(IIf(IsNumeric(Me.XDPGetValue(CurFieldName)), Me.XDPGetValue(CurFieldName), 0) + 0)
+                                        Dr(CurFieldName) = CDec(IIf(IsNumeric(Me.XDPGetValue(CurFieldName)), Me.XDPGetValue(CurFieldName), 0) + 0)
                                     End If
                             End Select
                         End If
@@ -309,7 +309,7 @@ Partial Public Class FDFDoc_Class
                         If item.DisplayName(0).Length > 0 Then
                             Result = Result & Environment.NewLine & "<tr><td>" & FieldName & "</td><td>"
                             Result = Result & Environment.NewLine & "<select id=""" & FieldName & """ name=""" & FieldName & """ runat=""" & runat & """>"
-                            If item.DisplayName.Count > 1 Then
+                            If item.DisplayName.Count > 0 Then
                                 ' Option value and label are paired by index when the two lists
                                 ' have equal counts. DisplayName {"Yes","No"} with DisplayValue
                                 ' {"Y","N"} gives <option value="Y">Yes</option>. If the counts

@@ -751,11 +751,11 @@ Partial Public Class FDFDoc_Class
         fout = New IO.MemoryStream
 
         Try
-            If pdf_reader IsNot Nothing AndAlso RemoveUsageRights Then
+            If pdf_reader IsNot Nothing AndAlso removeExtendedRights Then
                 pdf_reader.RemoveUsageRights()
             End If
 
-            If PreserveUsageRights And Not Flatten Then
+            If preserveExtendedRights And Not Flatten Then
                 ' Append mode keeps the original bytes so usage rights survive when not
                 ' flattening.
                 pdf_stamper = New iTextSharp.text.pdf.PdfStamper(pdf_reader, fout, "\"c, True)

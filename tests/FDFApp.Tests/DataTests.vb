@@ -18,7 +18,8 @@ Public Class DataTests
         table.Columns.Add("active", GetType(Boolean))
         table.Columns.Add("state", GetType(String))
         table.Columns.Add("note", GetType(String)).MaxLength = 1000
-        table.Rows.Add(Nothing, "Ann", 30, Born, 2.5, True, "CA", "")
+        table.Columns.Add("price", GetType(Decimal))
+        table.Rows.Add(Nothing, "Ann", 30, Born, 2.5, True, "CA", "", 12.75D)
         Return table
     End Function
 
@@ -28,6 +29,7 @@ Public Class DataTests
         Assert.Equal(Born, row("born"))
         Assert.Equal(2.5, row("score"))
         Assert.Equal(True, row("active"))
+        Assert.Equal(12.75D, row("price"))
     End Sub
 
     <Fact>
@@ -112,10 +114,12 @@ Public Class DataTests
         doc.FDFAddField("name", "Ann <B>")
         doc.FDFAddField("memo", "line 1" & vbCrLf & "line 2")
         doc.FDFAddOptField("state", {"CA", "MA"}, {"California", "Massachusetts"})
+        doc.FDFAddOptField("size", "M", "Medium")
         Dim html As String = doc.FDFCreateHTMLFormFromFDF("POST", "/save")
         Assert.Contains("<input type=""text"" id=""name"" name=""name"" value=""Ann &lt;B&gt;""", html)
         Assert.Contains("<textarea id=""memo""", html)
         Assert.Contains("<option value=""MA"">Massachusetts</option>", html)
+        Assert.Contains("<option value=""M"">Medium</option>", html)
 
         html = doc.FDFCreateHTMLFormFromDataRow(table.Rows(0))
         Assert.Contains("<input type=""text"" id=""age"" name=""age"" value=""30""", html)

@@ -16,6 +16,11 @@ Public Class FieldsTests
         Assert.Null(doc.FDFGetValue("CITY", True))
         Assert.Equal(2, doc.FDFGetFields("state").Length)
         Assert.Equal("Massachusetts", doc.FDFGetFields("state")(1).DisplayName(0))
+        doc.FDFSetValues("colors", {"red", "green", "blue"})
+        Assert.Equal({"red", "green", "blue"}, doc.FDFGetValues("colors"))
+        doc.FDFSetOpt("size", "S", "Small")
+        doc.FDFSetOpt("size", "L", "Large")
+        Assert.Equal({"S", "L"}, doc.FDFGetFields("size")(0).DisplayValue.ToArray())
 
         doc.FDFRemoveField("name")
         Assert.Null(doc.FDFGetValue("name"))

@@ -83,6 +83,7 @@ Public Class PdfFillTests
         doc.FDFAddOptField("state", {"NY", "TX"}, {"New York", "Texas"})
         doc.FDFSetSubmitFormAction(SubmitButton, FDFDoc_Class.FDFActionTrigger.FDFUp, "http://127.0.0.1/new")
         doc.FDFAddDocJavaScript("init", "var started = true;")
+        doc.FDFAddDocJavaScript("more", "var more = true;")
         Dim pdf As Byte() = doc.PDFMergeFDF2Buf(AcroForm())
 
         Dim reader As New PdfReader(pdf)
@@ -90,6 +91,7 @@ Public Class PdfFillTests
         Dim action As PdfDictionary = reader.AcroFields.GetFieldItem(SubmitButton).GetWidget(0).GetAsDict(PdfName.A)
         Assert.Equal("http://127.0.0.1/new", action.GetAsDict(PdfName.F).GetAsString(PdfName.F).ToString())
         Assert.Contains("var started = true;", reader.JavaScript)
+        Assert.Contains("var more = true;", reader.JavaScript)
         Assert.False(doc.FDFHasErrors(), doc.FDFDocErrorsStr())
     End Sub
 
@@ -108,6 +110,7 @@ Public Class PdfFillTests
         Dim doc As FDFDoc_Class = FilledDoc()
         Assert.True(doc.HasUsageRights_PDF(form))
         Assert.False(doc.HasUsageRights_PDF(doc.PDFMergeFDF2Buf(form, True)))
+        Assert.False(doc.HasUsageRights_PDF(doc.PDFMergeFDF2Buf(SaveTemp(form), False, "", False, True)))
 
         ' Kept by an incremental update after the original bytes.
         doc.PreserveUsageRights = True

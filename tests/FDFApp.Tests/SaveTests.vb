@@ -21,8 +21,12 @@ Public Class SaveTests
     Public Sub FdfSaveIsReadBackByFdfReader()
         Dim doc As FDFDoc_Class = SampleDoc()
         doc.FDFSetFile("form.pdf")
+        doc.FDFSetStatus("Step 1) done")
+        doc.FDFHasChanges = True
+        doc.Annotations = "<< /Subtype /Text /Contents (note) >>"
         Dim fdf As String = doc.FDFSavetoStr(FDFDoc_Class.FDFType.FDF)
         Dim reader As New FdfReader(Latin1.GetBytes(fdf))
+        Assert.Equal("Step 1) done", reader.Catalog.GetAsDict(PdfName.Fdf).GetAsString(New PdfName("Status")).ToUnicodeString())
         Assert.Equal("Ann (B) \ C", reader.GetFieldValue("name"))
         Assert.Equal("MA", reader.GetFieldValue("state"))
         Assert.Equal(2, reader.GetField("state").GetAsArray(PdfName.Opt).Size)
@@ -60,6 +64,7 @@ Public Class SaveTests
         doc.FDFAddDocJavaScript("init", "var x = 1;")
         doc.FDFSetOnImportJavaScript("var y = 2;", True)
         doc.FDFAddObject("2 0 obj", "<< /Extra true >>" & vbCrLf & "endobj")
+        doc.FDFSetImportDataAction("total", FDFDoc_Class.FDFActionTrigger.FDFExit, "more.fdf")
 
         Dim reader As New FdfReader(Latin1.GetBytes(doc.FDFSavetoStr(FDFDoc_Class.FDFType.FDF)))
         Dim action As PdfDictionary = reader.GetField("total").GetAsDict(PdfName.A)
@@ -72,6 +77,7 @@ Public Class SaveTests
         Dim fdf As String = doc.FDFSavetoStr(FDFDoc_Class.FDFType.FDF)
         Assert.Contains("/AA << /D << /S /Named /N /NextPage >> >>", fdf)
         Assert.Contains("/AA << /Fo << /S /Hide /T (send)", fdf)
+        Assert.Contains("/AA << /X << /S /ImportData /F (more.fdf) >> >>", fdf)
         Assert.Contains(vbCrLf & "2 0 obj<< /Extra true >>" & vbCrLf & "endobj", fdf)
         Assert.False(doc.FDFHasErrors(), doc.FDFDocErrorsStr())
     End Sub

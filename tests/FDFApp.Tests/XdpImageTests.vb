@@ -47,6 +47,10 @@ Public Class XdpImageTests
         Assert.Equal(FDFDoc_Class.ImageFieldMime.BMP, doc.XDP_GetImageMime("badge", form))
         Assert.Equal(FDFDoc_Class.ImageFieldMime.JPG, doc.XDP_GetImageMime("logo", 2, "form1"))
         Assert.Equal(FDFDoc_Class.ImageFieldMime.PNG, doc.XDP_GetImageMime("logo", 0, "form1"))
+        doc.XDP_Add_ImageField("photo", "form1", FDFDoc_Class.ImageFieldMime.PNG, png, True)
+        Assert.Equal(FDFDoc_Class.ImageFieldMime.PNG, doc.XDP_GetImageMime("photo", "form1"))
+        doc.XDP_Add_ImageField("badge", FDFDoc_Class.ImageFieldMime.GIF, png, True)
+        Assert.Equal(FDFDoc_Class.ImageFieldMime.GIF, doc.XDP_GetImageMime("badge", form))
 
         Dim xdp As New XmlDocument
         xdp.LoadXml(doc.FDFSavetoStr(FDFDoc_Class.FDFType.XDP))

@@ -100,6 +100,8 @@ Public Class XdpTests
         Assert.Equal("Cy", doc.XDPGetValue("name", "form1"))
         doc.XDPSetAllSubformValues("item", "Pad", "form1/page1")
         Assert.Equal("Pad", doc.XDPGetValue("item", "detail"))
+        doc.XDPSetAllSubformValues("city", "Rome", "form1/page1")
+        Assert.Equal("Rome", doc.XDPGetValue("city", "detail"))
         Assert.Equal("Pad", DataRoot(doc)("page1")("detail")("item").InnerText)
     End Sub
 
