@@ -100,10 +100,26 @@ Public Class DataTests
         Assert.False(doc.FDFHasErrors(), doc.FDFDocErrorsStr())
     End Sub
 
+    ''' <summary>
+    ''' people.xls: a sheet "People" with the columns name, age and city and the rows Ann, 30, Oslo
+    ''' and Bo, 41, Bergen.
+    ''' </summary>
     <Fact>
-    Public Sub ExcelNeedsTheJetProvider()
+    Public Sub ExcelSheetsAreReadIntoDataSets()
+        Dim path As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "people.xls")
         Dim doc As New FDFDoc_Class
-        Assert.Null(doc.GetDataFromExcel(SaveTemp({}, ".xls"), "Sheet1$"))
+        Dim table As DataTable = doc.GetDataFromExcel(path, "People$").Tables(0)
+        Assert.Equal({"name", "age", "city"}, table.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
+        Assert.Equal(2, table.Rows.Count)
+        Assert.Equal(41.0, table.Rows(1)("age"))
+        Assert.Equal("Bergen", table.Rows(1)("city"))
+
+        doc.FDFSetValuesFromDataSet(table.DataSet)
+        Assert.Equal("Ann", doc.FDFGetValue("name"))
+        Assert.Equal("30", doc.FDFGetValue("age"))
+        Assert.False(doc.FDFHasErrors(), doc.FDFDocErrorsStr())
+
+        Assert.Null(doc.GetDataFromExcel(path, "Sheet1$"))
         Assert.True(doc.FDFHasErrors())
     End Sub
 
