@@ -18,13 +18,15 @@ Module Program
 
         Dim doc As New FDFDoc_Class
         doc.FDFSetFile(form)
-        doc.FDFAddField("name", If(args.Length > 2, args(2), "World"))
+        Dim name As String = "World"
+        If args.Length > 2 Then name = args(2)
+        doc.FDFAddField("name", name)
         doc.FDFAddField("date", DateTime.Today.ToString("yyyy-MM-dd"))
 
-        For Each saved In {(FDFDoc_Class.FDFType.FDF, "data.fdf"), (FDFDoc_Class.FDFType.xFDF, "data.xfdf")}
-            Dim target As String = Path.Combine(folder, saved.Item2)
-            If doc.FDFSavetoFile(target, saved.Item1) Then Console.WriteLine("wrote " & target)
-        Next
+        Dim fdfFile As String = Path.Combine(folder, "data.fdf")
+        If doc.FDFSavetoFile(fdfFile, FDFDoc_Class.FDFType.FDF) Then Console.WriteLine("wrote " & fdfFile)
+        Dim xfdfFile As String = Path.Combine(folder, "data.xfdf")
+        If doc.FDFSavetoFile(xfdfFile, FDFDoc_Class.FDFType.xFDF) Then Console.WriteLine("wrote " & xfdfFile)
         Dim filled As Byte() = doc.PDFMergeFDF2Buf(File.ReadAllBytes(form))
         If filled IsNot Nothing Then
             Dim target As String = Path.Combine(folder, "filled.pdf")

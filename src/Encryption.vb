@@ -33,10 +33,7 @@ Namespace Encryption
     ''' </summary>
     Public Class Symmetric
         Public Enum Provider
-            DES
-            RC2
             Rijndael
-            TripleDES
         End Enum
 
         Private Const DefaultIV As String = "FDFApp.Encryption.Symmetric"
@@ -44,12 +41,7 @@ Namespace Encryption
         Public Key As New Data
 
         Public Sub New(ByVal EncryptionProvider As Provider, ByVal useDefaultInitializationVector As Boolean)
-            Select Case EncryptionProvider
-                Case Provider.DES : _algorithm = New DESCryptoServiceProvider
-                Case Provider.RC2 : _algorithm = New RC2CryptoServiceProvider
-                Case Provider.TripleDES : _algorithm = New TripleDESCryptoServiceProvider
-                Case Else : _algorithm = New RijndaelManaged
-            End Select
+            _algorithm = New RijndaelManaged
             ' Otherwise the algorithm keeps the random vector it was made with.
             If useDefaultInitializationVector Then _algorithm.IV = Sized(New Data(DefaultIV).Bytes, _algorithm.BlockSize \ 8)
         End Sub
@@ -62,13 +54,21 @@ Namespace Encryption
 
         Private Function Transform(ByVal Source As Stream, ByVal Encrypting As Boolean) As Data
             Dim keyBytes As Byte() = Sized(Key.Bytes, _algorithm.LegalKeySizes(0).MaxSize \ 8)
-            Dim transformer As ICryptoTransform = If(Encrypting, _algorithm.CreateEncryptor(keyBytes, _algorithm.IV), _algorithm.CreateDecryptor(keyBytes, _algorithm.IV))
-            Using result As New MemoryStream
-                Using crypto As New CryptoStream(result, transformer, CryptoStreamMode.Write)
-                    Source.CopyTo(crypto)
-                End Using
-                Return New Data(result.ToArray)
-            End Using
+            Dim transformer As ICryptoTransform
+            If Encrypting Then
+                transformer = _algorithm.CreateEncryptor(keyBytes, _algorithm.IV)
+            Else
+                transformer = _algorithm.CreateDecryptor(keyBytes, _algorithm.IV)
+            End If
+            Dim result As New MemoryStream
+            Dim crypto As New CryptoStream(result, transformer, CryptoStreamMode.Write)
+            Try
+                Source.CopyTo(crypto)
+            Finally
+                ' Closing writes the final block; a wrong key throws here when decrypting.
+                crypto.Close()
+            End Try
+            Return New Data(result.ToArray)
         End Function
 
         Public Function Encrypt(ByVal Source As Stream) As Data

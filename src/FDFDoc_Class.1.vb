@@ -210,12 +210,14 @@ Partial Public Class FDFDoc_Class
 #End Region
 
     Public Sub New()
-        _FDF = New List(Of FDFDoc) From {New FDFDoc}
+        _FDF = New List(Of FDFDoc)
+        _FDF.Add(New FDFDoc)
         _FDFErrors = New FDFErrors
         ' One byte a character both ways, so PDF bytes survive a trip through a String.
         _defaultEncoding = Encoding.GetEncoding("iso-8859-1")
         _PDF = New PDFDoc
-        _FDFObjects = New List(Of FDFObjects) From {New FDFObjects}
+        _FDFObjects = New List(Of FDFObjects)
+        _FDFObjects.Add(New FDFObjects)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -13,10 +13,18 @@ Partial Public Class FDFDoc_Class
     Private Function FDFExportString(ByVal AppendSaves As Boolean) As String
         ' The action getters mark what they write as exported; every export writes all of them.
         For Each doc As FDFDoc In _FDF
-            doc.struc_FDFActions.ForEach(Sub(a) a.Exported = False)
-            doc.struc_HideActions.ForEach(Sub(a) a.Exported = False)
-            doc.struc_ImportDataAction.ForEach(Sub(a) a.Exported = False)
-            doc.struc_NamedActions.ForEach(Sub(a) a.Exported = False)
+            For Each xAction As FDFActions In doc.struc_FDFActions
+                xAction.Exported = False
+            Next
+            For Each xHide As FDFHideAction In doc.struc_HideActions
+                xHide.Exported = False
+            Next
+            For Each xImport As FDFImportDataAction In doc.struc_ImportDataAction
+                xImport.Exported = False
+            Next
+            For Each xNamed As FDFNamedAction In doc.struc_NamedActions
+                xNamed.Exported = False
+            Next
         Next
         Return WriteHead(FDFType.FDF, AppendSaves) & WriteFields(FDFType.FDF) & WriteEnd(FDFType.FDF, AppendSaves)
     End Function
@@ -54,6 +62,17 @@ Partial Public Class FDFDoc_Class
     End Function
 
     ''' <summary>
+    ''' The field names of the list, each once, in the order they first appear.
+    ''' </summary>
+    Private Function DistinctFieldNames(ByVal fields As List(Of FDFField)) As List(Of String)
+        Dim names As New List(Of String)
+        For Each f As FDFField In fields
+            If Not names.Contains(f.FieldName & "") Then names.Add(f.FieldName & "")
+        Next
+        Return names
+    End Function
+
+    ''' <summary>
     ''' The body of the current document. Records that share a field name, such as the options
     ''' FDFAddOptField adds one at a time, are written as one field.
     ''' </summary>
@@ -64,14 +83,24 @@ Partial Public Class FDFDoc_Class
             Select Case xType
                 Case FDFType.FDF
                     s.Append(" /Fields [ ")
-                    For Each fieldName As String In fields.Select(Function(f) f.FieldName & "").Distinct()
-                        Dim named As List(Of FDFField) = fields.FindAll(Function(f) f.FieldName & "" = fieldName)
-                        Dim valued As FDFField = named.Find(Function(f) f.FieldValue.Count > 0)
+                    For Each fieldName As String In DistinctFieldNames(fields)
+                        Dim named As New List(Of FDFField)
+                        Dim valued As FDFField = Nothing
+                        For Each f As FDFField In fields
+                            If f.FieldName & "" = fieldName Then
+                                named.Add(f)
+                                If valued Is Nothing And f.FieldValue.Count > 0 Then valued = f
+                            End If
+                        Next
                         s.Append("<< /T (" & FDFCheckChar(fieldName) & ") ")
                         If valued IsNot Nothing Then
                             Dim value As String = valued.FieldValue(0) & ""
                             If valued.FieldValue.Count > 1 Then
-                                s.Append("/V [" & String.Concat(valued.FieldValue.Select(Function(v) "(" & FDFCheckChar(v & "") & ")")) & "] ")
+                                s.Append("/V [")
+                                For Each v As String In valued.FieldValue
+                                    s.Append("(" & FDFCheckChar(v & "") & ")")
+                                Next
+                                s.Append("] ")
                             ElseIf valued.FieldType = FieldType.FldMultiSelect AndAlso value.StartsWith("(") AndAlso value.EndsWith(")") Then
                                 ' FDFAddField keeps "CA|MA" as the one value "(CA)(MA)".
                                 s.Append("/V [" & value & "] ")
@@ -93,8 +122,11 @@ Partial Public Class FDFDoc_Class
                 Case FDFType.xFDF
                     If FDFGetFile <> "" Then s.Append("<f href=""" & XDPCheckChar(FDFGetFile) & """/>")
                     s.Append("<fields>")
-                    For Each fieldName As String In fields.Select(Function(f) f.FieldName & "").Distinct()
-                        Dim valued As FDFField = fields.Find(Function(f) f.FieldName & "" = fieldName AndAlso f.FieldValue.Count > 0)
+                    For Each fieldName As String In DistinctFieldNames(fields)
+                        Dim valued As FDFField = Nothing
+                        For Each f As FDFField In fields
+                            If valued Is Nothing And f.FieldName & "" = fieldName And f.FieldValue.Count > 0 Then valued = f
+                        Next
                         s.Append("<field name=""" & XDPCheckChar(fieldName) & """>")
                         If valued IsNot Nothing Then
                             For Each value As String In valued.FieldValue

@@ -21,11 +21,18 @@ Public Class FDFErrors
     Public FDFErrors As New List(Of FDFError)
 
     Public Sub FDFAddError(ByVal ErrorCode As FDFErc, ByVal ex As Exception)
-        FDFAddError(ErrorCode, ex.Message, ex.Source & "." & If(ex.TargetSite Is Nothing, "", ex.TargetSite.Name), ex.HResult)
+        Dim ModuleName As String = ex.Source & "."
+        If ex.TargetSite IsNot Nothing Then ModuleName = ModuleName & ex.TargetSite.Name
+        FDFAddError(ErrorCode, ex.Message, ModuleName, ex.HResult)
     End Sub
 
     Public Sub FDFAddError(ByVal ErrorCode As FDFErc, ByVal Message As String, ByVal ModuleName As String, ByVal ErrorNumber As Integer)
-        FDFErrors.Add(New FDFError With {.FDFError = ErrorCode, .FDFError_Msg = Message, .FDFError_Module = ModuleName, .FDFError_Number = ErrorNumber})
+        Dim xError As New FDFError
+        xError.FDFError = ErrorCode
+        xError.FDFError_Msg = Message
+        xError.FDFError_Module = ModuleName
+        xError.FDFError_Number = ErrorNumber
+        FDFErrors.Add(xError)
     End Sub
 
     Public Function FDFHasErrors() As Boolean

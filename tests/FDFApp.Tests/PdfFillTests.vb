@@ -17,8 +17,10 @@ Public Class PdfFillTests
         doc.FDFSetFile(SaveTemp(AcroForm()))
         Dim saved As String = SaveTemp({}, ".out.pdf")
         Assert.True(doc.FDFSavetoFile(saved, FDFDoc_Class.FDFType.PDF))
+        Dim written As String = SaveTemp({}, ".out.pdf")
+        Assert.True(doc.toFile(written, FDFDoc_Class.FDFType.PDF))
         For Each pdf In {doc.toPDF(), doc.PDFSavetoBuf(), ReadAll(doc.PDFSavetoStream()), doc.FDFSavetoBuf(FDFDoc_Class.FDFType.PDF),
-                         doc.DefaultEncoding.GetBytes(doc.FDFSavetoArray(FDFDoc_Class.FDFType.PDF)), File.ReadAllBytes(saved)}
+                         doc.DefaultEncoding.GetBytes(doc.FDFSavetoArray(FDFDoc_Class.FDFType.PDF)), File.ReadAllBytes(saved), File.ReadAllBytes(written)}
             Assert.Equal("Ann", Fields(pdf).GetField("name"))
             Assert.Equal("MA", Fields(pdf).GetField("state"))
         Next
@@ -31,6 +33,8 @@ Public Class PdfFillTests
         Dim path As String = SaveTemp(form)
         Dim doc As FDFDoc_Class = FilledDoc()
         doc.FDFSetFile(path)
+        doc.FDFAddOptField("state", {"CA", "MA", "NY"}, {"California", "Massachusetts", "New York"})
+        doc.FDFAddDocJavaScript("init", "var started = true;")
         Dim other As New FDFDoc_Class
         Dim outFile As String = SaveTemp({}, ".out.pdf")
         Dim results As New List(Of Byte()) From {
@@ -51,6 +55,8 @@ Public Class PdfFillTests
         For Each pdf In results
             Assert.Equal("Ann", Fields(pdf).GetField("name"))
             Assert.Equal("Oslo", Fields(pdf).GetField("city"))
+            Assert.Equal({"CA", "MA", "NY"}, Fields(pdf).GetListOptionExport("state"))
+            Assert.Contains("var started = true;", OpenPdf(pdf).JavaScript)
         Next
         Assert.False(doc.FDFHasErrors(), doc.FDFDocErrorsStr())
         Assert.False(other.FDFHasErrors(), other.FDFDocErrorsStr())

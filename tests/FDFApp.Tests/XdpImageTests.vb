@@ -12,6 +12,13 @@ Public Class XdpImageTests
         End Using
     End Function
 
+    Private Shared Function Saved(ByVal image As Image, ByVal format As Imaging.ImageFormat) As String
+        Using ms As New MemoryStream
+            image.Save(ms, format)
+            Return Convert.ToBase64String(ms.ToArray())
+        End Using
+    End Function
+
     <Fact>
     Public Sub ImageFieldsAreAddedAndSaved()
         Dim png As Byte() = XdpImageTests.Png()
@@ -21,7 +28,8 @@ Public Class XdpImageTests
         doc.XDPAddForm("form1", "form.pdf")
         doc.XDP_Add_ImageField("logo", "form1", FDFDoc_Class.ImageFieldMime.PNG, png)
         doc.XDP_Add_ImageField("photo", "form1", FDFDoc_Class.ImageFieldMime.GIF, base64)
-        doc.XDP_Add_ImageField("drawn", "form1", FDFDoc_Class.ImageFieldMime.PNG, Image.FromStream(New MemoryStream(png)))
+        Dim drawn As Image = Image.FromStream(New MemoryStream(png))
+        doc.XDP_Add_ImageField("drawn", "form1", FDFDoc_Class.ImageFieldMime.PNG, drawn)
         doc.XDP_Add_ImageField("file", "form1", path)
         doc.XDP_Add_ImageField("badge", FDFDoc_Class.ImageFieldMime.BMP, png)
         doc.XDP_Add_ImageField("stamp", FDFDoc_Class.ImageFieldMime.EMF, base64)
@@ -34,9 +42,7 @@ Public Class XdpImageTests
         For Each name In {"logo", "photo", "file", "badge", "stamp", "remote"}
             Assert.Equal(base64, doc.XDP_GetImageBase64(name, "form1"))
         Next
-        Using drawn As Image = Image.FromStream(New MemoryStream(Convert.FromBase64String(doc.XDP_GetImageBase64("drawn", "form1"))))
-            Assert.Equal(New Size(2, 3), drawn.Size)
-        End Using
+        Assert.Equal(Saved(drawn, Imaging.ImageFormat.Png), doc.XDP_GetImageBase64("drawn", "form1"))
         doc.XDP_Add_ImageField("logo[2]", "form1", FDFDoc_Class.ImageFieldMime.JPG, {1, 2, 3})
         Dim form As Integer = doc.XDPFormNumber("form1")
         Assert.Equal("AQID", doc.XDP_GetImageBase64("logo", 2, "form1"))
@@ -69,9 +75,8 @@ Public Class XdpImageTests
         Assert.Equal(Convert.ToBase64String(png), doc.XDP_OpenImageToBase64String(path))
         Assert.Equal(doc.ConvertToBase64Byte(png), doc.XDP_OpenImageToBuf(path))
         Assert.Equal(Convert.ToBase64String(png), doc.ConvertToBase64String(png))
-        Using image As Image = Image.FromStream(New MemoryStream(png)),
-              copy As Image = Image.FromStream(New MemoryStream(Convert.FromBase64String(doc.ConvertToBase64String(image))))
-            Assert.Equal(image.Size, copy.Size)
+        Using image As Image = Image.FromStream(New MemoryStream(png))
+            Assert.Equal(Saved(image, image.RawFormat), doc.ConvertToBase64String(image))
         End Using
         Dim encoded As String = Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes("Grüße"))
         Assert.Equal("Grüße", doc.ConvertFromBase64ToString(encoded, System.Text.Encoding.UTF8))

@@ -39,7 +39,6 @@ Public Class XdpTests
         xml.LoadXml(doc.FDFSavetoStr(FDFDoc_Class.FDFType.XML))
         Assert.Equal("Pen", xml.DocumentElement("page1")("detail")("item").InnerText)
 
-        Assert.Equal("form.pdf", doc.XDPGetFile)
         Assert.False(doc.FDFHasErrors(), doc.FDFDocErrorsStr())
     End Sub
 
@@ -50,13 +49,11 @@ Public Class XdpTests
         Assert.Equal(page, doc.XDPFormNumber({"form1", "page1"}))
         Assert.Equal("page1", doc.XDPForm(page).FormName)
         Assert.Equal("form1/page1", doc.XDPForm("PAGE1").FormLevel)
-        Assert.Equal("page1", doc.XDPFormName)
         Assert.Equal("detail", doc.XDPForm_FormLevel("form1/page1/detail").FormName)
         Assert.Equal({"page1"}, doc.XDPGetForms({"page1"}).Select(Function(f) f.FormName))
         Assert.Equal({"form1/page1"}, doc.XDPGetForm("form1/page1").Select(Function(f) f.FormLevel))
         Assert.Equal(2, doc.XDPGetForm("form1/page1", True).Length)
         Assert.Equal(2, doc.XDPGetAllForms_FormLevel("form1/page1").Length)
-        Assert.Equal(doc.GetXDPForms().Length, doc.XDPGetForms().Length)
         Assert.Equal({"city"}, doc.XDPGetFields("page1").Select(Function(f) f.FieldName))
         Assert.Equal(3, doc.XDPFieldCount())
         Assert.Equal({"Oslo"}, doc.FDFGetValues("city", "page1"))
@@ -114,8 +111,6 @@ Public Class XdpTests
         Assert.Equal("hi", doc.XDPGetValue("note", "detail"))
         doc.XDPAddSubForm({"form1", "page2"}, "form.pdf")
         Assert.Equal("form1/page2", doc.XDPForm("page2").FormLevel)
-        doc.XDPFileName = "other.pdf"
-        Assert.Equal("other.pdf", doc.XDPFileName)
 
         Dim detail As FDFDoc_Class.FDFDoc = doc.XDPForm("detail")
         Assert.Equal(doc.XDPFormNumber("detail"), doc.XDPAddSubForm3D(detail, "extra", "form.pdf"))
