@@ -28,8 +28,8 @@ Namespace Encryption
     End Class
 
     ''' <summary>
-    ''' Encrypts and decrypts with one secret key through the chosen algorithm. The key text is
-    ''' hashed to the algorithm's largest key size, so any text serves as a key.
+    ''' Encrypts and decrypts with one secret key through Rijndael, the one provider. The key text
+    ''' is hashed to the algorithm's largest key size, so any text serves as a key.
     ''' </summary>
     Public Class Symmetric
         Public Enum Provider

@@ -53,10 +53,11 @@ Public Class PdfFillTests
         Assert.True(doc.PDFMergeFDF2File(outFile, "", "owner", PdfWriter.ALLOW_PRINTING, path))
         results.Add(File.ReadAllBytes(outFile))
         For Each pdf In results
-            Assert.Equal("Ann", Fields(pdf).GetField("name"))
-            Assert.Equal("Oslo", Fields(pdf).GetField("city"))
-            Assert.Equal({"CA", "MA", "NY"}, Fields(pdf).GetListOptionExport("state"))
-            Assert.Contains("var started = true;", OpenPdf(pdf).JavaScript)
+            Dim reader As PdfReader = OpenPdf(pdf)
+            Assert.Equal("Ann", reader.AcroFields.GetField("name"))
+            Assert.Equal("Oslo", reader.AcroFields.GetField("city"))
+            Assert.Equal({"CA", "MA", "NY"}, reader.AcroFields.GetListOptionExport("state"))
+            Assert.Contains("var started = true;", reader.JavaScript)
         Next
         Assert.False(doc.FDFHasErrors(), doc.FDFDocErrorsStr())
         Assert.False(other.FDFHasErrors(), other.FDFDocErrorsStr())
