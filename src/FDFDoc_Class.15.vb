@@ -751,11 +751,11 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
                     ' The xFDF and XDP headers leave their root elements open, and the XDP header
                     ' also leaves xfa:datasets and xfa:data open. Whatever writes the body must
                     ' close them.
-                    xStr = "<?xml version=""1.0"" encoding=""UTF-8""?><xfdf xmlns=""http://ns.adobe.com/xfdf/"" xml:space=""preserve"">"
+                    xStr = "<?xml version=""1.0"" encoding=""" & _defaultEncoding.WebName & """?><xfdf xmlns=""http://ns.adobe.com/xfdf/"" xml:space=""preserve"">"
                 Case FDFType.XML
-                    xStr = "<?xml version=""1.0"" encoding=""UTF-8""?>"
+                    xStr = "<?xml version=""1.0"" encoding=""" & _defaultEncoding.WebName & """?>"
                 Case FDFType.XDP
-                    xStr = "<?xml version=""1.0"" encoding=""UTF-8""?><?xfa generator=""XFA2_4"" APIVersion=""2.6.7120.0""?><xdp:xdp xmlns:xdp=""http://ns.adobe.com/xdp/""><xfa:datasets xmlns:xfa=""http://www.xfa.org/schema/xfa-data/1.0/""><xfa:data>"
+                    xStr = "<?xml version=""1.0"" encoding=""" & _defaultEncoding.WebName & """?><?xfa generator=""XFA2_4"" APIVersion=""2.6.7120.0""?><xdp:xdp xmlns:xdp=""http://ns.adobe.com/xdp/""><xfa:datasets xmlns:xfa=""http://www.xfa.org/schema/xfa-data/1.0/""><xfa:data>"
 
 
             End Select

@@ -614,9 +614,9 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
         Try
             If FSdata <> "" Then
                 Try
-                    ' StreamWriter overwrites the file and writes UTF-8. FDFSavetoFile and
-                    ' toFile encode with _defaultEncoding instead.
-                    sw = New IO.StreamWriter(FileName)
+                    ' StreamWriter overwrites the file and, like FDFSavetoFile and toFile,
+                    ' encodes with _defaultEncoding.
+                    sw = New IO.StreamWriter(FileName, False, _defaultEncoding)
                     sw.Write(FSdata)
                     sw.Close()
                     bResult = True

@@ -163,7 +163,14 @@ Partial Public Class FDFDoc_Class
                         s &= "/JavaScript << " & IIf(docScripts = "", "", "/Doc [" & docScripts & "] ") & importScripts & ">> "
                     End If
                     If FDFGetFile <> "" Then s &= "/F (" & FDFCheckChar(FDFGetFile) & ") "
-                    If _FDF(0).Status & "" <> "" Then s &= "/Status (" & FDFCheckChar(_FDF(0).Status) & ") "
+                    If _FDF(0).Status & "" <> "" Then
+                        ' FDFSetStatus joins statuses with the escape "\n", which stays as it is.
+                        Dim statusParts() As String = Split(_FDF(0).Status, "\n")
+                        For i As Integer = 0 To statusParts.Length - 1
+                            statusParts(i) = FDFCheckChar(statusParts(i))
+                        Next
+                        s &= "/Status (" & Join(statusParts, "\n") & ") "
+                    End If
                     If FDFGetTargetFrame <> "" Then s &= "/Target (" & FDFCheckChar(FDFGetTargetFrame) & ") "
                     s &= ">> >>" & vbCrLf & "endobj" & vbCrLf
                     If AppendSaves Then s &= WriteAppendSaves(xType) & vbCrLf

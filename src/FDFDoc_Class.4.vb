@@ -572,7 +572,7 @@ Partial Public Class FDFDoc_Class
         Else
             Dim FDFDocTmp = _FDF(0)
             ' VB does not process escape sequences, so "\n" is the two characters backslash and n,
-            ' not a line break.
+            ' the PDF escape that the saved FDF reads as a line break.
             FDFDocTmp.Status = _FDF(0).Status & "\n" & Value
             _FDF.Item(0) = FDFDocTmp
         End If

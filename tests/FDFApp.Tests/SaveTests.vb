@@ -22,17 +22,23 @@ Public Class SaveTests
         Dim doc As FDFDoc_Class = SampleDoc()
         doc.FDFSetFile("form.pdf")
         doc.FDFSetStatus("Step 1) done")
+        doc.FDFSetStatus("B", False)
         doc.FDFHasChanges = True
         doc.Annotations = "<< /Subtype /Text /Contents (note) >>"
         Dim fdf As String = doc.FDFSavetoStr(FDFDoc_Class.FDFType.FDF)
         Dim reader As New FdfReader(Latin1.GetBytes(fdf))
-        Assert.Equal("Step 1) done", reader.Catalog.GetAsDict(PdfName.Fdf).GetAsString(New PdfName("Status")).ToUnicodeString())
+        Assert.Equal("Step 1) done" & vbLf & "B", reader.Catalog.GetAsDict(PdfName.Fdf).GetAsString(New PdfName("Status")).ToUnicodeString())
         Assert.Equal("Ann (B) \ C", reader.GetFieldValue("name"))
         Assert.Equal("MA", reader.GetFieldValue("state"))
         Assert.Equal(2, reader.GetField("state").GetAsArray(PdfName.Opt).Size)
         Assert.Equal(2, reader.GetField("colors").GetAsArray(PdfName.V).Size)
         Assert.Equal("form.pdf", reader.FileSpec)
         Assert.Equal(fdf, doc.FDFSavetoStr(FDFDoc_Class.FDFType.FDF))
+
+        doc.FDFSetValue("name", "café")
+        Dim path As String = IO.Path.GetTempFileName()
+        Assert.True(doc.FDFSave(path))
+        Assert.Equal("café", New FdfReader(path).GetFieldValue("name"))
     End Sub
 
     <Fact>
@@ -50,6 +56,11 @@ Public Class SaveTests
             Assert.Equal("Ann (B) \ C", root("name").InnerText)
             Assert.Equal("MA", root("state").InnerText)
         Next
+
+        doc.FDFSetValue("name", "café")
+        Dim saved As New XmlDocument
+        saved.Load(New IO.MemoryStream(doc.FDFSavetoBuf(FDFDoc_Class.FDFType.xFDF)))
+        Assert.Equal("café", saved.GetElementsByTagName("value")(0).InnerText)
     End Sub
 
     <Fact>
