@@ -60,7 +60,7 @@ Partial Public Class FDFDoc_Class
                                         If FDFGetValue(FieldName) = "" Then
                                             Ds.Tables(0).Rows(Row_Number)(FieldName) = DBNull.Value
                                         Else
-                                            Ds.Tables(0).Rows(Row_Number)(FieldName) = CByte(IIf(IsNumeric(FDFGetValue(FieldName)) = True, FDFGetValue(FieldName), 0) + 0)
+                                            Ds.Tables(0).Rows(Row_Number)(FieldName) = CSByte(IIf(IsNumeric(FDFGetValue(FieldName)) = True, FDFGetValue(FieldName), 0) + 0)
                                         End If
                                     Case "system.empty"
                                         Ds.Tables(0).Rows(Row_Number)(FieldName) = FDFGetValue(FieldName) & ""
@@ -75,10 +75,10 @@ Partial Public Class FDFDoc_Class
                                     Case "system.character"
                                         Ds.Tables(0).Rows(Row_Number)(FieldName) = FDFGetValue(FieldName) & ""
                                     Case "system.boolean"
-                                        ' CBool("True") + 0 gives -1, which the Boolean column
-                                        ' stores back as True. "False" gives 0, which is stored as
-                                        ' False.
-                                        Ds.Tables(0).Rows(Row_Number)(FieldName) = CBool(FDFGetValue(FieldName)) + 0
+                                        ' CheckBoxValue("True") + 0 gives -1, which the Boolean
+                                        ' column stores back as True. "False" gives 0, which is
+                                        ' stored as False.
+                                        Ds.Tables(0).Rows(Row_Number)(FieldName) = CheckBoxValue(FDFGetValue(FieldName)) + 0
                                     Case "system.datetime"
                                         If FDFGetValue(FieldName) = "" Then
                                             Ds.Tables(0).Rows(Row_Number)(FieldName) = DBNull.Value
@@ -87,19 +87,19 @@ Partial Public Class FDFDoc_Class
                                             ' current culture. The same text can give a different
                                             ' day and month order on machines with different
                                             ' culture settings.
-                                            Ds.Tables(0).Rows(Row_Number)(FieldName) = CDate(IIf(IsDate(FDFGetValue(FieldName)) = True, FDFGetValue(FieldName), 0))
+                                            Ds.Tables(0).Rows(Row_Number)(FieldName) = CDate(IIf(IsDate(FDFGetValue(FieldName)) = True, FDFGetValue(FieldName), Nothing))
                                         End If
                                     Case "system.date"
                                         If FDFGetValue(FieldName) = "" Then
                                             Ds.Tables(0).Rows(Row_Number)(FieldName) = DBNull.Value
                                         Else
-                                            Ds.Tables(0).Rows(Row_Number)(FieldName) = CDate(IIf(IsDate(FDFGetValue(FieldName)) = True, FDFGetValue(FieldName), 0))
+                                            Ds.Tables(0).Rows(Row_Number)(FieldName) = CDate(IIf(IsDate(FDFGetValue(FieldName)) = True, FDFGetValue(FieldName), Nothing))
                                         End If
                                     Case "system.time"
                                         If FDFGetValue(FieldName) = "" Then
                                             Ds.Tables(0).Rows(Row_Number)(FieldName) = DBNull.Value
                                         Else
-                                            Ds.Tables(0).Rows(Row_Number)(FieldName) = CDate(IIf(IsDate(FDFGetValue(FieldName)) = True, FDFGetValue(FieldName), 0))
+                                            Ds.Tables(0).Rows(Row_Number)(FieldName) = CDate(IIf(IsDate(FDFGetValue(FieldName)) = True, FDFGetValue(FieldName), Nothing))
                                         End If
                                     Case "system.single"
                                         If FDFGetValue(FieldName) = "" Then
@@ -143,7 +143,7 @@ Partial Public Class FDFDoc_Class
                                         If FDFGetValue(FieldName) = "" Then
                                             Ds.Tables(0).Rows(Row_Number)(FieldName) = DBNull.Value
                                         Else
-                                            Ds.Tables(0).Rows(Row_Number)(FieldName) = CInt(IIf(IsNumeric(FDFGetValue(FieldName)) = True, FDFGetValue(FieldName), 0) + 0)
+                                            Ds.Tables(0).Rows(Row_Number)(FieldName) = CLng(IIf(IsNumeric(FDFGetValue(FieldName)) = True, FDFGetValue(FieldName), 0) + 0)
                                         End If
                                     Case "system.uint16"
                                         If FDFGetValue(FieldName) = "" Then
@@ -155,13 +155,13 @@ Partial Public Class FDFDoc_Class
                                         If FDFGetValue(FieldName) = "" Then
                                             Ds.Tables(0).Rows(Row_Number)(FieldName) = DBNull.Value
                                         Else
-                                            Ds.Tables(0).Rows(Row_Number)(FieldName) = CInt(IIf(IsNumeric(FDFGetValue(FieldName)) = True, FDFGetValue(FieldName), 0) + 0)
+                                            Ds.Tables(0).Rows(Row_Number)(FieldName) = CUInt(IIf(IsNumeric(FDFGetValue(FieldName)) = True, FDFGetValue(FieldName), 0) + 0)
                                         End If
                                     Case "system.uint64"
                                         If FDFGetValue(FieldName) = "" Then
                                             Ds.Tables(0).Rows(Row_Number)(FieldName) = DBNull.Value
                                         Else
-                                            Ds.Tables(0).Rows(Row_Number)(FieldName) = CInt(IIf(IsNumeric(FDFGetValue(FieldName)) = True, FDFGetValue(FieldName), 0) + 0)
+                                            Ds.Tables(0).Rows(Row_Number)(FieldName) = CULng(IIf(IsNumeric(FDFGetValue(FieldName)) = True, FDFGetValue(FieldName), 0) + 0)
                                         End If
                                     Case "system.decimal"
                                         If FDFGetValue(FieldName) = "" Then
@@ -183,6 +183,15 @@ Partial Public Class FDFDoc_Class
             _FDFErrors.FDFAddError(FDFErrors.FDFErc.FDFErcInternalError, ex)
             Return Ds
         End Try
+    End Function
+
+    ''' <summary>
+    ''' Reads a field value for a Boolean column: "True", "False" and numbers as CBool reads them,
+    ''' a blank value, "Off" or "No" as False and any other checkbox state, such as "Yes", as True.
+    ''' </summary>
+    Private Function CheckBoxValue(ByVal Value As String) As Boolean
+        If IsNumeric(Value) Or LCase(Value) = "true" Or LCase(Value) = "false" Then Return CBool(Value)
+        Return Value <> "" And LCase(Value) <> "off" And LCase(Value) <> "no"
     End Function
 
     ''' <summary>
@@ -210,7 +219,7 @@ Partial Public Class FDFDoc_Class
                                         If FDFGetValue(FieldName) = "" Then
                                             Dr(FieldName) = DBNull.Value
                                         Else
-                                            Dr(FieldName) = CByte(IIf(IsNumeric(FDFGetValue(FieldName)) = True, FDFGetValue(FieldName), 0) + 0)
+                                            Dr(FieldName) = CSByte(IIf(IsNumeric(FDFGetValue(FieldName)) = True, FDFGetValue(FieldName), 0) + 0)
                                         End If
                                     Case "system.empty"
                                         Dr(FieldName) = FDFGetValue(FieldName) & ""
@@ -223,24 +232,24 @@ Partial Public Class FDFDoc_Class
                                     Case "system.character"
                                         Dr(FieldName) = FDFGetValue(FieldName) & ""
                                     Case "system.boolean"
-                                        Dr(FieldName) = CBool(FDFGetValue(FieldName)) + 0
+                                        Dr(FieldName) = CheckBoxValue(FDFGetValue(FieldName)) + 0
                                     Case "system.datetime"
                                         If FDFGetValue(FieldName) = "" Then
                                             Dr(FieldName) = DBNull.Value
                                         Else
-                                            Dr(FieldName) = CDate(IIf(IsDate(FDFGetValue(FieldName)) = True, FDFGetValue(FieldName), 0))
+                                            Dr(FieldName) = CDate(IIf(IsDate(FDFGetValue(FieldName)) = True, FDFGetValue(FieldName), Nothing))
                                         End If
                                     Case "system.date"
                                         If FDFGetValue(FieldName) = "" Then
                                             Dr(FieldName) = DBNull.Value
                                         Else
-                                            Dr(FieldName) = CDate(IIf(IsDate(FDFGetValue(FieldName)) = True, FDFGetValue(FieldName), 0))
+                                            Dr(FieldName) = CDate(IIf(IsDate(FDFGetValue(FieldName)) = True, FDFGetValue(FieldName), Nothing))
                                         End If
                                     Case "system.time"
                                         If FDFGetValue(FieldName) = "" Then
                                             Dr(FieldName) = DBNull.Value
                                         Else
-                                            Dr(FieldName) = CDate(IIf(IsDate(FDFGetValue(FieldName)) = True, FDFGetValue(FieldName), 0))
+                                            Dr(FieldName) = CDate(IIf(IsDate(FDFGetValue(FieldName)) = True, FDFGetValue(FieldName), Nothing))
                                         End If
                                     Case "system.single"
                                         If FDFGetValue(FieldName) = "" Then
@@ -276,7 +285,7 @@ Partial Public Class FDFDoc_Class
                                         If FDFGetValue(FieldName) = "" Then
                                             Dr(FieldName) = DBNull.Value
                                         Else
-                                            Dr(FieldName) = CInt(IIf(IsNumeric(FDFGetValue(FieldName)) = True, FDFGetValue(FieldName), 0) + 0)
+                                            Dr(FieldName) = CLng(IIf(IsNumeric(FDFGetValue(FieldName)) = True, FDFGetValue(FieldName), 0) + 0)
                                         End If
                                     Case "system.uint16"
                                         If FDFGetValue(FieldName) = "" Then
@@ -288,13 +297,13 @@ Partial Public Class FDFDoc_Class
                                         If FDFGetValue(FieldName) = "" Then
                                             Dr(FieldName) = DBNull.Value
                                         Else
-                                            Dr(FieldName) = CInt(IIf(IsNumeric(FDFGetValue(FieldName)) = True, FDFGetValue(FieldName), 0) + 0)
+                                            Dr(FieldName) = CUInt(IIf(IsNumeric(FDFGetValue(FieldName)) = True, FDFGetValue(FieldName), 0) + 0)
                                         End If
                                     Case "system.uint64"
                                         If FDFGetValue(FieldName) = "" Then
                                             Dr(FieldName) = DBNull.Value
                                         Else
-                                            Dr(FieldName) = CInt(IIf(IsNumeric(FDFGetValue(FieldName)) = True, FDFGetValue(FieldName), 0) + 0)
+                                            Dr(FieldName) = CULng(IIf(IsNumeric(FDFGetValue(FieldName)) = True, FDFGetValue(FieldName), 0) + 0)
                                         End If
                                     Case "system.decimal"
                                         If FDFGetValue(FieldName) = "" Then

@@ -38,16 +38,15 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
                                 ' left unchanged.
                                 Select Case LCase(column.DataType.ToString & "")
                                     Case "system.dbnull" : Dr(wField) = Me.FDFGetValue(wField) & "" 'Already Handled.
-                                    Case "system.sbyte" : If Me.FDFGetValue(wField) = "" Then Dr(wField) = System.DBNull.Value Else Dr(wField) = CByte(IIf(IsNumeric(Me.FDFGetValue(wField)), Me.FDFGetValue(wField), 0) + CType(0, Integer))
+                                    Case "system.sbyte" : If Me.FDFGetValue(wField) = "" Then Dr(wField) = System.DBNull.Value Else Dr(wField) = CSByte(IIf(IsNumeric(Me.FDFGetValue(wField)), Me.FDFGetValue(wField), 0) + CType(0, Integer))
                                     Case "system.empty" : Dr(wField) = Me.FDFGetValue(wField) & "" 'Already Handled.
                                     Case "system.object" : Dr(wField) = Me.FDFGetValue(wField) 'Already Handled.
                                     Case "system.string" : Dr(wField) = Me.FDFGetValue(wField) & ""
                                     Case "system.char" : Dr(wField) = Me.FDFGetValue(wField) & ""
                                     Case "system.character" : Dr(wField) = Me.FDFGetValue(wField) & ""
-                                    ' This branch has no empty-to-DBNull step. CBool accepts
-                                    ' "True", "False" or numeric text and throws on anything else,
-                                    ' including "", which ends the loop in the Catch.
-                                    Case "system.boolean" : Dr(wField) = CBool(Me.FDFGetValue(wField)) + CType(0, Integer)
+                                    ' This branch has no empty-to-DBNull step: CheckBoxValue
+                                    ' reads "" and "Off" as False and other checkbox states as True.
+                                    Case "system.boolean" : Dr(wField) = CheckBoxValue(Me.FDFGetValue(wField)) + CType(0, Integer)
 
                                     Case "system.datetime"
                                         If Me.FDFGetValue(wField) = "" Then
@@ -55,19 +54,19 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
                                         Else
                                             ' An empty value is checked first, so only non-empty
                                             ' text reaches the date conversion.
-                                            Dr(wField) = CDate(IIf(IsDate(Me.FDFGetValue(wField)), Me.FDFGetValue(wField), 0))
+                                            Dr(wField) = CDate(IIf(IsDate(Me.FDFGetValue(wField)), Me.FDFGetValue(wField), Nothing))
                                         End If
                                     Case "system.date" ' Same as DateTime
                                         If Me.FDFGetValue(wField) = "" Then
                                             Dr(wField) = System.DBNull.Value
                                         Else
-                                            Dr(wField) = CDate(IIf(IsDate(Me.FDFGetValue(wField)), Me.FDFGetValue(wField), 0))
+                                            Dr(wField) = CDate(IIf(IsDate(Me.FDFGetValue(wField)), Me.FDFGetValue(wField), Nothing))
                                         End If
                                     Case "system.time" ' Same as DateTime
                                         If Me.FDFGetValue(wField) = "" Then
                                             Dr(wField) = System.DBNull.Value
                                         Else
-                                            Dr(wField) = CDate(IIf(IsDate(Me.FDFGetValue(wField)), Me.FDFGetValue(wField), 0))
+                                            Dr(wField) = CDate(IIf(IsDate(Me.FDFGetValue(wField)), Me.FDFGetValue(wField), Nothing))
                                         End If
 
                                     Case "system.single"
@@ -116,7 +115,7 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
                                         If Me.FDFGetValue(wField) = "" Then
                                             Dr(wField) = System.DBNull.Value
                                         Else
-                                            Dr(wField) = CInt(IIf(IsNumeric(Me.FDFGetValue(wField)), Me.FDFGetValue(wField), 0) + CType(0, Integer))
+                                            Dr(wField) = CLng(IIf(IsNumeric(Me.FDFGetValue(wField)), Me.FDFGetValue(wField), 0) + CType(0, Integer))
                                         End If
                                     Case "system.uint16"
                                         If Me.FDFGetValue(wField) = "" Then
@@ -128,13 +127,13 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
                                         If Me.FDFGetValue(wField) = "" Then
                                             Dr(wField) = System.DBNull.Value
                                         Else
-                                            Dr(wField) = CInt(IIf(IsNumeric(Me.FDFGetValue(wField)), Me.FDFGetValue(wField), 0) + CType(0, Integer))
+                                            Dr(wField) = CUInt(IIf(IsNumeric(Me.FDFGetValue(wField)), Me.FDFGetValue(wField), 0) + CType(0, Integer))
                                         End If
                                     Case "system.uint64"
                                         If Me.FDFGetValue(wField) = "" Then
                                             Dr(wField) = System.DBNull.Value
                                         Else
-                                            Dr(wField) = CInt(IIf(IsNumeric(Me.FDFGetValue(wField)), Me.FDFGetValue(wField), 0) + CType(0, Integer))
+                                            Dr(wField) = CULng(IIf(IsNumeric(Me.FDFGetValue(wField)), Me.FDFGetValue(wField), 0) + CType(0, Integer))
                                         End If
                                     Case "system.decimal"
                                         If Me.FDFGetValue(wField) = "" Then
@@ -184,33 +183,32 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
                             If Me.XDPGetValue(wField) = "" Then
                                 Dr(wField) = System.DBNull.Value
                             Else
-                                Dr(wField) = CByte(IIf(IsNumeric(Me.XDPGetValue(wField)), Me.XDPGetValue(wField), 0) + CType(0, Integer))
+                                Dr(wField) = CSByte(IIf(IsNumeric(Me.XDPGetValue(wField)), Me.XDPGetValue(wField), 0) + CType(0, Integer))
                             End If
                         Case "system.empty" : Dr(wField) = Me.XDPGetValue(wField) & "" 'Already Handled.
                         Case "system.object" : Dr(wField) = Me.XDPGetValue(wField) 'Already Handled.
                         Case "system.string" : Dr(wField) = Me.XDPGetValue(wField) & ""
                         Case "system.char" : Dr(wField) = Me.XDPGetValue(wField) & ""
                         Case "system.character" : Dr(wField) = Me.XDPGetValue(wField) & ""
-                        ' This branch has no empty check. An empty or non-boolean value throws,
-                        ' and the Catch below stops the copy at this column.
-                        Case "system.boolean" : Dr(wField) = CBool(Me.XDPGetValue(wField)) + CType(0, Integer)
+                        ' This branch has no empty check: CheckBoxValue reads "" as False.
+                        Case "system.boolean" : Dr(wField) = CheckBoxValue(Me.XDPGetValue(wField)) + CType(0, Integer)
                         Case "system.datetime"
                             If Me.XDPGetValue(wField) = "" Then
                                 Dr(wField) = System.DBNull.Value
                             Else
-                                Dr(wField) = CDate(IIf(IsDate(Me.XDPGetValue(wField)), Me.XDPGetValue(wField), 0))
+                                Dr(wField) = CDate(IIf(IsDate(Me.XDPGetValue(wField)), Me.XDPGetValue(wField), Nothing))
                             End If
                         Case "system.date" ' Same as DateTime
                             If Me.XDPGetValue(wField) = "" Then
                                 Dr(wField) = System.DBNull.Value
                             Else
-                                Dr(wField) = CDate(IIf(IsDate(Me.XDPGetValue(wField)), Me.XDPGetValue(wField), 0))
+                                Dr(wField) = CDate(IIf(IsDate(Me.XDPGetValue(wField)), Me.XDPGetValue(wField), Nothing))
                             End If
                         Case "system.time" ' Same as DateTime
                             If Me.XDPGetValue(wField) = "" Then
                                 Dr(wField) = System.DBNull.Value
                             Else
-                                Dr(wField) = CDate(IIf(IsDate(Me.XDPGetValue(wField)), Me.XDPGetValue(wField), 0))
+                                Dr(wField) = CDate(IIf(IsDate(Me.XDPGetValue(wField)), Me.XDPGetValue(wField), Nothing))
                             End If
                         Case "system.single"
                             If Me.XDPGetValue(wField) = "" Then
@@ -249,7 +247,7 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
                             If Me.XDPGetValue(wField) = "" Then
                                 Dr(wField) = System.DBNull.Value
                             Else
-                                Dr(wField) = CInt(IIf(IsNumeric(Me.XDPGetValue(wField)), Me.XDPGetValue(wField), 0) + CType(0, Integer))
+                                Dr(wField) = CLng(IIf(IsNumeric(Me.XDPGetValue(wField)), Me.XDPGetValue(wField), 0) + CType(0, Integer))
                             End If
                         Case "system.uint16"
                             If Me.XDPGetValue(wField) = "" Then
@@ -261,13 +259,13 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
                             If Me.XDPGetValue(wField) = "" Then
                                 Dr(wField) = System.DBNull.Value
                             Else
-                                Dr(wField) = CInt(IIf(IsNumeric(Me.XDPGetValue(wField)), Me.XDPGetValue(wField), 0) + CType(0, Integer))
+                                Dr(wField) = CUInt(IIf(IsNumeric(Me.XDPGetValue(wField)), Me.XDPGetValue(wField), 0) + CType(0, Integer))
                             End If
                         Case "system.uint64"
                             If Me.XDPGetValue(wField) = "" Then
                                 Dr(wField) = System.DBNull.Value
                             Else
-                                Dr(wField) = CInt(IIf(IsNumeric(Me.XDPGetValue(wField)), Me.XDPGetValue(wField), 0) + CType(0, Integer))
+                                Dr(wField) = CULng(IIf(IsNumeric(Me.XDPGetValue(wField)), Me.XDPGetValue(wField), 0) + CType(0, Integer))
                             End If
                         Case "system.decimal"
                             If Me.XDPGetValue(wField) = "" Then

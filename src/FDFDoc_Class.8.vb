@@ -33,7 +33,7 @@ Partial Public Class FDFDoc_Class
                                     If Me.XDPGetValue(CurFieldName) = "" Then
                                         Dr(CurFieldName) = DBNull.Value
                                     Else
-                                        Dr(CurFieldName) = CByte(IIf(IsNumeric(Me.XDPGetValue(CurFieldName)), Me.XDPGetValue(CurFieldName), 0) + 0)
+                                        Dr(CurFieldName) = CSByte(IIf(IsNumeric(Me.XDPGetValue(CurFieldName)), Me.XDPGetValue(CurFieldName), 0) + 0)
                                     End If
                                 Case "system.empty"
                                     Dr(CurFieldName) = Me.XDPGetValue(CurFieldName) & ""
@@ -46,24 +46,24 @@ Partial Public Class FDFDoc_Class
                                 Case "system.character"
                                     Dr(CurFieldName) = Me.XDPGetValue(CurFieldName) & ""
                                 Case "system.boolean"
-                                    Dr(CurFieldName) = CBool(Me.XDPGetValue(CurFieldName)) + 0
+                                    Dr(CurFieldName) = CheckBoxValue(Me.XDPGetValue(CurFieldName)) + 0
                                 Case "system.datetime"
                                     If Me.XDPGetValue(CurFieldName) = "" Then
                                         Dr(CurFieldName) = DBNull.Value
                                     Else
-                                        Dr(CurFieldName) = CDate(IIf(IsDate(Me.XDPGetValue(CurFieldName)), Me.XDPGetValue(CurFieldName), 0))
+                                        Dr(CurFieldName) = CDate(IIf(IsDate(Me.XDPGetValue(CurFieldName)), Me.XDPGetValue(CurFieldName), Nothing))
                                     End If
                                 Case "system.date"
                                     If Me.XDPGetValue(CurFieldName) = "" Then
                                         Dr(CurFieldName) = DBNull.Value
                                     Else
-                                        Dr(CurFieldName) = CDate(IIf(IsDate(Me.XDPGetValue(CurFieldName)), Me.XDPGetValue(CurFieldName), 0))
+                                        Dr(CurFieldName) = CDate(IIf(IsDate(Me.XDPGetValue(CurFieldName)), Me.XDPGetValue(CurFieldName), Nothing))
                                     End If
                                 Case "system.time"
                                     If Me.XDPGetValue(CurFieldName) = "" Then
                                         Dr(CurFieldName) = DBNull.Value
                                     Else
-                                        Dr(CurFieldName) = CDate(IIf(IsDate(Me.XDPGetValue(CurFieldName)), Me.XDPGetValue(CurFieldName), 0))
+                                        Dr(CurFieldName) = CDate(IIf(IsDate(Me.XDPGetValue(CurFieldName)), Me.XDPGetValue(CurFieldName), Nothing))
                                     End If
                                 Case "system.single"
                                     If Me.XDPGetValue(CurFieldName) = "" Then
@@ -101,7 +101,7 @@ Partial Public Class FDFDoc_Class
                                     If Me.XDPGetValue(CurFieldName) = "" Then
                                         Dr(CurFieldName) = DBNull.Value
                                     Else
-                                        Dr(CurFieldName) = CInt(IIf(IsNumeric(Me.XDPGetValue(CurFieldName)), Me.XDPGetValue(CurFieldName), 0) + 0)
+                                        Dr(CurFieldName) = CLng(IIf(IsNumeric(Me.XDPGetValue(CurFieldName)), Me.XDPGetValue(CurFieldName), 0) + 0)
                                     End If
                                 Case "system.uint16"
                                     If Me.XDPGetValue(CurFieldName) = "" Then
@@ -113,13 +113,13 @@ Partial Public Class FDFDoc_Class
                                     If Me.XDPGetValue(CurFieldName) = "" Then
                                         Dr(CurFieldName) = DBNull.Value
                                     Else
-                                        Dr(CurFieldName) = CInt(IIf(IsNumeric(Me.XDPGetValue(CurFieldName)), Me.XDPGetValue(CurFieldName), 0) + 0)
+                                        Dr(CurFieldName) = CUInt(IIf(IsNumeric(Me.XDPGetValue(CurFieldName)), Me.XDPGetValue(CurFieldName), 0) + 0)
                                     End If
                                 Case "system.uint64"
                                     If Me.XDPGetValue(CurFieldName) = "" Then
                                         Dr(CurFieldName) = DBNull.Value
                                     Else
-                                        Dr(CurFieldName) = CInt(IIf(IsNumeric(Me.XDPGetValue(CurFieldName)), Me.XDPGetValue(CurFieldName), 0) + 0)
+                                        Dr(CurFieldName) = CULng(IIf(IsNumeric(Me.XDPGetValue(CurFieldName)), Me.XDPGetValue(CurFieldName), 0) + 0)
                                     End If
                                 Case "system.decimal"
                                     If Me.XDPGetValue(CurFieldName) = "" Then
@@ -306,7 +306,7 @@ Partial Public Class FDFDoc_Class
                     ' rendered as a drop-down list. All other fields become text inputs or text
                     ' areas.
                     If item.DisplayName.Count > 0 Or (item.DisplayValue.Count > 0 And item.FieldValue.Count <= 0) Then
-                        If item.DisplayName(0).Length > 0 Then
+                        If item.DisplayName.Count > 0 AndAlso item.DisplayName(0).Length > 0 Then
                             Result = Result & Environment.NewLine & "<tr><td>" & FieldName & "</td><td>"
                             Result = Result & Environment.NewLine & "<select id=""" & FieldName & """ name=""" & FieldName & """ runat=""" & runat & """>"
                             If item.DisplayName.Count > 0 Then
@@ -345,7 +345,7 @@ Partial Public Class FDFDoc_Class
                                     Next
                                 End If
                             Else
-                                If Not IsDBNull(item.FieldValue(0)) Then
+                                If item.FieldValue.Count > 0 AndAlso Not IsDBNull(item.FieldValue(0)) Then
                                     FieldValue = item.FieldValue(0) & ""
                                 Else
                                     FieldValue = ""

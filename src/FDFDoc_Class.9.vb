@@ -219,9 +219,9 @@ Partial Public Class FDFDoc_Class
             Catch ex As Exception
                 ' silently ignore a missing form name
             End Try
-            ' If the current document still has no form name, a form named FormName is added
-            ' before any fields are written.
-            If String_IsNullOrEmpty(Me._FDF(Me._CurFDFDoc).FormName) Then
+            ' If the current document is not the form named FormName, that form is added, and
+            ' made current, before any fields are written.
+            If LCase(Me._FDF(Me._CurFDFDoc).FormName & "") <> LCase(FormName) Then
                 Me.XDPAddForm(FormName, "")
             End If
 

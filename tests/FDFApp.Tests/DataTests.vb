@@ -101,6 +101,52 @@ Public Class DataTests
     End Sub
 
     ''' <summary>
+    ''' Numbers past Int32, a negative signed byte, checkbox states and text that is no date reach
+    ''' every row copy, FDF and XDP, without stopping it; the last column shows the copy went on.
+    ''' </summary>
+    <Fact>
+    Public Sub WideNumbersCheckboxesAndNonDatesAreCopied()
+        Dim table As New DataTable("t")
+        table.Columns.Add("id", GetType(Integer)).AutoIncrement = True
+        Dim values As New Dictionary(Of String, String) From {
+            {"big", "5000000000"}, {"count", "3000000000"}, {"total", "6000000000"}, {"delta", "-5"},
+            {"agree", "Yes"}, {"optout", "Off"}, {"blank", ""}, {"born", "soon"}, {"last", "end"}}
+        For Each t In {GetType(Long), GetType(UInteger), GetType(ULong), GetType(SByte), GetType(Boolean),
+                       GetType(Boolean), GetType(Boolean), GetType(DateTime), GetType(String)}
+            table.Columns.Add(values.Keys(table.Columns.Count - 1), t)
+        Next
+        Dim fdf As New FDFDoc_Class
+        Dim xdp As New FDFDoc_Class
+        xdp.XDPAddForm("form1", "")
+        For Each pair In values
+            fdf.FDFAddField(pair.Key, pair.Value)
+            xdp.XDPAddField(pair.Key, pair.Value, "form1")
+        Next
+        Dim ds As New DataSet
+        ds.Tables.Add(table)
+        table.Rows.Add(table.NewRow())
+        Dim rows As New List(Of DataRow) From {
+            fdf.FDFSetDataSetFromValues(ds).Tables(0).Rows(0),
+            fdf.FDFSetDataRowFromValues(table.NewRow()),
+            fdf.FDFSetDataRowFromValues(table.NewRow(), "id"),
+            xdp.XDPSetDataRowFromValues(table.NewRow()),
+            xdp.XDPSetDataRowFromValues(table.NewRow(), "id")}
+        For Each row In rows
+            Assert.Equal(5000000000L, row("big"))
+            Assert.Equal(3000000000UI, row("count"))
+            Assert.Equal(6000000000UL, row("total"))
+            Assert.Equal(CSByte(-5), row("delta"))
+            Assert.Equal(True, row("agree"))
+            Assert.Equal(False, row("optout"))
+            Assert.Equal(False, row("blank"))
+            Assert.Equal(Date.MinValue, row("born"))
+            Assert.Equal("end", row("last"))
+        Next
+        Assert.False(fdf.FDFHasErrors(), fdf.FDFDocErrorsStr())
+        Assert.False(xdp.FDFHasErrors(), xdp.FDFDocErrorsStr())
+    End Sub
+
+    ''' <summary>
     ''' people.xls: a sheet "People" with the columns name, age and city and the rows Ann, 30, Oslo
     ''' and Bo, 41, Bergen.
     ''' </summary>
@@ -131,7 +177,9 @@ Public Class DataTests
         doc.FDFAddField("memo", "line 1" & vbCrLf & "line 2")
         doc.FDFAddOptField("state", {"CA", "MA"}, {"California", "Massachusetts"})
         doc.FDFAddOptField("size", "M", "Medium")
+        doc.FDFAddOptField("color", {"R"}, {""})
         Dim html As String = doc.FDFCreateHTMLFormFromFDF("POST", "/save")
+        Assert.Contains("<input type=""text"" id=""color"" name=""color"" value=""""", html)
         Assert.Contains("<input type=""text"" id=""name"" name=""name"" value=""Ann &lt;B&gt;""", html)
         Assert.Contains("<textarea id=""memo""", html)
         Assert.Contains("<option value=""MA"">Massachusetts</option>", html)

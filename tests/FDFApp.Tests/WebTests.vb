@@ -18,11 +18,14 @@ Public Class WebTests
     <Fact>
     Public Sub PostedFormBecomesXdpFields()
         Dim doc As New FDFDoc_Class
+        doc.XDPAddForm("customer", "")
+        doc.XDPAddField("name", "Zed", "customer")
         Dim request As New PostedPage("name=Ann&state=MA&submit=Send")
         request.Run(Sub(page) doc.FDFCreateXDPFromHTMLForm(page, {"state"}, "order"))
+        Assert.Equal("Zed", doc.XDPGetValue("name", "customer"))
         Assert.Equal("Ann", doc.XDPGetValue("name", "order"))
         Assert.Equal(FDFDoc_Class.FieldType.FldOption, doc.XDPGetFields("order", "state")(0).FieldType)
-        Assert.Equal(2, doc.XDPFieldCount())
+        Assert.Equal(3, doc.XDPFieldCount())
     End Sub
 
     <Fact>
