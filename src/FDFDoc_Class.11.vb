@@ -106,6 +106,7 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
                         Dim TmpDocScript As FDFImportScript = New FDFImportScript
                         TmpDocScript.ScriptCode = bstrScript
                         TmpDocScript.Before = bBefore
+                        _FDF(_CurFDFDoc).struc_ImportScripts = New List(Of FDFImportScript)
                         _FDF(_CurFDFDoc).struc_ImportScripts.Add(TmpDocScript)
                     End If
                 End If
@@ -180,6 +181,7 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
                     struc_HideAction.Trigger = whichTrigger
                     struc_HideAction.Target = bstrTheTarget
                     struc_HideAction.Hide = isHide
+                    _FDF(_CurFDFDoc).struc_HideActions = New List(Of FDFHideAction)
                     _FDF(_CurFDFDoc).struc_HideActions.Add(struc_HideAction)
                 End If
             End If
@@ -382,17 +384,16 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
             If _FDF(_CurFDFDoc).struc_FDFActions.Count > 0 Then
                 Dim i As Integer = 0
                 Dim struc_Action As FDFActions
-                ' The list also holds JavaScript and URL actions for this field.
+                ' The list also holds JavaScript and URL actions for this field; only a reset
+                ' action is replaced.
                 For Each struc_Action In _FDF(_CurFDFDoc).struc_FDFActions
-                    If struc_Action.FieldName = FieldName Then
+                    If struc_Action.FieldName = FieldName And struc_Action.ActionType = ActionTypes.Reset Then
                         ' And binds tighter than Or here, giving (both FDFUp) Or (new trigger not
                         ' FDFUp), the same rule as hide actions.
                         If whichTrigger = FDFActionTrigger.FDFUp And struc_Action.Trigger = FDFActionTrigger.FDFUp Or whichTrigger <> FDFActionTrigger.FDFUp Then
                             ' overrule
                             struc_Action.FieldName = FieldName
                             struc_Action.Trigger = whichTrigger
-                            ' JavaScript_URL is left unchanged. A reset that replaces a JavaScript
-                            ' or URL action keeps that action's script or address text.
                             struc_Action.ActionType = ActionTypes.Reset
                             Exit Sub
                         Else
@@ -440,11 +441,10 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
             If _FDF(_CurFDFDoc).struc_FDFActions.Count > 0 Then
                 Dim i As Integer = 0
                 Dim struc_Action As FDFActions
-                ' Only the first action with this field name is considered, whatever its type.
+                ' Only the first URL action with this field name is considered.
                 For Each struc_Action In _FDF(_CurFDFDoc).struc_FDFActions
-                    If struc_Action.FieldName = FieldName Then
-                        ' A non-FDFUp trigger replaces the first match of any type, so it can turn
-                        ' an existing reset or JavaScript action into this URL action.
+                    If struc_Action.FieldName = FieldName And struc_Action.ActionType = ActionTypes.URL Then
+                        ' A non-FDFUp trigger replaces that action, whatever its trigger.
                         If whichTrigger = FDFActionTrigger.FDFUp And struc_Action.Trigger = FDFActionTrigger.FDFUp Or whichTrigger <> FDFActionTrigger.FDFUp Then
                             ' overrule
                             struc_Action.FieldName = FieldName
@@ -511,6 +511,7 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
                     FDFScript = New FDFScripts
                     FDFScript.ScriptName = bstrScriptName
                     FDFScript.ScriptCode = bstrScript
+                    _FDF(_CurFDFDoc).struc_DocScript = New List(Of FDFScripts)
                     _FDF(_CurFDFDoc).struc_DocScript.Add(FDFScript)
                 End If
             End If

@@ -173,7 +173,6 @@ Partial Public Class FDFDoc_Class
                  Item.ActionType = ActionTypes.URL And _
                  (Trigger = Item.Trigger Or Trigger = FDFActionTrigger.FDFEnter)) Then
                     Res = Res & "<< /T (" & Item.FieldName & ") " & _
-                         FDFGetJSAction(Item.FieldName) & _
                          FDFGetURlAction(Item.FieldName) & " >> "
                     Item.Exported = True
                 End If

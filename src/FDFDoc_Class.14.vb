@@ -44,11 +44,9 @@ Partial Public Class FDFDoc_Class
                     If Not thisFDFAction.Exported And (FieldName = thisFDFAction.FieldName) Then
                         If thisFDFAction.Trigger = myTrigger Then
                             If (_FDF(_CurFDFDoc).struc_FDFActions.Count > 0) Then
-                                ' With IncludeFieldName False, theString stays empty, so this
-                                ' block runs again for every later matching script, not just the
-                                ' first.
-                                If String_IsNullOrEmpty(theString) Then
-                                    theString = IIf(IncludeFieldName, "<< /T (" + thisFDFAction.FieldName + ") ", "")
+                                ' theString takes the field name prefix once, and every matching
+                                ' script is written below.
+                                If String_IsNullOrEmpty(theString) Then theString = IIf(IncludeFieldName, "<< /T (" + thisFDFAction.FieldName + ") ", "")
 
                                     Select Case thisFDFAction.Trigger
                                         ' The Up trigger is written as the field's /A entry. Every
@@ -114,7 +112,6 @@ Partial Public Class FDFDoc_Class
                                             End If
                                         Next
                                     End If
-                                End If
                             End If
                         End If
                     End If
@@ -184,7 +181,7 @@ Partial Public Class FDFDoc_Class
                 For Each thisFDFNamedAction In _FDF(_CurFDFDoc).struc_NamedActions
                     If Not thisFDFNamedAction.Exported And (FieldName = thisFDFNamedAction.FieldName) Then
                         If thisFDFNamedAction.Trigger = myTrigger Then
-                            s = s & IIf(IncludeFieldName, "<< /T(" + thisFDFNamedAction.FieldName + ") ", "") & IIf(FDFHasNamedActions(thisFDFNamedAction.FieldName), FDFGetNamedAction(thisFDFNamedAction.FieldName, myTrigger, True), "") & IIf(IncludeTrigger, " >>", "")
+                            s = s & IIf(IncludeFieldName, "<< /T(" + thisFDFNamedAction.FieldName + ") ", "") & IIf(FDFHasNamedActions(thisFDFNamedAction.FieldName), FDFGetNamedAction(thisFDFNamedAction.FieldName, myTrigger, True), "") & IIf(IncludeFieldName, " >>", "")
                             If IncludeTrigger Then
                                 doneTrig = True
                             End If
@@ -193,13 +190,10 @@ Partial Public Class FDFDoc_Class
                 Next
             End If
         Next
-        ' With nothing gathered, the closing " >> " is dropped, so a field with no pending actions
-        ' yields "".
-        If (String_IsNullOrEmpty(theString) And String_IsNullOrEmpty(s)) Then
-            closeString = ""
-
-        End If
-        ' closeString adds exactly one closing " >> ", whatever was opened above.
+        ' One " >> " closes the /AA dictionary that a non-Up script opened (Up comes first in tc,
+        ' so nextName is "/AA " only then), and one closes the "<< /T" of theString. With nothing
+        ' opened, a field with no pending actions yields "".
+        closeString = IIf(nextName = "/AA ", " >> ", "") & IIf(String_IsNullOrEmpty(theString), "", " >> ")
         s = theString & s & closeString
         Return s + ""
     End Function
@@ -213,24 +207,23 @@ Partial Public Class FDFDoc_Class
 
         cntr = 0
         For Each myTrigger As FDFDoc_Class.XDPActionTrigger In tc
-            If (_FDF(_CurFDFDoc).struc_FDFActions.Count > 0) Then
+            If (_FDF(_CurFDFDoc).struc_XDPActions.Count > 0) Then
                 For Each thisXDPAction In _FDF(_CurFDFDoc).struc_XDPActions
                     If Not thisXDPAction.Exported And (FieldName = thisXDPAction.FieldName) Then
                         If thisXDPAction.Trigger = myTrigger Then
-                            If (_FDF(_CurFDFDoc).struc_FDFActions.Count > 0) Then
-                                ' Both branches emit the same "click" submit event, whatever the
-                                ' XDP trigger.
+                            If (_FDF(_CurFDFDoc).struc_XDPActions.Count > 0) Then
+                                ' Each XDP trigger is written as the XFA event activity that
+                                ' answers it; Clicked is "click".
                                 Select Case thisXDPAction.Trigger
                                     Case XDPActionTrigger.Clicked
-                                        ' Chr(34) is a double quote. CInt(True) is -1 in VB, so
-                                        ' the first embedPDF reads "-1" or "0". When EmbedPDF is
-                                        ' True, a second embedPDF="1" follows.
-                                        s = s & "<event activity=" & Chr(34) & "click" & Chr(34) & "><submit textEncoding=" & Chr(34) & Me.DefaultEncoding.ToString() & Chr(34) & " format=" & Chr(34) & thisXDPAction.Format & Chr(34) & " xdpContent = " & Chr(34) & thisXDPAction.xdpContent & Chr(34) & " target = " & Chr(34) & thisXDPAction.JavaScript_URL & Chr(34) & " embedPDF=" & Chr(34) & (CInt(thisXDPAction.EmbedPDF) + 0) & Chr(34) & IIf(thisXDPAction.Lock, " lock=" & Chr(34) & "1" & Chr(34), "") & IIf(thisXDPAction.EmbedPDF, " embedPDF=" & Chr(34) & "1" & Chr(34), "") & IIf(thisXDPAction.ID.Length > 0, " id=" & Chr(34) & thisXDPAction.ID & Chr(34), "") & IIf(thisXDPAction.use.Length > 0, " use=" & Chr(34) & thisXDPAction.use & Chr(34), "") & Chr(34) & "/>" & "</event>"
+                                        ' Chr(34) is a double quote. embedPDF="1" is written only
+                                        ' when EmbedPDF is True.
+                                        s = s & "<event activity=" & Chr(34) & "click" & Chr(34) & "><submit textEncoding=" & Chr(34) & Me.DefaultEncoding.WebName & Chr(34) & " format=" & Chr(34) & thisXDPAction.Format & Chr(34) & " xdpContent = " & Chr(34) & thisXDPAction.xdpContent & Chr(34) & " target = " & Chr(34) & thisXDPAction.JavaScript_URL & Chr(34) & IIf(thisXDPAction.Lock, " lock=" & Chr(34) & "1" & Chr(34), "") & IIf(thisXDPAction.EmbedPDF, " embedPDF=" & Chr(34) & "1" & Chr(34), "") & IIf(thisXDPAction.ID.Length > 0, " id=" & Chr(34) & thisXDPAction.ID & Chr(34), "") & IIf(thisXDPAction.use.Length > 0, " use=" & Chr(34) & thisXDPAction.use & Chr(34), "") & "/>" & "</event>"
                                         If IncludeTrigger Then
                                             doneTrig = True
                                         End If
                                     Case Else
-                                        s = s & "<event activity=" & Chr(34) & "click" & Chr(34) & "><submit textEncoding=" & Chr(34) & Me.DefaultEncoding.ToString() & Chr(34) & " format=" & Chr(34) & thisXDPAction.Format & Chr(34) & " xdpContent = " & Chr(34) & thisXDPAction.xdpContent & Chr(34) & " target = " & Chr(34) & thisXDPAction.JavaScript_URL & Chr(34) & " embedPDF=" & Chr(34) & (CInt(thisXDPAction.EmbedPDF) + 0) & Chr(34) & IIf(thisXDPAction.Lock, " lock=" & Chr(34) & "1" & Chr(34), "") & IIf(thisXDPAction.EmbedPDF, " embedPDF=" & Chr(34) & "1" & Chr(34), "") & IIf(thisXDPAction.ID.Length > 0, " id=" & Chr(34) & thisXDPAction.ID & Chr(34), "") & IIf(thisXDPAction.use.Length > 0, " use=" & Chr(34) & thisXDPAction.use & Chr(34), "") & Chr(34) & "/>" & "</event>"
+                                        s = s & "<event activity=" & Chr(34) & Choose(thisXDPAction.Trigger + 1, "click", "mouseDown", "mouseUp", "exit", "enter", "mouseEnter", "mouseEnter", "mouseExit") & Chr(34) & "><submit textEncoding=" & Chr(34) & Me.DefaultEncoding.WebName & Chr(34) & " format=" & Chr(34) & thisXDPAction.Format & Chr(34) & " xdpContent = " & Chr(34) & thisXDPAction.xdpContent & Chr(34) & " target = " & Chr(34) & thisXDPAction.JavaScript_URL & Chr(34) & IIf(thisXDPAction.Lock, " lock=" & Chr(34) & "1" & Chr(34), "") & IIf(thisXDPAction.EmbedPDF, " embedPDF=" & Chr(34) & "1" & Chr(34), "") & IIf(thisXDPAction.ID.Length > 0, " id=" & Chr(34) & thisXDPAction.ID & Chr(34), "") & IIf(thisXDPAction.use.Length > 0, " use=" & Chr(34) & thisXDPAction.use & Chr(34), "") & "/>" & "</event>"
                                         If IncludeTrigger Then
                                             doneTrig = True
                                         End If
@@ -348,11 +341,11 @@ Partial Public Class FDFDoc_Class
 
             If _FDF(_CurFDFDoc).struc_FDFActions.Count > 0 Then
                 For Each ff1 In _FDF(_CurFDFDoc).struc_FDFActions
-                    If (ff1.FieldName = FieldName) Then
-                        ' The first entry with this field name is rewritten through ff1, whatever
-                        ' its ActionType or trigger, and the method returns. The exception is an
-                        ' Up request meeting a non-Up entry: it jumps to c0 and appends a new
-                        ' entry instead.
+                    If (ff1.FieldName = FieldName) And ff1.ActionType = ActionTypes.Submit Then
+                        ' The first submit action with this field name is rewritten through ff1,
+                        ' whatever its trigger, and the method returns. The exception is an Up
+                        ' request meeting a non-Up entry: it jumps to c0 and appends a new entry
+                        ' instead.
                         If (whichTrigger = FDFActionTrigger.FDFUp And ff1.Trigger = FDFActionTrigger.FDFUp) Or (whichTrigger <> FDFActionTrigger.FDFUp) Then
                             ff1.FieldName = FieldName
                             ff1.Trigger = whichTrigger

@@ -439,15 +439,17 @@ Implements IDisposable
 
             Case ExportFormat.CSV
                 ' CSV and TSV override whatever delimiters the caller passed. Only CUSTOM uses
-                ' strRowDelim and strColDelim.
-                strRowDelim = Environment.NewLine
-                strColDelim = ","
+                ' strRowDelim and strColDelim. Every CSV cell is quoted, and a quote in a cell,
+                ' plain or as &quot;, is doubled before the delimiters go in, so commas and line
+                ' breaks stay inside their cell.
+                strRowDelim = Chr(34) & Environment.NewLine & Chr(34)
+                strColDelim = Chr(34) & "," & Chr(34)
                 OutResponse.ContentType = "text/txt"
                 Dim objStringWriter As New IO.StringWriter
                 Dim objHtmlTextWriter As New System.Web.UI.HtmlTextWriter(objStringWriter)
                 oDg.RenderControl(objHtmlTextWriter)
-                Dim strOut As String = objStringWriter.ToString()
-                strOut = ParseToDelim(strOut, strRowDelim, strColDelim)
+                Dim strOut As String = objStringWriter.ToString().Replace(Chr(34), Chr(34) & Chr(34)).Replace("&quot;", "&quot;&quot;")
+                strOut = Chr(34) & ParseToDelim(strOut, strRowDelim, strColDelim) & Chr(34)
                 OutResponse.Write(strOut)
 
             Case ExportFormat.TSV
@@ -534,7 +536,7 @@ Implements IDisposable
 
         Dim utf8Bytes() As Byte = System.Text.Encoding.Convert(System.Text.Encoding.UTF8, System.Text.Encoding.GetEncoding(1252), bytes)
 
-        Return System.Text.Encoding.UTF8.GetString(utf8Bytes)
+        Return System.Text.Encoding.GetEncoding(1252).GetString(utf8Bytes)
     End Function
 
     Private Function ExportBuffer(ByVal str As String) As Char()

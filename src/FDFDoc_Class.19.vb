@@ -355,10 +355,10 @@ Partial Public Class FDFDoc_Class
                 'Find Field in FDF
                 If ReplaceField AndAlso _FDF(CurFDFDoc).struc_FDFFields.Count > 0 AndAlso _FDF(CurFDFDoc).struc_FDFFields.Count > 0 Then
                     For Each xField In _FDF(CurFDFDoc).struc_FDFFields
-                        ' A match also needs FieldNum to equal the FieldNumber argument, not the
-                        ' index parsed from the name. So "Item[2]" with FieldNumber 0 replaces the
-                        ' field numbered 0, and if there is none it adds a field numbered 2.
-                        If String_IsNullOrEmpty(xField.FieldName) = False AndAlso FieldName.ToLower = xField.FieldName.ToLower AndAlso FieldNumber = xField.FieldNum Then
+                        ' A match also needs FieldNum to equal FieldCount, the index parsed from
+                        ' the name or else FieldNumber. So "Item[2]" replaces the field numbered 2,
+                        ' and if there is none it adds one.
+                        If String_IsNullOrEmpty(xField.FieldName) = False AndAlso FieldName.ToLower = xField.FieldName.ToLower AndAlso FieldCount = xField.FieldNum Then
                             xField.FieldValue.Clear()
                             xField.FieldValue.Add(XDPCheckChar(FieldValue))
                             xField.FieldEnabled = FieldEnabled

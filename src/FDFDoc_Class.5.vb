@@ -17,7 +17,9 @@ Partial Public Class FDFDoc_Class
         Dim strOUTPUT As [String] = strINPUT
 
         ''''''' the order of this is important!!!!
-        strOUTPUT = strOUTPUT.Replace("\\", "\")
+        ' An escaped backslash is held as Chr(0) until the end, so the backslash it leaves is not
+        ' read again as the start of "\r" or another escape.
+        strOUTPUT = strOUTPUT.Replace("\\", Chr(0))
         strOUTPUT = strOUTPUT.Replace("\" & "(", "(")
         strOUTPUT = strOUTPUT.Replace("\" & ")", ")")
         ' VB strings have no escape sequences, so "\r" here is the two characters backslash and r,
@@ -31,7 +33,7 @@ Partial Public Class FDFDoc_Class
         strOUTPUT = strOUTPUT.Replace("\" & "'" & "", "'" & "")
         ' A backslash before a right single quotation mark becomes a plain apostrophe.
         strOUTPUT = strOUTPUT.Replace("\" & "’", "'")
-        Return strOUTPUT.ToString()
+        Return strOUTPUT.Replace(Chr(0), "\")
     End Function
     Private Function FDFCheckCharReverse2(strINPUT As [String]()) As [String]()
         Dim i As Integer
@@ -45,7 +47,7 @@ Partial Public Class FDFDoc_Class
         For Each strINPUT2 As [String] In strINPUT
             strOUTPut2 = strINPUT2
             ''''''' the order of this is important!!!!
-            strOUTPut2 = strOUTPut2.Replace("\\", "\")
+            strOUTPut2 = strOUTPut2.Replace("\\", Chr(0))
             strOUTPut2 = strOUTPut2.Replace("\" & "(", "(")
             strOUTPut2 = strOUTPut2.Replace("\" & ")", ")")
             strOUTPut2 = strOUTPut2.Replace("\" & "'" & "", "'" & "")
@@ -54,7 +56,7 @@ Partial Public Class FDFDoc_Class
             strOUTPut2 = strOUTPut2.Replace("\" & vbCr, vbCrLf)
             strOUTPut2 = strOUTPut2.Replace("\" & vbLf, vbCrLf)
             strOUTPut2 = strOUTPut2.Replace("\r", vbCrLf)
-            strOUTPUT(i) = strOUTPut2 & ""
+            strOUTPUT(i) = strOUTPut2.Replace(Chr(0), "\") & ""
             i += 1
         Next strINPUT2
 
@@ -339,16 +341,14 @@ Partial Public Class FDFDoc_Class
                                                 Found = True
                                                 Exit Sub
                                             Else
-                                                ' Only the first field whose name matches is
-                                                ' examined: if its FieldNum differs, the search
-                                                ' stops and skip2 updates or adds the field in that
-                                                ' field's form, where it is matched by number.
-                                                ' The changed _CurFDFDoc is
-                                                ' not restored, so later calls that use the current
-                                                ' document act on this form.
+                                                ' A field whose name matches but whose FieldNum
+                                                ' differs makes its form current and the search
+                                                ' goes on; when no form holds the number, skip2
+                                                ' adds the field to the last such form. The changed
+                                                ' _CurFDFDoc is not restored, so later calls that
+                                                ' use the current document act on this form.
                                                 _CurFDFDoc = StartIndex 'this will set the current reference object to the index of this foreach loop to add a new field
                                                 '---- this MUST be set to so theXDPAddField will add to the right "Document" child.
-                                                GoTo skip2
                                             End If
                                         End If
                                     End If

@@ -34,7 +34,7 @@ Public Class PdfFillTests
         Dim doc As FDFDoc_Class = FilledDoc()
         doc.FDFSetFile(path)
         doc.FDFAddOptField("state", {"CA", "MA", "NY"}, {"California", "Massachusetts", "New York"})
-        doc.FDFAddDocJavaScript("init", "var started = true;")
+        doc.FDFAddDocJavaScript("init", "var started = 'C:\\reports';")
         Dim other As New FDFDoc_Class
         Dim outFile As String = SaveTemp({}, ".out.pdf")
         Dim results As New List(Of Byte()) From {
@@ -57,7 +57,7 @@ Public Class PdfFillTests
             Assert.Equal("Ann", reader.AcroFields.GetField("name"))
             Assert.Equal("Oslo", reader.AcroFields.GetField("city"))
             Assert.Equal({"CA", "MA", "NY"}, reader.AcroFields.GetListOptionExport("state"))
-            Assert.Contains("var started = true;", reader.JavaScript)
+            Assert.Contains("var started = 'C:\reports';", reader.JavaScript)
         Next
         Assert.False(doc.FDFHasErrors(), doc.FDFDocErrorsStr())
         Assert.False(other.FDFHasErrors(), other.FDFDocErrorsStr())
@@ -89,7 +89,7 @@ Public Class PdfFillTests
         Dim doc As New FDFDoc_Class
         doc.FDFAddOptField("state", {"NY", "TX"}, {"New York", "Texas"})
         doc.FDFSetSubmitFormAction(SubmitButton, FDFDoc_Class.FDFActionTrigger.FDFUp, "http://127.0.0.1/new")
-        doc.FDFAddDocJavaScript("init", "var started = true;")
+        doc.FDFAddDocJavaScript("init", "var started = 'C:\\reports';")
         doc.FDFAddDocJavaScript("more", "var more = true;")
         Dim pdf As Byte() = doc.PDFMergeFDF2Buf(AcroForm())
 
@@ -97,7 +97,7 @@ Public Class PdfFillTests
         Assert.Equal({"NY", "TX"}, reader.AcroFields.GetListOptionExport("state"))
         Dim action As PdfDictionary = reader.AcroFields.GetFieldItem(SubmitButton).GetWidget(0).GetAsDict(PdfName.A)
         Assert.Equal("http://127.0.0.1/new", action.GetAsDict(PdfName.F).GetAsString(PdfName.F).ToString())
-        Assert.Contains("var started = true;", reader.JavaScript)
+        Assert.Contains("var started = 'C:\reports';", reader.JavaScript)
         Assert.Contains("var more = true;", reader.JavaScript)
         Assert.False(doc.FDFHasErrors(), doc.FDFDocErrorsStr())
     End Sub

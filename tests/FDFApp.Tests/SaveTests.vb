@@ -61,6 +61,7 @@ Public Class SaveTests
         Dim saved As New XmlDocument
         saved.Load(New IO.MemoryStream(doc.FDFSavetoBuf(FDFDoc_Class.FDFType.xFDF)))
         Assert.Equal("café", saved.GetElementsByTagName("value")(0).InnerText)
+        Assert.Equal("café", doc.ConvertString_UTF8_ISO88591("café"))
     End Sub
 
     <Fact>
@@ -69,7 +70,10 @@ Public Class SaveTests
         doc.FDFAddField("total", "0")
         doc.FDFSetJavaScriptAction("total", FDFDoc_Class.FDFActionTrigger.FDFUp, "app.alert('hi');")
         doc.FDFSetSubmitFormAction("send", FDFDoc_Class.FDFActionTrigger.FDFUp, "http://127.0.0.1/submit")
+        doc.FDFSetJavaScriptAction("other", FDFDoc_Class.FDFActionTrigger.FDFEnter, "var z = 3;")
         doc.FDFSetSubmitFormAction("other", FDFDoc_Class.FDFActionTrigger.FDFExit, "http://127.0.0.1/other")
+        doc.FDFSetURIAction("total", FDFDoc_Class.FDFActionTrigger.FDFExit, "http://127.0.0.1/more")
+        doc.FDFSetResetFormAction("total", FDFDoc_Class.FDFActionTrigger.FDFOnBlur)
         doc.FDFSetNamedAction("total", FDFDoc_Class.FDFActionTrigger.FDFDown, "NextPage")
         doc.FDFSetHideAction("total", FDFDoc_Class.FDFActionTrigger.FDFOnFocus, "send")
         doc.FDFAddDocJavaScript("init", "var x = 1;")
@@ -87,6 +91,7 @@ Public Class SaveTests
         Assert.Equal("var y = 2;", scripts.GetAsString(New PdfName("Before")).ToUnicodeString())
         Dim fdf As String = doc.FDFSavetoStr(FDFDoc_Class.FDFType.FDF)
         Assert.Contains("/AA << /D << /S /Named /N /NextPage >> >>", fdf)
+        Assert.Contains("var z = 3;", fdf)
         Assert.Contains("/AA << /Fo << /S /Hide /T (send)", fdf)
         Assert.Contains("/AA << /X << /S /ImportData /F (more.fdf) >> >>", fdf)
         Assert.Contains(vbCrLf & "2 0 obj<< /Extra true >>" & vbCrLf & "endobj", fdf)

@@ -77,10 +77,21 @@ Public Class XdpTests
         doc.XDPSetValue("line", 1, "SECOND")
         Assert.Equal("SECOND", doc.XDPGetValue("line", 1, "form1"))
         Assert.Equal("first", doc.XDPGetValue("line", 0, "form1"))
+        doc.XDPAddField("line[2]", 0, "THIRD")
+        Assert.Equal("THIRD", doc.XDPGetValue("line", 2, "form1"))
+        Assert.Equal("first", doc.XDPGetValue("line", 0, "form1"))
 
         ' Replacing overwrites the first field of the name; adding appends another.
         doc.XDPAddField("line", "new first", "form1")
         Assert.Equal("new first", doc.XDPGetValue("line", 0, "form1"))
+        Assert.Equal(4, doc.XDPGetFields("form1", "line").Length)
+
+        ' From the unnamed first entry, a number is looked for in every form that has the name.
+        doc.XDPAddForm("form2", "form.pdf")
+        doc.XDPAddField("line[5]", "sixth", "form2", FDFDoc_Class.FieldType.FldTextual, True, False)
+        Assert.Null(doc.XDPForm(0).FormName)
+        doc.XDPSetValue("line", 5, "SIXTH")
+        Assert.Equal("SIXTH", doc.XDPGetValue("line", 5, "form2"))
         Assert.Equal(4, doc.XDPGetFields("form1", "line").Length)
     End Sub
 
