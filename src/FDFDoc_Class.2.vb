@@ -136,7 +136,8 @@ Partial Public Class FDFDoc_Class
 
     ''' <summary>
     ''' Rewrites the action of the named push button so it submits to submitURL in the chosen
-    ''' format, and returns the changed PDF. Returns Nothing when the form cannot be opened.
+    ''' format, and returns the changed PDF. Returns Nothing when the form cannot be opened, or
+    ''' when the form has no push button of that name or replacing it fails.
     ''' </summary>
     Public Function Change_SubmitButtonURL(ByVal formFile As String,
                                            ByVal ownerPassword As String,
@@ -176,7 +177,7 @@ Partial Public Class FDFDoc_Class
             Dim field2 As PdfFormField
 
             Try
-                ' Only a field that exists in the form is changed.
+                ' Only a push button that exists in the form is changed.
                 If form.Fields(fieldname) IsNot Nothing Then
                     ' The new push button is built from the existing field, so the replacement
                     ' keeps the look and place of the old button.
@@ -197,12 +198,15 @@ Partial Public Class FDFDoc_Class
                     End Select
                     ' Swaps the rebuilt button in under the same field name, so the rest of
                     ' the form is untouched.
-                    stamp.AcroFields.ReplacePushbuttonField(fieldname, field2)
+                    If Not stamp.AcroFields.ReplacePushbuttonField(fieldname, field2) Then Return Nothing
                     stamp.Writer.CloseStream = False
                     stamp.Close()
                     If output.CanSeek Then output.Position = 0
+                Else
+                    Return Nothing
                 End If
             Catch ex As Exception
+                Return Nothing
             End Try
             Return GetUsedBytesOnly(output, True)
         Catch ex As Exception
@@ -258,12 +262,15 @@ Partial Public Class FDFDoc_Class
                         Case Else
                             field2.Action = PdfAction.CreateSubmitForm(submitURL, Nothing, PdfAction.SUBMIT_INCLUDE_NO_VALUE_FIELDS)
                     End Select
-                    stamp.AcroFields.ReplacePushbuttonField(fieldname, field2)
+                    If Not stamp.AcroFields.ReplacePushbuttonField(fieldname, field2) Then Return Nothing
                     stamp.Writer.CloseStream = False
                     stamp.Close()
                     If output.CanSeek Then output.Position = 0
+                Else
+                    Return Nothing
                 End If
             Catch ex As Exception
+                Return Nothing
             End Try
             Return GetUsedBytesOnly(output, True)
         Catch ex As Exception
@@ -322,14 +329,17 @@ Partial Public Class FDFDoc_Class
                         Case Else
                             field2.Action = PdfAction.CreateSubmitForm(submitURL, Nothing, PdfAction.SUBMIT_INCLUDE_NO_VALUE_FIELDS)
                     End Select
-                    stamp.AcroFields.ReplacePushbuttonField(fieldname, field2)
+                    If Not stamp.AcroFields.ReplacePushbuttonField(fieldname, field2) Then Return Nothing
                     stamp.Writer.CloseStream = False
                     stamp.Close()
                     stamp.Writer.CloseStream = False
                     stamp.Close()
                     If output.CanSeek Then output.Position = 0
+                Else
+                    Return Nothing
                 End If
             Catch ex As Exception
+                Return Nothing
             End Try
             Return GetUsedBytesOnly(output, True)
         Catch ex As Exception

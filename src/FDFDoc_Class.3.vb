@@ -62,6 +62,7 @@ Partial Public Class FDFDoc_Class
             pdfCopyFields.Close()
         Catch ex As Exception
             _FDFErrors.FDFAddError(FDFErrors.FDFErc.FDFErcInternalError, ex)
+            Return False
         End Try
         If openStream.CanSeek Then openStream.Position = 0
         pdfReader = New PdfReader(openStream.GetBuffer)
@@ -173,12 +174,13 @@ Partial Public Class FDFDoc_Class
             Return Nothing
         End Try
 
-        ' Close is in a separate Try and its failure is only recorded. The bytes gathered so far
-        ' are still returned, so a result other than Nothing can come with an error in FDFErrors.
+        ' Close is in a separate Try. Its failure is recorded and Nothing is returned, since the
+        ' bytes gathered so far are no complete document.
         Try
             pdfCopyFields.Close()
         Catch ex As Exception
             _FDFErrors.FDFAddError(FDFErrors.FDFErc.FDFErcInternalError, ex)
+            Return Nothing
         End Try
 
         Try
@@ -226,11 +228,11 @@ Partial Public Class FDFDoc_Class
         End Try
 
         Try
-            ' As in the path overload, a failure in Close is only recorded and the buffer is still
-            ' returned below.
+            ' As in the path overload, a failure in Close is recorded and Nothing is returned.
             pdfCopyFields.Close()
         Catch ex As Exception
             _FDFErrors.FDFAddError(FDFErrors.FDFErc.FDFErcInternalError, ex)
+            Return Nothing
         End Try
 
         Try
@@ -255,18 +257,12 @@ Partial Public Class FDFDoc_Class
     Private Function GetUsedBytesOnly(ByRef m As System.IO.MemoryStream, Optional closeStream As Boolean = False) As Byte()
         If m.CanSeek Then m.Position = 0
         ' GetBuffer returns the whole internal array of the MemoryStream, including spare capacity
-        ' past Length, which holds zero bytes. The backward scan below trims by content, not by
-        ' Length, so any zero bytes the written data itself ends with are cut as well. Setting
-        ' Position has no effect on what GetBuffer returns.
+        ' past Length, which holds zero bytes. Only the first Length bytes, the data written, are
+        ' copied, so zero bytes the data itself ends with are kept. Setting Position has no
+        ' effect on what GetBuffer returns.
         Dim tmpByteArr() As Byte = m.GetBuffer
         Dim I As Integer = 0
-        I = tmpByteArr.Length - 1
-        Do While I >= 1
-            If tmpByteArr(I) <> 0 Then
-                Exit Do
-            End If
-            I -= 1
-        Loop
+        I = CInt(m.Length)
         Dim usedByteArr(I - 1) As Byte
         Array.Copy(tmpByteArr, usedByteArr, I)
         ' ReDim only rebinds the local variable to a new one-element array. The stream's own
@@ -301,8 +297,9 @@ Partial Public Class FDFDoc_Class
             End If
             I -= 1
         Loop
-        Dim usedByteArr(I - 1) As Byte
-        Array.Copy(tmpByteArr, usedByteArr, I)
+        ' I is the index of the last non-zero byte, which is kept.
+        Dim usedByteArr(I) As Byte
+        Array.Copy(tmpByteArr, usedByteArr, I + 1)
         ReDim tmpByteArr(0)
         tmpByteArr = Nothing
 
@@ -332,7 +329,7 @@ Partial Public Class FDFDoc_Class
                 If FDFDoc.FDFGetFile IsNot Nothing AndAlso FDFDocs(I).FDFGetFile.Length > 0 Then
                     Dim openStream As New MemoryStream
                     Dim b() As Byte = PDFMergeFDF2Buf(FDFDocs(I), FDFDocs(I).FDFGetFile, Flatten, "")
-                    openStream.Write(b, 0, b.Length - 1)
+                    openStream.Write(b, 0, b.Length)
                     ' ToArray copies only the bytes written, up to Length, not the spare capacity
                     ' that GetBuffer would expose.
                     pdfReader = New PdfReader(openStream.ToArray)
@@ -354,6 +351,8 @@ Partial Public Class FDFDoc_Class
             pdfCopyFields.Close()
         Catch ex As Exception
             _FDFErrors.FDFAddError(FDFErrors.FDFErc.FDFErcInternalError, ex)
+            f.Close()
+            Return False
         End Try
         Try
             If f IsNot Nothing Then
@@ -388,7 +387,7 @@ Partial Public Class FDFDoc_Class
                 If FDFDoc.FDFGetFile IsNot Nothing AndAlso FDFDocs(I).FDFGetFile.Length > 0 Then
                     Dim openStream As New MemoryStream
                     Dim b() As Byte = PDFMergeXDP2Buf(FDFDocs(I), FDFDocs(I).FDFGetFile, Flatten, "")
-                    openStream.Write(b, 0, b.Length - 1)
+                    openStream.Write(b, 0, b.Length)
                     If openStream.CanSeek Then openStream.Position = 0
                     PdfReader = New PdfReader(openStream.ToArray)
                     PdfCopyFields.AddDocument(PdfReader)
@@ -407,6 +406,8 @@ Partial Public Class FDFDoc_Class
             PdfCopyFields.Close()
         Catch ex As Exception
             _FDFErrors.FDFAddError(FDFErrors.FDFErc.FDFErcInternalError, ex)
+            f.Close()
+            Return False
         End Try
         Try
             If f IsNot Nothing Then
@@ -455,16 +456,16 @@ Partial Public Class FDFDoc_Class
                     If PDFFileNames(I) IsNot Nothing And PDFFileNames(I).Length > 0 Then
                         Dim oMemStr As New MemoryStream
                         Dim b() As Byte = PDFMergeFDF2Buf(FDFDocs(I), PDFFileNames(I), Flatten, "")
-                        oMemStr.Write(b, 0, b.Length - 1)
+                        oMemStr.Write(b, 0, b.Length)
                         ' Write leaves the position at the end of the stream. It is set back to 0
                         ' so that PdfReader reads the stream from its start.
                         If oMemStr.CanSeek Then oMemStr.Position = 0
                         pdfReader = New PdfReader(oMemStr)
                         pdfCopyFields.AddDocument(pdfReader)
-                    ElseIf FDFDocs(I) IsNot Nothing And FDFDocs(I).FDFGetFile IsNot Nothing AndAlso FDFDocs(I).FDFGetFile.Length > 0 Then
+                    ElseIf FDFDocs(I) IsNot Nothing AndAlso FDFDocs(I).FDFGetFile IsNot Nothing AndAlso FDFDocs(I).FDFGetFile.Length > 0 Then
                         Dim oMemStr As New MemoryStream
                         Dim b() As Byte = PDFMergeFDF2Buf(FDFDocs(I), FDFDocs(I).FDFGetFile, Flatten, "")
-                        oMemStr.Write(b, 0, b.Length - 1)
+                        oMemStr.Write(b, 0, b.Length)
                         If oMemStr.CanSeek Then oMemStr.Position = 0
                         pdfReader = New PdfReader(oMemStr)
                         pdfCopyFields.AddDocument(pdfReader)
@@ -482,6 +483,8 @@ Partial Public Class FDFDoc_Class
             pdfCopyFields.Close()
         Catch ex As Exception
             _FDFErrors.FDFAddError(FDFErrors.FDFErc.FDFErcInternalError, ex)
+            f.Close()
+            Return False
         End Try
         Try
             If f IsNot Nothing Then
@@ -528,16 +531,16 @@ Partial Public Class FDFDoc_Class
                     If PDFFileNames(I) IsNot Nothing And PDFFileNames(I).Length > 0 Then
                         Dim oMemStr As New MemoryStream
                         Dim b() As Byte = PDFMergeXDP2Buf(FDFDocs(I), PDFFileNames(I), Flatten, "")
-                        oMemStr.Write(b, 0, b.Length - 1)
+                        oMemStr.Write(b, 0, b.Length)
                         ' The position is reset to 0 so that PdfReader reads the stream from its
                         ' start rather than from where Write stopped.
                         If oMemStr.CanSeek Then oMemStr.Position = 0
                         pdfReader = New PdfReader(oMemStr)
                         pdfCopyFields.AddDocument(pdfReader)
-                    ElseIf FDFDocs(I) IsNot Nothing And FDFDocs(I).FDFGetFile IsNot Nothing AndAlso FDFDocs(I).FDFGetFile.Length > 0 Then
+                    ElseIf FDFDocs(I) IsNot Nothing AndAlso FDFDocs(I).FDFGetFile IsNot Nothing AndAlso FDFDocs(I).FDFGetFile.Length > 0 Then
                         Dim oMemStr As New MemoryStream
                         Dim b() As Byte = PDFMergeXDP2Buf(FDFDocs(I), FDFDocs(I).FDFGetFile, Flatten, "")
-                        oMemStr.Write(b, 0, b.Length - 1)
+                        oMemStr.Write(b, 0, b.Length)
                         If oMemStr.CanSeek Then oMemStr.Position = 0
                         pdfReader = New PdfReader(oMemStr.ToArray)
                         pdfCopyFields.AddDocument(pdfReader)
@@ -555,6 +558,8 @@ Partial Public Class FDFDoc_Class
             pdfCopyFields.Close()
         Catch ex As Exception
             _FDFErrors.FDFAddError(FDFErrors.FDFErc.FDFErcInternalError, ex)
+            f.Close()
+            Return False
         End Try
         Try
             If f IsNot Nothing Then
@@ -598,7 +603,7 @@ Partial Public Class FDFDoc_Class
             For Each FDFDoc As FDFDoc_Class In FDFDocs
                 ' Elements whose FDFGetFile is empty are skipped, so the output holds one document
                 ' per element that carries a file name.
-                If Not FDFDocs(I) Is Nothing And FDFDocs(I).FDFGetFile.Length > 0 Then
+                If Not FDFDocs(I) Is Nothing AndAlso FDFDocs(I).FDFGetFile.Length > 0 Then
                     Dim b() As Byte = PDFMergeFDF2Buf(FDFDocs(I), FDFDocs(I).FDFGetFile, Flatten, "")
                     Dim oMemStr As New MemoryStream
                     oMemStr.Write(b, 0, b.Length)
@@ -619,6 +624,7 @@ Partial Public Class FDFDoc_Class
             pdfCopyFields.Close()
         Catch ex As Exception
             _FDFErrors.FDFAddError(FDFErrors.FDFErc.FDFErcInternalError, ex)
+            Return Nothing
         End Try
 
         Try
@@ -661,10 +667,10 @@ Partial Public Class FDFDoc_Class
         Dim I As Integer = 0
         Try
             For Each FDFDoc As FDFDoc_Class In FDFDocs
-                If Not FDFDocs(I) Is Nothing And FDFDocs(I).FDFGetFile.Length > 0 Then
+                If Not FDFDocs(I) Is Nothing AndAlso FDFDocs(I).FDFGetFile.Length > 0 Then
                     Dim oMemStr As New MemoryStream
                     Dim b() As Byte = PDFMergeXDP2Buf(FDFDocs(I), FDFDocs(I).FDFGetFile, Flatten, "")
-                    oMemStr.Write(b, 0, b.Length - 1)
+                    oMemStr.Write(b, 0, b.Length)
                     pdfReader = New PdfReader(oMemStr.ToArray)
                     pdfCopyFields.AddDocument(pdfReader)
                 End If
@@ -679,6 +685,7 @@ Partial Public Class FDFDoc_Class
             pdfCopyFields.Close()
         Catch ex As Exception
             _FDFErrors.FDFAddError(FDFErrors.FDFErc.FDFErcInternalError, ex)
+            Return Nothing
         End Try
         Try
             If openStreamToWrite IsNot Nothing Then
@@ -724,16 +731,16 @@ Partial Public Class FDFDoc_Class
         Dim I As Integer = 0
         Try
             For Each PDFFileName As String In PDFFileNames
-                If Not PDFFileName Is Nothing And PDFFileName.Length > 0 Then
+                If Not PDFFileName Is Nothing AndAlso PDFFileName.Length > 0 Then
                     Dim oMemStr As New MemoryStream
                     Dim b() As Byte = PDFMergeFDF2Buf(FDFDocs(I), PDFFileName, Flatten, "")
-                    oMemStr.Write(b, 0, b.Length - 1)
+                    oMemStr.Write(b, 0, b.Length)
                     pdfReader = New PdfReader(oMemStr.ToArray)
                     pdfCopyFields.AddDocument(pdfReader)
-                ElseIf Not FDFDocs(I) Is Nothing And FDFDocs(I).FDFGetFile.Length > 0 Then
+                ElseIf Not FDFDocs(I) Is Nothing AndAlso FDFDocs(I).FDFGetFile.Length > 0 Then
                     Dim oMemStr As New MemoryStream
                     Dim b() As Byte = PDFMergeFDF2Buf(FDFDocs(I), FDFDocs(I).FDFGetFile, Flatten, "")
-                    oMemStr.Write(b, 0, b.Length - 1)
+                    oMemStr.Write(b, 0, b.Length)
                     pdfReader = New PdfReader(oMemStr.ToArray)
                     pdfCopyFields.AddDocument(pdfReader)
                 End If
@@ -747,10 +754,11 @@ Partial Public Class FDFDoc_Class
         End Try
 
         Try
-            ' A failure in Close is recorded, but the buffer built so far is still returned below.
+            ' A failure in Close is recorded and Nothing is returned.
             pdfCopyFields.Close()
         Catch ex As Exception
             _FDFErrors.FDFAddError(FDFErrors.FDFErc.FDFErcInternalError, ex)
+            Return Nothing
         End Try
 
         Try

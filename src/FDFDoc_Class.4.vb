@@ -163,10 +163,9 @@ Partial Public Class FDFDoc_Class
             If HasUsageRights_PDF(strPDFFormPath) Then Reader.RemoveUsageRights()
 
             If PreserveUsageRights And Not Flatten Then
-                ' The last argument True opens the stamper in append mode. Changes are written as
-                ' an incremental update after the original bytes, which is the route taken when
-                ' usage rights are to be kept and the form is not flattened.
-                SW = New PdfStamper(Reader, msTmpLocal, "\"c, True)
+                ' Append mode cannot change the encryption, so this encrypting merge rewrites the
+                ' file here too; the usage rights were removed above.
+                SW = New PdfStamper(Reader, msTmpLocal)
                 Flatten = False
             Else
                 SW = New PdfStamper(Reader, msTmpLocal)
@@ -526,7 +525,7 @@ Partial Public Class FDFDoc_Class
 
     Public Property XDPData() As String
         Get
-            If _FDF.Item(_CurFDFDoc).FDFData Is Nothing Or _FDF.Item(_CurFDFDoc).FDFData = WriteHead(FDFType.FDF, False) Then
+            If _FDF.Item(_CurFDFDoc).XDPData Is Nothing Or _FDF.Item(_CurFDFDoc).XDPData = WriteHead(FDFType.XDP, False) Then
                 Dim FDFDocTmp = _FDF.Item(_CurFDFDoc)
                 FDFDocTmp.XDPData = FDFSavetoStr(FDFType.XDP, True)
                 _FDF.Item(_CurFDFDoc) = FDFDocTmp
@@ -535,7 +534,7 @@ Partial Public Class FDFDoc_Class
         End Get
         Set(ByVal Value As String)
             Dim FDFDocTmp = _FDF.Item(_CurFDFDoc)
-            FDFDocTmp.XDPData = FDFSavetoStr(FDFType.XDP, True)
+            FDFDocTmp.XDPData = Value
             _FDF.Item(_CurFDFDoc) = FDFDocTmp
         End Set
     End Property

@@ -58,6 +58,7 @@ Public Class PdfFillTests
             Assert.Equal("Oslo", reader.AcroFields.GetField("city"))
             Assert.Equal({"CA", "MA", "NY"}, reader.AcroFields.GetListOptionExport("state"))
             Assert.Contains("var started = 'C:\reports';", reader.JavaScript)
+            Assert.Equal("%%EOF" & vbLf, Text.Encoding.ASCII.GetString(pdf, pdf.Length - 6, 6))
         Next
         Assert.False(doc.FDFHasErrors(), doc.FDFDocErrorsStr())
         Assert.False(other.FDFHasErrors(), other.FDFDocErrorsStr())
@@ -125,6 +126,8 @@ Public Class PdfFillTests
         Assert.True(doc.HasUsageRights_PDF(kept))
         Assert.Equal(form.Take(form.Length - 1), kept.Take(form.Length - 1))
         Assert.Equal("Ann", Fields(kept).GetField("name"))
+        ' Encrypting rewrites the file, so the rights cannot stay, but the form is still filled.
+        Assert.Equal("Ann", Fields(ReadAll(doc.PDFMergeFDF2Stream("", "owner", PdfWriter.ALLOW_PRINTING, SaveTemp(form)))).GetField("name"))
 
         doc.PreserveUsageRights = False
         doc.RemoveUsageRights = True

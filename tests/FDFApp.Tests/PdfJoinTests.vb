@@ -26,6 +26,14 @@ Public Class PdfJoinTests
             Assert.Equal(2, Pages(locked, "open"))
         Next
         Assert.False(doc.FDFHasErrors(), doc.FDFDocErrorsStr())
+
+        ' The buffers' trailing zero bytes go, their last byte stays.
+        Assert.Equal(New Byte() {1, 2}, doc.GetUsedBytesOnly(New Byte() {1, 2, 0, 0}))
+
+        ' An unreadable path, or nothing to join, is an error and no document.
+        Assert.False(doc.PDFConcatenateForms2File({paths(0), paths(0) & ".missing"}, outFiles(0)))
+        Assert.Null(doc.PDFConcatenateForms2Buf(New String() {Nothing}))
+        Assert.True(doc.FDFHasErrors())
     End Sub
 
     <Fact>
@@ -41,7 +49,7 @@ Public Class PdfJoinTests
         Assert.True(joiner.PDFMergeFDFConcatenateForms2File(docs, outFiles(0)))
         Assert.True(joiner.PDFMergeFDFConcatenateForms2File(paths, docs, outFiles(1)))
 
-        For Each pdf In {joiner.PDFMergeFDFConcatenateForms2Buf(docs), joiner.PDFMergeFDFConcatenateForms2Buf(paths, docs),
+        For Each pdf In {joiner.PDFMergeFDFConcatenateForms2Buf({docs(0), Nothing, docs(1)}), joiner.PDFMergeFDFConcatenateForms2Buf({paths(0), Nothing}, docs),
                          File.ReadAllBytes(outFiles(0)), File.ReadAllBytes(outFiles(1))}
             Assert.Equal(2, Pages(pdf))
             Assert.Equal("Ann", Fields(pdf).GetField("a.name"))

@@ -40,6 +40,11 @@ Public Class PdfToolsTests
             Assert.Equal("http://127.0.0.1/xfdf", action.GetAsDict(PdfName.F).GetAsString(PdfName.F).ToString())
             Assert.Equal(PdfAction.SUBMIT_XFDF, action.GetAsNumber(PdfName.Flags).IntValue)
         Next
+        For Each missing In {"nowhere", "name"}
+            Assert.Null(doc.Change_SubmitButtonURL(SaveTemp(form), "", missing, "http://127.0.0.1/xfdf", FDFDoc_Class.FDFType.xFDF))
+            Assert.Null(doc.Change_SubmitButtonURL(form, "", missing, "http://127.0.0.1/xfdf", FDFDoc_Class.FDFType.xFDF))
+            Assert.Null(doc.Change_SubmitButtonURL(New MemoryStream(form), "", missing, "http://127.0.0.1/xfdf", FDFDoc_Class.FDFType.xFDF))
+        Next
     End Sub
 
     <Fact>

@@ -39,6 +39,11 @@ Public Class XdpTests
         xml.LoadXml(doc.FDFSavetoStr(FDFDoc_Class.FDFType.XML))
         Assert.Equal("Pen", xml.DocumentElement("page1")("detail")("item").InnerText)
 
+        Assert.NotNull(doc.FDFData)
+        Assert.Contains("<item>Pen</item>", doc.XDPData)
+        doc.XDPData = "<form1/>"
+        Assert.Equal("<form1/>", doc.XDPData)
+
         Assert.False(doc.FDFHasErrors(), doc.FDFDocErrorsStr())
     End Sub
 
