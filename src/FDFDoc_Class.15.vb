@@ -588,11 +588,16 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
 
             xrqst = System.Net.WebRequest.Create(PDFPath)
             xresp = xrqst.GetResponse
-            xstmr = New StreamReader(xresp.GetResponseStream)
-            Return xstmr.ReadToEnd
+            ' The PDF is read in _defaultEncoding, which ExportByte writes back, so its binary
+            ' bytes are kept; the reader and the response are closed once it is read.
+            xstmr = New StreamReader(xresp.GetResponseStream, _defaultEncoding)
+            Dim mstr As String = xstmr.ReadToEnd
+            xstmr.Close()
+            xresp.Close()
+            Return mstr
         Else
             If File.Exists(PDFPath) Then
-                Return OpenFile(PDFPath)
+                Return _defaultEncoding.GetString(File.ReadAllBytes(PDFPath))
             Else
                 _FDFErrors.FDFAddError(FDFErrors.FDFErc.FDFErcFileSysErr, "Error: PDF File Not Found", "FDFDoc.PDFExportString", 1)
                 Return ""
@@ -645,14 +650,16 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
 
             xrqst = System.Net.WebRequest.Create(PDFPath)
             xresp = xrqst.GetResponse
-            xstmr = New StreamReader(xresp.GetResponseStream)
+            xstmr = New StreamReader(xresp.GetResponseStream, _defaultEncoding)
             Dim mstr As String
             mstr = xstmr.ReadToEnd
+            xstmr.Close()
+            xresp.Close()
             Return ExportBuffer(mstr)
         Else
             If File.Exists(PDFPath) Then
                 Dim mstr As String
-                mstr = OpenFile(PDFPath)
+                mstr = _defaultEncoding.GetString(File.ReadAllBytes(PDFPath))
                 Return ExportBuffer(mstr)
             Else
                 _FDFErrors.FDFAddError(FDFErrors.FDFErc.FDFErcFileSysErr, "Error: PDF File Not Found", "FDFDoc.PDFExportBuffer", 1)
@@ -676,15 +683,17 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
 
             xrqst = System.Net.WebRequest.Create(PDFPath)
             xresp = xrqst.GetResponse
-            xstmr = New StreamReader(xresp.GetResponseStream)
+            xstmr = New StreamReader(xresp.GetResponseStream, _defaultEncoding)
             Dim mstr As String
             mstr = xstmr.ReadToEnd
+            xstmr.Close()
+            xresp.Close()
             Return ExportByte(mstr)
 
         Else
             If File.Exists(PDFPath) Then
                 Dim mstr As String
-                mstr = OpenFile(PDFPath)
+                mstr = _defaultEncoding.GetString(File.ReadAllBytes(PDFPath))
                 Return ExportByte(mstr)
             Else
                 _FDFErrors.FDFAddError(FDFErrors.FDFErc.FDFErcFileSysErr, "Error: PDF File Not Found", "FDFDoc.PDFExportBuffer", 1)
@@ -700,7 +709,7 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
         'Description:   	check to see if the url is valid
         'History:	10/06/2006 : Created
         '////////////////////////////////////////////////////////////////////////////////
-        Dim xreg As New System.Text.RegularExpressions.Regex("^(ht|f)tp(s?)\:\/\/[0-9a-zA-Z]([-.\w]*[0-9a-zA-Z])*(:(0-9)*)*(\/?)([a-zA-Z0-9\-\.\?\,\'\/\\\+&amp;%\$#_]*)?$")
+        Dim xreg As New System.Text.RegularExpressions.Regex("^(ht|f)tp(s?)\:\/\/[0-9a-zA-Z]([-.\w]*[0-9a-zA-Z])*(:[0-9]*)*(\/?)([a-zA-Z0-9\-\.\?\,\'\/\\\+&amp;%\$#_=]*)?$")
         Return xreg.IsMatch(url)
     End Function
     ''' <summary>

@@ -525,7 +525,11 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
     End Function
 
     Public Function Determine_Type(ByVal PDFData As System.IO.Stream) As FDFType
-        Dim psResult As String = ReadStream_New(PDFData, False)
+        ' ReadStream_New closes the stream it reads, so it reads a copy and the PdfReader below
+        ' takes the copied bytes.
+        Dim PDFCopy As New MemoryStream
+        PDFData.CopyTo(PDFCopy)
+        Dim psResult As String = ReadStream_New(New MemoryStream(PDFCopy.ToArray()), False)
 
         If psResult.StartsWith("%FDF") = True Then
             Return FDFType.FDF
@@ -533,7 +537,7 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
             Try
                 Dim PDFReader As iTextSharp.text.pdf.PdfReader
                 Dim XFAForm As iTextSharp.text.pdf.XfaForm
-                PDFReader = New iTextSharp.text.pdf.PdfReader(PDFData)
+                PDFReader = New iTextSharp.text.pdf.PdfReader(PDFCopy.ToArray())
                 XFAForm = New iTextSharp.text.pdf.XfaForm(PDFReader)
 
                 Dim ba As Boolean = False

@@ -267,9 +267,7 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
 		'This does close the document - will most likely want some other action on a form however
 		'Setup and add the javascript action
 		Dim af As AcroFields
-		Dim jsAction As PdfAction = PdfAction.JavaScript("this.closeDoc(true);\r", myPDFStamer.Writer)
-		' Besides the button action, the script is also added at document level.
-		myPDFStamer.Writer.AddJavaScript(jsAction)
+		Dim jsAction As PdfAction = PdfAction.JavaScript("this.closeDoc(true);" & vbCr, myPDFStamer.Writer)
 
 		'Get the AcroFields object and find the button
 		af = myPDFStamer.AcroFields
@@ -278,7 +276,7 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
 		' There is no error handling here, so an unknown button name makes the next line throw to
 		' the caller.
 		fi = af.GetFieldItem(buttonName)
-		fi.widgets.Add(jsAction)
+		fi.GetWidget(0).Put(PdfName.A, jsAction)
 
 	End Sub
 

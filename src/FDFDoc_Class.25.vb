@@ -692,6 +692,7 @@ Partial Public Class FDFDoc_Class
         Try
             fs1.Write(FileBytes, 0, FileBytes.Length)
         Catch ex As Exception
+            _FDFErrors.FDFAddError(FDFErrors.FDFErc.FDFErcFileSysErr, ex)
             fs1.Close()
         Finally
             fs1.Close()
@@ -706,8 +707,9 @@ Partial Public Class FDFDoc_Class
     ''' <returns>Byte array.</returns>
     Public Function ReadFileToBytes(ByVal FilePath As String) As Byte()
         Dim buffer() As Byte
-        ' FileMode.Open throws before the Try when the file is missing.
-        Dim fs1 As New FileStream(FilePath, FileMode.Open)
+        ' FileMode.Open throws before the Try when the file is missing. The file is opened for
+        ' reading only, so read-only files and files others hold open for reading can be read.
+        Dim fs1 As New FileStream(FilePath, FileMode.Open, FileAccess.Read)
         ' A 0-byte file gives ReDim buffer(-1), an empty array. A file over Int32.MaxValue bytes
         ' makes CInt throw OverflowException.
         ReDim buffer(CInt(fs1.Length()) - 1)
@@ -814,9 +816,8 @@ Partial Public Class FDFDoc_Class
             Dim ps As New PdfStamper(pdfr1, pdfstream)
             ps.Writer.CloseStream = False
             ps.Close()
-            ' GetBuffer returns the stream's internal array, which can be longer than
-            ' pdfstream.Length. Any bytes past that length are zero.
-            Return pdfstream.GetBuffer()
+            ' ToArray returns only the pdfstream.Length bytes written, not the spare capacity.
+            Return pdfstream.ToArray()
         Catch ex As Exception
             ' If removing the rights fails, the PDF is re-stamped with its rights left in. A
             ' second failure returns Nothing.
@@ -827,7 +828,7 @@ Partial Public Class FDFDoc_Class
                 Dim ps As New PdfStamper(pdfr1, pdfstream)
                 ps.Writer.CloseStream = False
                 ps.Close()
-                Return pdfstream.GetBuffer()
+                Return pdfstream.ToArray()
             Catch exc As Exception
 
             End Try
@@ -852,7 +853,7 @@ Partial Public Class FDFDoc_Class
             Dim ps As New PdfStamper(pdfr1, pdfstream)
             ps.Writer.CloseStream = False
             ps.Close()
-            Return pdfstream.GetBuffer()
+            Return pdfstream.ToArray()
         Catch ex As Exception
             Return pdf2flatten
         End Try

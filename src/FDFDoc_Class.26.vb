@@ -29,7 +29,7 @@ Partial Public Class FDFDoc_Class
 
         ' Length is read outside the Try, so a stream that cannot report its length, or one over
         ' Integer.MaxValue bytes, throws to the caller.
-        PDFBuffer = New Byte(CInt(PDFFile.Length)) {}
+        PDFBuffer = New Byte(CInt(PDFFile.Length) - 1) {}
         Try
             ' A seekable stream is read from the start; a non-seekable one is read from its
             ' current position.
@@ -49,7 +49,7 @@ Partial Public Class FDFDoc_Class
             ' still be read after Close; without it the written PDF could not be collected.
             stamper.Writer.CloseStream = False
             stamper.Close()
-            output = CType(outS, MemoryStream).GetBuffer()
+            output = CType(outS, MemoryStream).ToArray()
             Return output
         Catch ex As Exception
             ' On any failure the caller gets back the bytes that were read, not an exception.
@@ -226,14 +226,14 @@ Partial Public Class FDFDoc_Class
                             If Me._FDF(j).struc_FDFFields.Count > 0 Then
                                 For Each xField In Me._FDF(j).struc_FDFFields
                                     If Not String_IsNullOrEmpty(xField.FieldName) Then
-                                        If FieldName.ToLower = xField.FieldName.ToLower Then 'If the fieldname already exist
+                                        If FieldName.ToLower = xField.FieldName.ToLower AndAlso xField.FieldNum = RepetableFieldNum Then 'If the fieldname already exist
                                             'change for new values
                                             xField.ImageBase64 = ConvertToBase64String(ImageFieldBytes)
                                             ' Replacing also forces the field to an enabled image
                                             ' field, whatever type it had before.
                                             xField.FieldEnabled = True
-                                            ' FieldNum takes the index parsed from the new name,
-                                            ' or 0 when the name has none.
+                                            ' The match also needs FieldNum to be the index parsed
+                                            ' from the new name, or 0 when the name has none.
                                             xField.FieldNum = RepetableFieldNum
                                             xField.FieldType = FieldType.FldLiveCycleImage
                                             xField.FieldValue.Clear()
@@ -356,7 +356,7 @@ Partial Public Class FDFDoc_Class
                             If Me._FDF(j).struc_FDFFields.Count > 0 Then
                                 For Each xField In Me._FDF(j).struc_FDFFields
                                     If Not String_IsNullOrEmpty(xField.FieldName) Then
-                                        If FieldName.ToLower = xField.FieldName.ToLower Then 'If the fieldname already exist
+                                        If FieldName.ToLower = xField.FieldName.ToLower AndAlso xField.FieldNum = RepetableFieldNum Then 'If the fieldname already exist
                                             'change for new values
                                             xField.ImageBase64 = ImageFieldStringBase64
                                             xField.FieldEnabled = True
@@ -501,7 +501,7 @@ Partial Public Class FDFDoc_Class
                             If Me._FDF(j).struc_FDFFields.Count > 0 Then
                                 For Each xField In Me._FDF(j).struc_FDFFields
                                     If Not String_IsNullOrEmpty(xField.FieldName) Then
-                                        If FieldName.ToLower = xField.FieldName.ToLower Then 'If the fieldname already exist
+                                        If FieldName.ToLower = xField.FieldName.ToLower AndAlso xField.FieldNum = RepetableFieldNum Then 'If the fieldname already exist
                                             'change for new values
                                             xField.FieldName = FieldName
                                             xField.ImageBase64 = xBase64
@@ -645,7 +645,7 @@ Partial Public Class FDFDoc_Class
                             If Me._FDF(j).struc_FDFFields.Count > 0 Then
                                 For Each xField In Me._FDF(j).struc_FDFFields
                                     If Not String_IsNullOrEmpty(xField.FieldName) Then
-                                        If FieldName.ToLower = xField.FieldName.ToLower Then 'If the fieldname already exist
+                                        If FieldName.ToLower = xField.FieldName.ToLower AndAlso xField.FieldNum = RepetableFieldNum Then 'If the fieldname already exist
                                             'change for new values
                                             xField.FieldName = FieldName
                                             xField.ImageBase64 = xBase64

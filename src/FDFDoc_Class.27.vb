@@ -427,10 +427,10 @@ Partial Public Class FDFDoc_Class
                                     'Replace Field
                                     For Each xField In _FDF.Item(_CurFDFDoc).struc_FDFFields
                                         If Not String_IsNullOrEmpty(xField.FieldName) Then
-                                            ' Replacement always ignores case and compares the
-                                            ' base name only. FieldNum and field type are not
-                                            ' checked, and only the first match is targeted.
-                                            If FieldName.ToLower = xField.FieldName.ToLower Then
+                                            ' Replacement ignores case and compares the base name
+                                            ' and FieldNum. Field type is not checked, and only the
+                                            ' first match is targeted.
+                                            If FieldName.ToLower = xField.FieldName.ToLower AndAlso xField.FieldNum = _FieldIndice Then
                                                 xField.ImageBase64 = ConvertToBase64String(ImageFieldBytes)
                                                 xField.FieldEnabled = True
                                                 xField.FieldNum = _FieldIndice
@@ -520,7 +520,7 @@ Partial Public Class FDFDoc_Class
                                     'Replace Field
                                     For Each xField In _FDF.Item(_CurFDFDoc).struc_FDFFields
                                         If Not String_IsNullOrEmpty(xField.FieldName) Then
-                                            If FieldName.ToLower = xField.FieldName.ToLower Then
+                                            If FieldName.ToLower = xField.FieldName.ToLower AndAlso xField.FieldNum = _FieldIndice Then
                                                 ' The Base64 text is stored as given; nothing here
                                                 ' decodes or checks it.
                                                 xField.ImageBase64 = ImageFieldStringBase64

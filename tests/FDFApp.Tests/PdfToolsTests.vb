@@ -22,11 +22,16 @@ Public Class PdfToolsTests
             For Each stripped In {doc.RemoveUsageRights_PDF(SaveTemp(form)), doc.RemoveUsageRights_PDF(form),
                                   doc.RemoveUsageRights_PDF(New MemoryStream(form)), doc.RemoveUsageRights_PDF(server.Url)}
                 Assert.False(doc.HasUsageRights_PDF(stripped))
+                Assert.Equal("%%EOF" & vbLf, Text.Encoding.ASCII.GetString(stripped, stripped.Length - 6, 6))
                 Assert.NotNull(Fields(stripped).GetFieldItem("name"))
             Next
         End Using
         Dim plain As Byte() = AcroForm()
         Assert.Same(plain, doc.RemoveUsageRights_PDF(plain))
+        Dim path As String = SaveTemp(plain)
+        Using held As New FileStream(path, FileMode.Open, FileAccess.Read, FileShare.Read)
+            Assert.Equal(plain, doc.ReadFileToBytes(path))
+        End Using
     End Sub
 
     <Fact>
@@ -58,8 +63,10 @@ Public Class PdfToolsTests
         Assert.Equal(FDFDoc_Class.FDFType.XPDF, doc.Determine_Type(XfaForm()))
         Assert.Equal(FDFDoc_Class.FDFType.PDF, doc.Determine_Type(SaveTemp(AcroForm())))
         Assert.Equal(FDFDoc_Class.FDFType.XPDF, doc.Determine_Type(SaveTemp(XfaForm())))
+        Assert.Equal(FDFDoc_Class.FDFType.XPDF, doc.Determine_Type(New MemoryStream(XfaForm())))
         Using server As New TestServer(XfaForm())
             Assert.Equal(FDFDoc_Class.FDFType.XPDF, doc.Determine_Type(server.Url))
+            Assert.Equal(FDFDoc_Class.FDFType.XPDF, doc.Determine_Type(server.Url & "?copy=1"))
         End Using
         Assert.False(doc.FDFHasErrors(), doc.FDFDocErrorsStr())
     End Sub
