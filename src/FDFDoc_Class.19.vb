@@ -698,10 +698,9 @@ CloseHere:
                                     If xField.ImageBase64 Is Nothing Then
 
                                     Else
-                                        ' IIf evaluates both arguments, so FieldValue must hold at
-                                        ' least one item. An empty list throws, and the whole
-                                        ' result becomes "".
-                                        strXML = strXML & "<" & xField.FieldName & " xfa:contentType=""" & IIf(String_IsNullOrEmpty(xField.FieldValue(0)) = True, "image/jpg", xField.FieldValue(0)) & """ href="""">"
+                                        ' An empty value list, or an empty first value, gives
+                                        ' "image/jpg".
+                                        strXML = strXML & "<" & xField.FieldName & " xfa:contentType=""" & If(xField.FieldValue.Count = 0 OrElse String_IsNullOrEmpty(xField.FieldValue(0)) = True, "image/jpg", xField.FieldValue(0)) & """ href="""">"
                                         strXML = strXML & xField.ImageBase64
                                         strXML = strXML & "</" & xField.FieldName & ">"
                                     End If
@@ -713,7 +712,7 @@ CloseHere:
                                     If xField.ImageBase64 Is Nothing Then
 
                                     Else
-                                        strXML = strXML & "<" & xField.FieldName & " xfa:contentType=""" & IIf(String_IsNullOrEmpty(xField.FieldValue(0)) = True, "image/jpg", xField.FieldValue(0)) & """ href="""">"
+                                        strXML = strXML & "<" & xField.FieldName & " xfa:contentType=""" & If(xField.FieldValue.Count = 0 OrElse String_IsNullOrEmpty(xField.FieldValue(0)) = True, "image/jpg", xField.FieldValue(0)) & """ href="""">"
                                         strXML = strXML & xField.ImageBase64
                                         strXML = strXML & "</" & xField.FieldName & ">"
                                     End If

@@ -41,7 +41,7 @@ Partial Public Class FDFDoc_Class
                             If Not fld.FieldName Is Nothing Then
                                 If fld.FieldType = FDFDoc_Class.FieldType.FldLiveCycleImage Then
                                     If Not fld.ImageBase64 Is Nothing Then ' for Livecycle Designer ES2
-                                        sXDP += "<" & fld.FieldName & " xfa:contentType=""" & (DirectCast(IIf(String_IsNullOrEmpty(fld.FieldValue(0)), "image/jpg", fld.FieldValue(0)), String)) & """ href="""">"
+                                        sXDP += "<" & fld.FieldName & " xfa:contentType=""" & (DirectCast(If(fld.FieldValue.Count = 0 OrElse String_IsNullOrEmpty(fld.FieldValue(0)), "image/jpg", fld.FieldValue(0)), String)) & """ href="""">"
                                         sXDP += fld.ImageBase64
                                         sXDP += ("</" & fld.FieldName & ">")
                                     End If
@@ -57,7 +57,7 @@ Partial Public Class FDFDoc_Class
                             Else
                                 If fld.FieldType = FDFDoc_Class.FieldType.FldLiveCycleImage Then
                                     If Not fld.ImageBase64 Is Nothing Then ' for Livecycle Designer ES2
-                                        sXDP += "<" & fld.FieldName & " xfa:contentType=""" & (DirectCast(IIf(String_IsNullOrEmpty(fld.FieldValue(0)), "image/jpg", fld.FieldValue(0)), String)) & """ href="""">"
+                                        sXDP += "<" & fld.FieldName & " xfa:contentType=""" & (DirectCast(If(fld.FieldValue.Count = 0 OrElse String_IsNullOrEmpty(fld.FieldValue(0)), "image/jpg", fld.FieldValue(0)), String)) & """ href="""">"
                                         sXDP += fld.ImageBase64
                                         sXDP += ("</" & fld.FieldName & ">")
                                     End If
@@ -96,7 +96,7 @@ Partial Public Class FDFDoc_Class
                             If Not fld.FieldName Is Nothing Then
                                 If fld.FieldType = FDFDoc_Class.FieldType.FldLiveCycleImage Then
                                     If Not fld.ImageBase64 Is Nothing Then ' for Livecycle Designer ES2
-                                        sXDP += "<" & fld.FieldName & " xfa:contentType=""" & (DirectCast(IIf(String_IsNullOrEmpty(fld.FieldValue(0)), "image/jpg", fld.FieldValue(0)), String)) & """ href="""">"
+                                        sXDP += "<" & fld.FieldName & " xfa:contentType=""" & (DirectCast(If(fld.FieldValue.Count = 0 OrElse String_IsNullOrEmpty(fld.FieldValue(0)), "image/jpg", fld.FieldValue(0)), String)) & """ href="""">"
                                         sXDP += fld.ImageBase64
                                         sXDP += ("</" & fld.FieldName & ">")
                                     End If
@@ -112,7 +112,7 @@ Partial Public Class FDFDoc_Class
                             Else
                                 If fld.FieldType = FDFDoc_Class.FieldType.FldLiveCycleImage Then
                                     If Not fld.ImageBase64 Is Nothing Then ' for Livecycle Designer ES2
-                                        sXDP += "<" & fld.FieldName & " xfa:contentType=""" & (DirectCast(IIf(String_IsNullOrEmpty(fld.FieldValue(0)), "image/jpg", fld.FieldValue(0)), String)) & """ href="""">"
+                                        sXDP += "<" & fld.FieldName & " xfa:contentType=""" & (DirectCast(If(fld.FieldValue.Count = 0 OrElse String_IsNullOrEmpty(fld.FieldValue(0)), "image/jpg", fld.FieldValue(0)), String)) & """ href="""">"
                                         sXDP += fld.ImageBase64
                                         sXDP += ("</" & fld.FieldName & ">")
                                     End If
@@ -193,15 +193,12 @@ Partial Public Class FDFDoc_Class
                             sPrevLevel = f.FormLevel.Split("/")
                             iEndLevel = sPrevLevel.Length
 
-                            ' A form opens only when its path is at least as deep as the previous
-                            ' one.
-                            If iEndLevel >= iPrevLevel Then
-                                sXDP = sXDP & "<" & f.FormName & ">"
-                                ReDim Preserve sPrevLevel(sPrevLevel.Length - 1)
-                                ' The last path segment is replaced by the form name, so the
-                                ' closing loop below emits the same names as the opening tags.
-                                sPrevLevel(sPrevLevel.Length - 1) = f.FormName
-                            End If
+                            ' Every written form opens its element, also after a deeper one.
+                            sXDP = sXDP & "<" & f.FormName & ">"
+                            ReDim Preserve sPrevLevel(sPrevLevel.Length - 1)
+                            ' The last path segment is replaced by the form name, so the
+                            ' closing loop below emits the same names as the opening tags.
+                            sPrevLevel(sPrevLevel.Length - 1) = f.FormName
 
                             strTemp = f.FormName
                             If f.struc_FDFFields.Count >= 1 Then
@@ -209,7 +206,7 @@ Partial Public Class FDFDoc_Class
                                     If Not fld.FieldName Is Nothing Then
                                         If fld.FieldType = FDFDoc_Class.FieldType.FldLiveCycleImage Then
                                             If Not fld.ImageBase64 Is Nothing Then ' for Livecycle Designer ES2
-                                                sXDP += "<" & fld.FieldName & " xfa:contentType=""" & (DirectCast(IIf(String_IsNullOrEmpty(fld.FieldValue(0)), "image/jpg", fld.FieldValue(0)), String)) & """ href="""">"
+                                                sXDP += "<" & fld.FieldName & " xfa:contentType=""" & (DirectCast(If(fld.FieldValue.Count = 0 OrElse String_IsNullOrEmpty(fld.FieldValue(0)), "image/jpg", fld.FieldValue(0)), String)) & """ href="""">"
                                                 sXDP += fld.ImageBase64
                                                 sXDP += ("</" & fld.FieldName & ">")
                                             End If
@@ -225,7 +222,7 @@ Partial Public Class FDFDoc_Class
                                     Else
                                         If fld.FieldType = FDFDoc_Class.FieldType.FldLiveCycleImage Then
                                             If Not fld.ImageBase64 Is Nothing Then ' for Livecycle Designer ES2
-                                                sXDP += "<" & fld.FieldName & " xfa:contentType=""" & (DirectCast(IIf(String_IsNullOrEmpty(fld.FieldValue(0)), "image/jpg", fld.FieldValue(0)), String)) & """ href="""">"
+                                                sXDP += "<" & fld.FieldName & " xfa:contentType=""" & (DirectCast(If(fld.FieldValue.Count = 0 OrElse String_IsNullOrEmpty(fld.FieldValue(0)), "image/jpg", fld.FieldValue(0)), String)) & """ href="""">"
                                                 sXDP += fld.ImageBase64
                                                 sXDP += ("</" & fld.FieldName & ">")
                                             End If
@@ -244,14 +241,16 @@ Partial Public Class FDFDoc_Class
                         Dim sNextLevel As String()
                         sNextLevel = New String() {}
 
-                        ' On the last entry the comparison uses its own depth, so every open level
-                        ' down to that depth is closed.
-                        If _FDF.Count - 1 > i Then
-                            sNextLevel = _FDF.Item(i + 1).FormLevel.Split("/")
+                        ' The next entry's level may still be unset; it then counts as depth 1, the
+                        ' depth its form name gets. On the last entry, or when the next one was
+                        ' already written as a subform above, every open level is closed, down to
+                        ' depth 1.
+                        If _FDF.Count - 1 > i AndAlso Not _FDF.Item(i + 1).WrittenXDP Then
+                            sNextLevel = (_FDF.Item(i + 1).FormLevel & "").Split("/")
                             iNextNodes = sNextLevel.Length
                         Else
                             sNextLevel = _FDF.Item(i).FormLevel.Split("/")
-                            iNextNodes = sNextLevel.Length
+                            iNextNodes = 1
                         End If
 
                         ' Closes from the current depth down to the next entry's depth. For
@@ -264,9 +263,10 @@ Partial Public Class FDFDoc_Class
                         End If
                     End If
                     ' The entry is marked written even when it had no fields and was skipped.
+                    ' FDFDoc is a class, so the flag reaches the list entry without storing it
+                    ' back, which would end the For Each over _FDF.
                     locForm = _FDF.Item(i)
                     locForm.WrittenXDP = True
-                    _FDF.Item(i) = locForm
                     i = i + 1
                 Next
 
@@ -352,8 +352,8 @@ Partial Public Class FDFDoc_Class
                                                     If Not fld.ImageBase64 Is Nothing Then ' for Livecycle Designer ES2
                                                         ' The XML output uses a plain contentType attribute,
                                                         ' unlike the xfa:contentType of the XDP writers. An
-                                                        ' empty first value falls back to "image/jpg".
-                                                        sXDP += "<" & fld.FieldName & " contentType=""" & (DirectCast(IIf(String_IsNullOrEmpty(fld.FieldValue(0)), "image/jpg", fld.FieldValue(0)), String)) & """ href="""">"
+                                                        ' empty or missing first value falls back to "image/jpg".
+                                                        sXDP += "<" & fld.FieldName & " contentType=""" & (DirectCast(If(fld.FieldValue.Count = 0 OrElse String_IsNullOrEmpty(fld.FieldValue(0)), "image/jpg", fld.FieldValue(0)), String)) & """ href="""">"
                                                         sXDP += fld.ImageBase64
                                                         sXDP += ("</" & fld.FieldName & ">")
                                                     End If
@@ -371,7 +371,7 @@ Partial Public Class FDFDoc_Class
                                             Else
                                                 If fld.FieldType = FDFDoc_Class.FieldType.FldLiveCycleImage Then
                                                     If Not fld.ImageBase64 Is Nothing Then ' for Livecycle Designer ES2
-                                                        sXDP += "<" & fld.FieldName & " contentType=""" & (DirectCast(IIf(String_IsNullOrEmpty(fld.FieldValue(0)), "image/jpg", fld.FieldValue(0)), String)) & """ href="""">"
+                                                        sXDP += "<" & fld.FieldName & " contentType=""" & (DirectCast(If(fld.FieldValue.Count = 0 OrElse String_IsNullOrEmpty(fld.FieldValue(0)), "image/jpg", fld.FieldValue(0)), String)) & """ href="""">"
                                                         sXDP += fld.ImageBase64
                                                         sXDP += ("</" & fld.FieldName & ">")
                                                     End If
@@ -400,11 +400,10 @@ Partial Public Class FDFDoc_Class
                                         Err.Clear()
                                     End Try
 
-                                    ' A closing tag is written only when this level differs,
-                                    ' ignoring case, from the previous entry's level. It is never
-                                    ' written for "root" or "form1", which keeps it in step with
-                                    ' the opening rule.
-                                    If _FDF.Item(iLevel).FormLevel.ToLower <> sPrevFormLevel.ToLower AndAlso ((_FDF.Item(iLevel).FormName <> "root") And (_FDF.Item(iLevel).FormName <> "form1")) Then
+                                    ' A closing tag is written for every form but "root" and
+                                    ' "form1", in step with the opening rule, also when the
+                                    ' previous entry had the same level.
+                                    If (_FDF.Item(iLevel).FormName <> "root") And (_FDF.Item(iLevel).FormName <> "form1") Then
                                         sXDP += "</" & ReplaceBracketsString(_FDF.Item(iLevel).FormName) & ">"
                                         _FDF.Item(iLevel).WrittenXDP = True
                                     End If

@@ -85,10 +85,10 @@ Partial Public Class FDFDoc_Class
                                             If field.FieldType = FieldType.FldLiveCycleImage Then
                                                 If Not (field.ImageBase64 Is Nothing) Then
                                                     ' The content type is taken from the first value and
-                                                    ' defaults to image/jpg when that is empty. The href
+                                                    ' defaults to image/jpg when that is empty or missing. The href
                                                     ' attribute stays empty because the image travels
                                                     ' inline as base64 text.
-                                                    xmlSubForms &= "<" & field.FieldName & " contentType=""" & IIf([String].IsNullOrEmpty(field.FieldValue.Item(0)), "image/jpg", field.FieldValue.Item(0)) & """ href=""" & """>"
+                                                    xmlSubForms &= "<" & field.FieldName & " contentType=""" & If(field.FieldValue.Count = 0 OrElse [String].IsNullOrEmpty(field.FieldValue.Item(0)), "image/jpg", field.FieldValue.Item(0)) & """ href=""" & """>"
                                                     xmlSubForms &= field.ImageBase64
 
                                                     xmlSubForms &= "</" & field.FieldName & ">"
@@ -110,7 +110,7 @@ Partial Public Class FDFDoc_Class
                                             End If
                                         ElseIf field.FieldType = FieldType.FldLiveCycleImage Then
                                             If Not (field.ImageBase64 Is Nothing) Then
-                                                xmlSubForms &= "<" & field.FieldName & " contentType=""" & IIf([String].IsNullOrEmpty(field.FieldValue.Item(0)), "image/jpg", field.FieldValue.Item(0)) & """ href=""" & """>"
+                                                xmlSubForms &= "<" & field.FieldName & " contentType=""" & If(field.FieldValue.Count = 0 OrElse [String].IsNullOrEmpty(field.FieldValue.Item(0)), "image/jpg", field.FieldValue.Item(0)) & """ href=""" & """>"
                                                 xmlSubForms &= field.ImageBase64
 
                                                 xmlSubForms &= "</" & field.FieldName & ">"
@@ -216,7 +216,7 @@ Partial Public Class FDFDoc_Class
                                         If Not (field.FieldName Is Nothing) Then
                                             If field.FieldType = FieldType.FldLiveCycleImage Then
                                                 If Not (field.ImageBase64 Is Nothing) Then
-                                                    xmlSubForms &= "<" & field.FieldName & " contentType=""" & IIf([String].IsNullOrEmpty(field.FieldValue.Item(0)), "image/jpg", field.FieldValue.Item(0)) & """ href=""" & """>"
+                                                    xmlSubForms &= "<" & field.FieldName & " contentType=""" & If(field.FieldValue.Count = 0 OrElse [String].IsNullOrEmpty(field.FieldValue.Item(0)), "image/jpg", field.FieldValue.Item(0)) & """ href=""" & """>"
                                                     xmlSubForms &= field.ImageBase64
 
                                                     xmlSubForms &= "</" & field.FieldName & ">"
@@ -233,7 +233,7 @@ Partial Public Class FDFDoc_Class
                                             End If
                                         ElseIf field.FieldType = FieldType.FldLiveCycleImage Then
                                             If Not (field.ImageBase64 Is Nothing) Then
-                                                xmlSubForms &= "<" & field.FieldName & " contentType=""" & IIf([String].IsNullOrEmpty(field.FieldValue.Item(0)), "image/jpg", field.FieldValue.Item(0)) & """ href=""" & """>"
+                                                xmlSubForms &= "<" & field.FieldName & " contentType=""" & If(field.FieldValue.Count = 0 OrElse [String].IsNullOrEmpty(field.FieldValue.Item(0)), "image/jpg", field.FieldValue.Item(0)) & """ href=""" & """>"
                                                 xmlSubForms &= field.ImageBase64
 
                                                 xmlSubForms &= "</" & field.FieldName & ">"
@@ -324,7 +324,7 @@ Partial Public Class FDFDoc_Class
                                                 If Not (field.ImageBase64 Is Nothing) Then
                                                     ' Same default of image/jpg and empty href as the
                                                     ' XML writer, but with the xfa-prefixed attribute.
-                                                    xmlSubForms &= "<" & field.FieldName & " xfa:contentType=""" & IIf([String].IsNullOrEmpty(field.FieldValue.Item(0)), "image/jpg", field.FieldValue.Item(0)) & """ href=""" & """>"
+                                                    xmlSubForms &= "<" & field.FieldName & " xfa:contentType=""" & If(field.FieldValue.Count = 0 OrElse [String].IsNullOrEmpty(field.FieldValue.Item(0)), "image/jpg", field.FieldValue.Item(0)) & """ href=""" & """>"
                                                     xmlSubForms &= field.ImageBase64
 
                                                     xmlSubForms &= "</" & field.FieldName & ">"
@@ -341,7 +341,7 @@ Partial Public Class FDFDoc_Class
                                             End If
                                         ElseIf field.FieldType = FieldType.FldLiveCycleImage Then
                                             If Not (field.ImageBase64 Is Nothing) Then
-                                                xmlSubForms &= "<" & field.FieldName & " xfa:contentType=""" & IIf([String].IsNullOrEmpty(field.FieldValue.Item(0)), "image/jpg", field.FieldValue.Item(0)) & """ href=""" & """>"
+                                                xmlSubForms &= "<" & field.FieldName & " xfa:contentType=""" & If(field.FieldValue.Count = 0 OrElse [String].IsNullOrEmpty(field.FieldValue.Item(0)), "image/jpg", field.FieldValue.Item(0)) & """ href=""" & """>"
                                                 xmlSubForms &= field.ImageBase64
 
                                                 xmlSubForms &= "</" & field.FieldName & ">"
@@ -424,7 +424,7 @@ Partial Public Class FDFDoc_Class
                                         If Not (field.FieldName Is Nothing) Then
                                             If field.FieldType = FieldType.FldLiveCycleImage Then
                                                 If Not (field.ImageBase64 Is Nothing) Then
-                                                    xmlSubForms &= "<" & field.FieldName & " xfa:contentType=""" & IIf([String].IsNullOrEmpty(field.FieldValue.Item(0)), "image/jpg", field.FieldValue.Item(0)) & """ href=""" & """>"
+                                                    xmlSubForms &= "<" & field.FieldName & " xfa:contentType=""" & If(field.FieldValue.Count = 0 OrElse [String].IsNullOrEmpty(field.FieldValue.Item(0)), "image/jpg", field.FieldValue.Item(0)) & """ href=""" & """>"
                                                     xmlSubForms &= field.ImageBase64
 
                                                     xmlSubForms &= "</" & field.FieldName & ">"
@@ -441,7 +441,7 @@ Partial Public Class FDFDoc_Class
                                             End If
                                         ElseIf field.FieldType = FieldType.FldLiveCycleImage Then
                                             If Not (field.ImageBase64 Is Nothing) Then
-                                                xmlSubForms &= "<" & field.FieldName & " xfa:contentType=""" & IIf([String].IsNullOrEmpty(field.FieldValue.Item(0)), "image/jpg", field.FieldValue.Item(0)) & """ href=""" & """>"
+                                                xmlSubForms &= "<" & field.FieldName & " xfa:contentType=""" & If(field.FieldValue.Count = 0 OrElse [String].IsNullOrEmpty(field.FieldValue.Item(0)), "image/jpg", field.FieldValue.Item(0)) & """ href=""" & """>"
                                                 xmlSubForms &= field.ImageBase64
 
                                                 xmlSubForms &= "</" & field.FieldName & ">"
@@ -494,7 +494,7 @@ Partial Public Class FDFDoc_Class
                                             If Not (field.FieldName Is Nothing) Then
                                                 If field.FieldType = FieldType.FldLiveCycleImage Then
                                                     If Not (field.ImageBase64 Is Nothing) Then
-                                                        xmlSubForms &= "<" & field.FieldName & " xfa:contentType=""" & IIf([String].IsNullOrEmpty(field.FieldValue.Item(0)), "image/jpg", field.FieldValue.Item(0)) & """ href=""" & """>"
+                                                        xmlSubForms &= "<" & field.FieldName & " xfa:contentType=""" & If(field.FieldValue.Count = 0 OrElse [String].IsNullOrEmpty(field.FieldValue.Item(0)), "image/jpg", field.FieldValue.Item(0)) & """ href=""" & """>"
                                                         xmlSubForms &= field.ImageBase64
 
                                                         xmlSubForms &= "</" & field.FieldName & ">"
@@ -511,7 +511,7 @@ Partial Public Class FDFDoc_Class
                                                 End If
                                             ElseIf field.FieldType = FieldType.FldLiveCycleImage Then
                                                 If Not (field.ImageBase64 Is Nothing) Then
-                                                    xmlSubForms &= "<" & field.FieldName & " xfa:contentType=""" & IIf([String].IsNullOrEmpty(field.FieldValue.Item(0)), "image/jpg", field.FieldValue.Item(0)) & """ href=""" & """>"
+                                                    xmlSubForms &= "<" & field.FieldName & " xfa:contentType=""" & If(field.FieldValue.Count = 0 OrElse [String].IsNullOrEmpty(field.FieldValue.Item(0)), "image/jpg", field.FieldValue.Item(0)) & """ href=""" & """>"
                                                     xmlSubForms &= field.ImageBase64
 
                                                     xmlSubForms &= "</" & field.FieldName & ">"

@@ -42,9 +42,9 @@ Partial Public Class FDFDoc_Class
 
                     ' A child contains the parent path and sits exactly one segment deeper.
                     ' For example, formLevel "root/a" (2 segments) takes "root/a/b" (3
-                    ' segments) but not "root/a/b/c" (4). IndexOf matches the parent path
-                    ' anywhere in the level, not only at the start.
-                    If (XFADoc.FormLevel.IndexOf(formLevel) >= 0) And (XFADoc.FormLevel.Split("/").Length = formLevel.Split("/").Length + 1) Then
+                    ' segments) but not "root/a/b/c" (4), nor "root/ab/c", since the level
+                    ' must start with the parent path and a "/".
+                    If (XFADoc.FormLevel.StartsWith(formLevel & "/")) And (XFADoc.FormLevel.Split("/").Length = formLevel.Split("/").Length + 1) Then
                         ' A form with no fields writes no element, and its nested subforms are
                         ' not written from here either.
                         If XFADoc.struc_FDFFields.Count > 0 Then
@@ -66,7 +66,7 @@ Partial Public Class FDFDoc_Class
                                                     ' The content type comes from the field's first
                                                     ' value and defaults to image/jpg. The Base64 text
                                                     ' is written as the element body as it is.
-                                                    XDPstr &= "<" & FDFField.FieldName & " xfa:contentType=""" & IIf(String_IsNullOrEmpty(FDFField.FieldValue(0)), "image/jpg", FDFField.FieldValue(0)) & """ href="""">"
+                                                    XDPstr &= "<" & FDFField.FieldName & " xfa:contentType=""" & If(FDFField.FieldValue.Count = 0 OrElse String_IsNullOrEmpty(FDFField.FieldValue(0)), "image/jpg", FDFField.FieldValue(0)) & """ href="""">"
                                                     XDPstr &= FDFField.ImageBase64
                                                     XDPstr &= "</" & FDFField.FieldName & ">"
                                                 End If
@@ -85,7 +85,7 @@ Partial Public Class FDFDoc_Class
                                         Else
                                             If FDFField.FieldType = FieldType.FldLiveCycleImage Then
                                                 If Not FDFField.ImageBase64 Is Nothing Then
-                                                    XDPstr &= "<" & FDFField.FieldName & " xfa:contentType=""" & IIf(String_IsNullOrEmpty(FDFField.FieldValue(0)), "image/jpg", FDFField.FieldValue(0)) & """ href="""">"
+                                                    XDPstr &= "<" & FDFField.FieldName & " xfa:contentType=""" & If(FDFField.FieldValue.Count = 0 OrElse String_IsNullOrEmpty(FDFField.FieldValue(0)), "image/jpg", FDFField.FieldValue(0)) & """ href="""">"
                                                     XDPstr &= FDFField.ImageBase64
                                                     XDPstr &= "</" & FDFField.FieldName & ">"
                                                 End If
@@ -204,13 +204,15 @@ Partial Public Class FDFDoc_Class
                 End If
             Catch ex As Exception
                 ' On failure, the AcroFields merge is tried once more. When there are no
-                ' fields, the error is dropped and the output carries no new data. A second
-                ' failure goes to the outer handler.
+                ' fields, or the retry fails too, the error goes to the outer handler, which
+                ' records it and returns Nothing.
                 If stamper.AcroFields.Fields.Count > 0 Then
                     With stamper.AcroFields
                         .IsGoingTobeFlattened(Flatten)
                         .MergeXfaData(xfaDataElement)
                     End With
+                Else
+                    Throw
                 End If
             End Try
             ' Flattening is carried out during Close, after the data has been merged.
@@ -288,6 +290,8 @@ Partial Public Class FDFDoc_Class
                         .IsGoingTobeFlattened(Flatten)
                         .MergeXfaData(xfaDataElement)
                     End With
+                Else
+                    Throw
                 End If
             End Try
 
@@ -360,6 +364,8 @@ Partial Public Class FDFDoc_Class
                         .IsGoingTobeFlattened(Flatten)
                         .MergeXfaData(xfaDataElement)
                     End With
+                Else
+                    Throw
                 End If
             End Try
 
@@ -432,6 +438,8 @@ Partial Public Class FDFDoc_Class
                         .IsGoingTobeFlattened(Flatten)
                         .MergeXfaData(xfaDataElement)
                     End With
+                Else
+                    Throw
                 End If
             End Try
             stamper.FormFlattening = Flatten
@@ -454,11 +462,11 @@ Partial Public Class FDFDoc_Class
 
     End Function
     ''' <summary>
-    ''' Fills a PDF given by path and encrypts it. Unlike the other encrypting overloads, the
-    ''' defaults are 40-bit strength and Permissions 0, which grants none of the optional
+    ''' Fills a PDF given by path and encrypts it. As in the other encrypting overloads, the
+    ''' default strength is 128 bits; Permissions defaults to 0, which grants none of the optional
     ''' permissions. The path is used as given, with no FDFGetFile fallback.
     ''' </summary>
-    Public Function PDFMergeXDP2Buf(PDFForm As String, OpenPassword As String, ModificationPassword As String, Optional Permissions As Integer = 0, Optional ByVal Flatten As Boolean = False, Optional ByVal EncryptionStrength As EncryptionStrength = EncryptionStrength.STRENGTH40BITS, Optional ByVal ownerPassword As String = "") As Byte()
+    Public Function PDFMergeXDP2Buf(PDFForm As String, OpenPassword As String, ModificationPassword As String, Optional Permissions As Integer = 0, Optional ByVal Flatten As Boolean = False, Optional ByVal EncryptionStrength As EncryptionStrength = EncryptionStrength.STRENGTH128BITS, Optional ByVal ownerPassword As String = "") As Byte()
 
         Dim pdfReader As PdfReader
         If String_IsNullOrEmpty(ownerPassword) Then
@@ -504,6 +512,8 @@ Partial Public Class FDFDoc_Class
                         .IsGoingTobeFlattened(Flatten)
                         .MergeXfaData(xfaDataElement)
                     End With
+                Else
+                    Throw
                 End If
             End Try
             stamper.FormFlattening = Flatten
@@ -571,6 +581,8 @@ Partial Public Class FDFDoc_Class
                         .IsGoingTobeFlattened(Flatten)
                         .MergeXfaData(xfaDataElement)
                     End With
+                Else
+                    Throw
                 End If
             End Try
             stamper.FormFlattening = Flatten
@@ -640,6 +652,8 @@ Partial Public Class FDFDoc_Class
                         .IsGoingTobeFlattened(Flatten)
                         .MergeXfaData(xfaDataElement)
                     End With
+                Else
+                    Throw
                 End If
             End Try
             stamper.FormFlattening = Flatten

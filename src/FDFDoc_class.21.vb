@@ -100,10 +100,9 @@ Partial Public Class FDFDoc_Class
                                                     If (Not resField.ImageBase64 Is Nothing) Then
                                                         strFields &= "<" & resField.FieldName & " xfa:contentType="""
                                                         ' For image fields FieldValue(0) holds the content
-                                                        ' type, and an empty entry falls back to
-                                                        ' "image/jpg". IIf evaluates both branches, so
-                                                        ' FieldValue(0) is read either way and must exist.
-                                                        strFields &= IIf(String_IsNullOrEmpty(resField.FieldValue(0)), "image/jpg", resField.FieldValue(0))
+                                                        ' type, and an empty or missing entry falls back to
+                                                        ' "image/jpg".
+                                                        strFields &= If(resField.FieldValue.Count = 0 OrElse String_IsNullOrEmpty(resField.FieldValue(0)), "image/jpg", resField.FieldValue(0))
                                                         ' The empty href keeps the image inline, with the
                                                         ' Base64 text as the element content.
                                                         strFields &= """ href="""">"
@@ -115,7 +114,7 @@ Partial Public Class FDFDoc_Class
                                                 If (resField.FieldType = FieldType.FldLiveCycleImage) Then
                                                     If (Not resField.ImageBase64 Is Nothing) Then
                                                         strFields &= "<" & resField.FieldName & " xfa:contentType="""
-                                                        strFields &= IIf(String_IsNullOrEmpty(resField.FieldValue(0)), "image/jpg", resField.FieldValue(0))
+                                                        strFields &= If(resField.FieldValue.Count = 0 OrElse String_IsNullOrEmpty(resField.FieldValue(0)), "image/jpg", resField.FieldValue(0))
                                                         strFields &= """ href="""">"
                                                         strFields &= resField.ImageBase64
                                                         strFields &= "</" & resField.FieldName & ">"
@@ -162,21 +161,19 @@ Partial Public Class FDFDoc_Class
                                         Err.Clear()
                                     End Try
 
-                                    ' The closing tag is written only when this level differs,
-                                    ' ignoring case, from the last one written. WrittenXDP is set
-                                    ' here only for forms that got a wrapper; the loop after this
-                                    ' flags every record anyway.
-                                    If _FDF(writeFormPtr).FormLevel.ToLower <> LastFormName.ToLower Then
-                                        If _FDF(writeFormPtr).FormName <> "root" And
-                                            _FDF(writeFormPtr).FormName <> "form1" Then
-                                            strFields += "</" & ReplaceBracketsString(_FDF(writeFormPtr).FormName) & ">"
+                                    ' The closing tag follows the opening rule, so every wrapper
+                                    ' that was opened is closed, also when the last record had the
+                                    ' same level. WrittenXDP is set here only for forms that got a
+                                    ' wrapper; the loop after this flags every record anyway.
+                                    If _FDF(writeFormPtr).FormName <> "root" And
+                                        _FDF(writeFormPtr).FormName <> "form1" Then
+                                        strFields += "</" & ReplaceBracketsString(_FDF(writeFormPtr).FormName) & ">"
 
-                                            _FDF(writeFormPtr).WrittenXDP = True
-                                        End If
-
+                                        _FDF(writeFormPtr).WrittenXDP = True
                                     End If
-                                    ' LastFormName carries this level into the comparison for the
-                                    ' next written record.
+
+                                    ' LastFormName carries this level on to the next written
+                                    ' record.
                                     LastFormName = _FDF(writeFormPtr).FormLevel
                                     CurrentFormLevel = _FDF(writeFormPtr).FormLevel
                                 End Try
@@ -294,7 +291,7 @@ Partial Public Class FDFDoc_Class
                                                 If (resField.FieldType = FieldType.FldLiveCycleImage) Then
                                                     If (Not resField.ImageBase64 Is Nothing) Then
                                                         strFields &= "<" & resField.FieldName & " xfa:contentType="""
-                                                        strFields &= IIf(String_IsNullOrEmpty(resField.FieldValue(0)), "image/jpg", resField.FieldValue(0))
+                                                        strFields &= If(resField.FieldValue.Count = 0 OrElse String_IsNullOrEmpty(resField.FieldValue(0)), "image/jpg", resField.FieldValue(0))
                                                         strFields &= """ href="""">"
                                                         strFields &= resField.ImageBase64
                                                         strFields &= "</" & resField.FieldName & ">"
@@ -304,7 +301,7 @@ Partial Public Class FDFDoc_Class
                                                 If (resField.FieldType = FieldType.FldLiveCycleImage) Then
                                                     If (Not resField.ImageBase64 Is Nothing) Then
                                                         strFields &= "<" & resField.FieldName & " xfa:contentType="""
-                                                        strFields &= IIf(String_IsNullOrEmpty(resField.FieldValue(0)), "image/jpg", resField.FieldValue(0))
+                                                        strFields &= If(resField.FieldValue.Count = 0 OrElse String_IsNullOrEmpty(resField.FieldValue(0)), "image/jpg", resField.FieldValue(0))
                                                         strFields &= """ href="""">"
                                                         strFields &= resField.ImageBase64
                                                         strFields &= "</" & resField.FieldName & ">"
@@ -435,7 +432,7 @@ Partial Public Class FDFDoc_Class
                                                 If (resField.FieldType = FieldType.FldLiveCycleImage) Then
                                                     If (Not resField.ImageBase64 Is Nothing) Then
                                                         strFields &= "<" & resField.FieldName & " xfa:contentType="""
-                                                        strFields &= IIf(String_IsNullOrEmpty(resField.FieldValue(0)), "image/jpg", resField.FieldValue(0))
+                                                        strFields &= If(resField.FieldValue.Count = 0 OrElse String_IsNullOrEmpty(resField.FieldValue(0)), "image/jpg", resField.FieldValue(0))
                                                         strFields &= """ href="""">"
                                                         strFields &= resField.ImageBase64
                                                         strFields &= "</" & resField.FieldName & ">"
@@ -445,7 +442,7 @@ Partial Public Class FDFDoc_Class
                                                 If (resField.FieldType = FieldType.FldLiveCycleImage) Then
                                                     If (Not resField.ImageBase64 Is Nothing) Then
                                                         strFields &= "<" & resField.FieldName & " xfa:contentType="""
-                                                        strFields &= IIf(String_IsNullOrEmpty(resField.FieldValue(0)), "image/jpg", resField.FieldValue(0))
+                                                        strFields &= If(resField.FieldValue.Count = 0 OrElse String_IsNullOrEmpty(resField.FieldValue(0)), "image/jpg", resField.FieldValue(0))
                                                         strFields &= """ href="""">"
                                                         strFields &= resField.ImageBase64
                                                         strFields &= "</" & resField.FieldName & ">"
@@ -586,7 +583,7 @@ Partial Public Class FDFDoc_Class
                                                 If (resField.FieldType = FieldType.FldLiveCycleImage) Then
                                                     If (Not resField.ImageBase64 Is Nothing) Then
                                                         strFields &= "<" & resField.FieldName & " xfa:contentType="""
-                                                        strFields &= IIf(String_IsNullOrEmpty(resField.FieldValue(0)), "image/jpg", resField.FieldValue(0))
+                                                        strFields &= If(resField.FieldValue.Count = 0 OrElse String_IsNullOrEmpty(resField.FieldValue(0)), "image/jpg", resField.FieldValue(0))
                                                         strFields &= """ href="""">"
                                                         strFields &= resField.ImageBase64
                                                         strFields &= "</" & resField.FieldName & ">"
@@ -596,7 +593,7 @@ Partial Public Class FDFDoc_Class
                                                 If (resField.FieldType = FieldType.FldLiveCycleImage) Then
                                                     If (Not resField.ImageBase64 Is Nothing) Then
                                                         strFields &= "<" & resField.FieldName & " xfa:contentType="""
-                                                        strFields &= IIf(String_IsNullOrEmpty(resField.FieldValue(0)), "image/jpg", resField.FieldValue(0))
+                                                        strFields &= If(resField.FieldValue.Count = 0 OrElse String_IsNullOrEmpty(resField.FieldValue(0)), "image/jpg", resField.FieldValue(0))
                                                         strFields &= """ href="""">"
                                                         strFields &= resField.ImageBase64
                                                         strFields &= "</" & resField.FieldName & ">"

@@ -66,12 +66,12 @@ Public Module TestPdfs
 
     ''' <summary>
     ''' A PDF with an XFA packet whose template has a root subform "form1" holding fields "name" and
-    ''' "city", and empty datasets; its AcroForm holds the fields of AcroForm() or none.
+    ''' "city", and empty datasets or none; its AcroForm holds the fields of AcroForm() or none.
     ''' </summary>
-    Public Function XfaForm(Optional ByVal withAcroFields As Boolean = True) As Byte()
+    Public Function XfaForm(Optional ByVal withAcroFields As Boolean = True, Optional ByVal withDatasets As Boolean = True) As Byte()
         Dim xdp As String = "<xdp:xdp xmlns:xdp=""http://ns.adobe.com/xdp/"">" &
             "<template xmlns=""http://www.xfa.org/schema/xfa-template/2.5/""><subform name=""form1""><field name=""name""/><field name=""city""/></subform></template>" &
-            "<xfa:datasets xmlns:xfa=""http://www.xfa.org/schema/xfa-data/1.0/""><xfa:data><form1><name/><city/></form1></xfa:data></xfa:datasets></xdp:xdp>"
+            If(withDatasets, "<xfa:datasets xmlns:xfa=""http://www.xfa.org/schema/xfa-data/1.0/""><xfa:data><form1><name/><city/></form1></xfa:data></xfa:datasets>", "") & "</xdp:xdp>"
         Dim reader As New PdfReader(If(withAcroFields, AcroForm(), Blank()))
         Using ms As New MemoryStream
             Dim stamper As New PdfStamper(reader, ms)

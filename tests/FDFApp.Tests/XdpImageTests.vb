@@ -71,6 +71,26 @@ Public Class XdpImageTests
         Assert.Equal(base64, logo.InnerText)
         Assert.Equal("image/png", logo.GetAttribute("contentType", "http://www.xfa.org/schema/xfa-data/1.0/"))
         Assert.False(doc.FDFHasErrors(), doc.FDFDocErrorsStr())
+
+        ' An image field handed in without a content type is written as image/jpg, in a form and
+        ' in its subform.
+        Dim plain As New FDFDoc_Class
+        Dim bare As New FDFDoc_Class.FDFField
+        bare.FieldName = "seal"
+        bare.FieldType = FDFDoc_Class.FieldType.FldLiveCycleImage
+        bare.ImageBase64 = "AQID"
+        plain.XDPAddForm("form1", "form.pdf")
+        plain.FDFFields = {bare}
+        plain.XDPAddSubForm("page1", "form.pdf")
+        plain.FDFFields = {bare}
+        Dim xfa As String = "http://www.xfa.org/schema/xfa-data/1.0/"
+        xdp.LoadXml(plain.FDFSavetoStr(FDFDoc_Class.FDFType.XDP))
+        Dim data As XmlNode = xdp.GetElementsByTagName("xfa:data")(0).FirstChild
+        Assert.Equal({"image/jpg", "image/jpg"}, {data("seal").GetAttribute("contentType", xfa), data("page1")("seal").GetAttribute("contentType", xfa)})
+        xdp.LoadXml(plain.FDFSavetoStr(FDFDoc_Class.FDFType.XML))
+        data = xdp.DocumentElement
+        Assert.Equal({"image/jpg", "image/jpg"}, {data("seal").GetAttribute("contentType"), data("page1")("seal").GetAttribute("contentType")})
+        Assert.False(plain.FDFHasErrors(), plain.FDFDocErrorsStr())
     End Sub
 
     <Fact>

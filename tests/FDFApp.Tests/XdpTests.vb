@@ -43,8 +43,18 @@ Public Class XdpTests
         Assert.Contains("<item>Pen</item>", doc.XDPData)
         doc.XDPData = "<form1/>"
         Assert.Equal("<form1/>", doc.XDPData)
-
         Assert.False(doc.FDFHasErrors(), doc.FDFDocErrorsStr())
+
+        ' Forms that repeat one level are each closed.
+        Dim orders As New FDFDoc_Class
+        For Each value In {"1", "2"}
+            orders.XDPAddSubForm({"order"}, "form.pdf")
+            orders.XDPAddField("qty", value)
+        Next
+        For Each xType In {FDFDoc_Class.FDFType.XDP, FDFDoc_Class.FDFType.XML}
+            xml.LoadXml(orders.FDFSavetoStr(xType))
+            Assert.Equal({"1", "2"}, xml.GetElementsByTagName("order").Cast(Of XmlNode).Select(Function(n) n("qty").InnerText))
+        Next
     End Sub
 
     <Fact>

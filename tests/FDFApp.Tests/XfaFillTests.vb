@@ -50,8 +50,13 @@ Public Class XfaFillTests
             Assert.ThrowsAny(Of Exception)(Function() New PdfReader(pdf))
             Assert.Equal("Oslo", XfaData(pdf, "open")("city").InnerText)
         Next
+        Assert.Equal(PdfWriter.STANDARD_ENCRYPTION_128, OpenPdf(locked(2), "open").GetCryptoMode() And 7)
         Assert.False(doc.FDFHasErrors(), doc.FDFDocErrorsStr())
         Assert.False(other.FDFHasErrors(), other.FDFDocErrorsStr())
+
+        ' Data that cannot be written into the XFA is an error, not an unfilled PDF.
+        Assert.Null(doc.PDFMergeXDP2Buf("open", "owner", 0, SaveTemp(XfaForm(False, False))))
+        Assert.True(doc.FDFHasErrors())
     End Sub
 
     <Fact>
