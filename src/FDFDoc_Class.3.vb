@@ -285,7 +285,7 @@ Partial Public Class FDFDoc_Class
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function GetUsedBytesOnly(ByRef b As Byte()) As Byte()
-        ' Same trimming as the stream overload, applied to an array the caller already holds.
+        ' An array carries no written length, so the trailing zero bytes are trimmed by content.
         ' Although b is passed ByRef, it is neither reassigned nor modified, because ReDim below
         ' only rebinds tmpByteArr.
         Dim tmpByteArr() As Byte = b
