@@ -525,11 +525,12 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
     End Function
 
     Public Function Determine_Type(ByVal PDFData As System.IO.Stream) As FDFType
-        ' ReadStream_New closes the stream it reads, so it reads a copy and the PdfReader below
-        ' takes the copied bytes.
+        ' ReadStream_New closes the stream it reads, so it reads a copy; ToArray still gives the
+        ' copied bytes to the PdfReader below after that.
         Dim PDFCopy As New MemoryStream
         PDFData.CopyTo(PDFCopy)
-        Dim psResult As String = ReadStream_New(New MemoryStream(PDFCopy.ToArray()), False)
+        PDFCopy.Position = 0
+        Dim psResult As String = ReadStream_New(PDFCopy, False)
 
         If psResult.StartsWith("%FDF") = True Then
             Return FDFType.FDF

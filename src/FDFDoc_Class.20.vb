@@ -249,7 +249,6 @@ Partial Public Class FDFDoc_Class
                             sNextLevel = (_FDF.Item(i + 1).FormLevel & "").Split("/")
                             iNextNodes = sNextLevel.Length
                         Else
-                            sNextLevel = _FDF.Item(i).FormLevel.Split("/")
                             iNextNodes = 1
                         End If
 

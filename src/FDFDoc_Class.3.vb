@@ -256,19 +256,9 @@ Partial Public Class FDFDoc_Class
     ''' <remarks></remarks>
     Private Function GetUsedBytesOnly(ByRef m As System.IO.MemoryStream, Optional closeStream As Boolean = False) As Byte()
         If m.CanSeek Then m.Position = 0
-        ' GetBuffer returns the whole internal array of the MemoryStream, including spare capacity
-        ' past Length, which holds zero bytes. Only the first Length bytes, the data written, are
-        ' copied, so zero bytes the data itself ends with are kept. Setting Position has no
-        ' effect on what GetBuffer returns.
-        Dim tmpByteArr() As Byte = m.GetBuffer
-        Dim I As Integer = 0
-        I = CInt(m.Length)
-        Dim usedByteArr(I - 1) As Byte
-        Array.Copy(tmpByteArr, usedByteArr, I)
-        ' ReDim only rebinds the local variable to a new one-element array. The stream's own
-        ' buffer is left as it was, and the returned array is a separate copy.
-        ReDim tmpByteArr(0)
-        tmpByteArr = Nothing
+        ' ToArray copies the Length bytes written, not the spare capacity past them, so zero
+        ' bytes the data itself ends with are kept. The returned array is a separate copy.
+        Dim usedByteArr() As Byte = m.ToArray()
         ' When closeStream is True the stream is closed and disposed here, so a caller passing
         ' True must not use m afterwards. The returned array stays valid because it was copied
         ' above.
