@@ -86,6 +86,7 @@ Partial Public Class FDFDoc_Class
                 If FieldName <> "" Then
                     Dim emptyField = New FDFField()
                     emptyField.FieldName = FieldName
+                    emptyField.FieldNum = FieldCount
                     ' The first field of an empty form is stored escaped, and an empty name adds
                     ' nothing.
                     emptyField.FieldValue.Add(XDPCheckChar(FieldValue))
@@ -223,6 +224,7 @@ Partial Public Class FDFDoc_Class
                 If FieldName <> "" Then
                     Dim emptyField = New FDFField()
                     emptyField.FieldName = FieldName
+                    emptyField.FieldNum = FieldCount
                     emptyField.FieldType = FieldType
                     ' In this overload the first field of an empty form is stored unescaped.
                     emptyField.FieldValue.Add(FieldValue)
@@ -343,6 +345,7 @@ Partial Public Class FDFDoc_Class
                 If FieldName <> "" Then
                     Dim emptyField = New FDFField()
                     emptyField.FieldName = FieldName
+                    emptyField.FieldNum = FieldCount
                     emptyField.FieldValue.Add(FieldValue)
                     emptyField.FieldType = FieldType
                     emptyField.FieldEnabled = FieldEnabled

@@ -190,14 +190,14 @@ Partial Public Class FDFDoc_Class
                             ' iPrevLevel holds the previous entry's path depth.
                             iPrevLevel = iEndLevel
                             sPrevForm = sPrevLevel
-                            sPrevLevel = f.FormLevel.Split("/")
-                            iEndLevel = sPrevLevel.Length
+                            iEndLevel = f.FormLevel.Split("/").Length
 
                             ' Every written form opens its element, also after a deeper one.
                             sXDP = sXDP & "<" & f.FormName & ">"
-                            ReDim Preserve sPrevLevel(sPrevLevel.Length - 1)
-                            ' The last path segment is replaced by the form name, so the
-                            ' closing loop below emits the same names as the opening tags.
+                            ReDim Preserve sPrevLevel(iEndLevel - 1)
+                            ' sPrevLevel holds, by depth, the elements still open: forms written
+                            ' above this depth, Nothing where a path level opened none, and this
+                            ' form last, so the closing loop below emits only opened names.
                             sPrevLevel(sPrevLevel.Length - 1) = f.FormName
 
                             strTemp = f.FormName
@@ -243,9 +243,9 @@ Partial Public Class FDFDoc_Class
 
                         ' The next entry's level may still be unset; it then counts as depth 1, the
                         ' depth its form name gets. On the last entry, or when the next one was
-                        ' already written as a subform above, every open level is closed, down to
-                        ' depth 1.
-                        If _FDF.Count - 1 > i AndAlso Not _FDF.Item(i + 1).WrittenXDP Then
+                        ' already written as a subform above or has no fields to write, every open
+                        ' level is closed, down to depth 1.
+                        If _FDF.Count - 1 > i AndAlso Not _FDF.Item(i + 1).WrittenXDP AndAlso _FDF.Item(i + 1).struc_FDFFields.Count > 0 Then
                             sNextLevel = (_FDF.Item(i + 1).FormLevel & "").Split("/")
                             iNextNodes = sNextLevel.Length
                         Else
@@ -254,10 +254,11 @@ Partial Public Class FDFDoc_Class
 
                         ' Closes from the current depth down to the next entry's depth. For
                         ' example, depth 3 followed by depth 2 closes sPrevLevel(2), then
-                        ' sPrevLevel(1).
+                        ' sPrevLevel(1), each only if it was opened.
                         If iEndLevel >= iNextNodes Then
                             For iL = iEndLevel To iNextNodes Step -1
-                                sXDP = sXDP & "</" & sPrevLevel(iL - 1) & ">"
+                                If sPrevLevel(iL - 1) IsNot Nothing Then sXDP = sXDP & "</" & sPrevLevel(iL - 1) & ">"
+                                sPrevLevel(iL - 1) = Nothing
                             Next
                         End If
                     End If

@@ -313,6 +313,7 @@ Partial Public Class FDFDoc_Class
         Dim tmpStruc_XDPForms As FDFDoc
         Dim tmpCountForms As Integer
         Dim StartIndex As Integer
+        Dim AddToFDFDoc As Integer = _CurFDFDoc
         Try
             tmpStruc_XDPForms = New FDFDoc
             tmpCountForms = 0
@@ -342,12 +343,11 @@ Partial Public Class FDFDoc_Class
                                                 Exit Sub
                                             Else
                                                 ' A field whose name matches but whose FieldNum
-                                                ' differs makes its form current and the search
-                                                ' goes on; when no form holds the number, skip2
-                                                ' adds the field to the last such form. The changed
-                                                ' _CurFDFDoc is not restored, so later calls that
-                                                ' use the current document act on this form.
-                                                _CurFDFDoc = StartIndex 'this will set the current reference object to the index of this foreach loop to add a new field
+                                                ' differs marks its form and the search goes on;
+                                                ' when no form holds the number, skip2 makes the
+                                                ' last such form current and adds the field there.
+                                                ' An update leaves the current form as it was.
+                                                AddToFDFDoc = StartIndex 'this will set the current reference object to the index of this foreach loop to add a new field
                                                 '---- this MUST be set to so theXDPAddField will add to the right "Document" child.
                                             End If
                                         End If
@@ -369,6 +369,7 @@ skip:
 skip2:
             ' Updates the field of this name and number in the current form, or adds it there.
             If (Found = False) Then
+                _CurFDFDoc = AddToFDFDoc
                 XDPAddField(FieldName, FieldNumber, FieldValue)
             End If
         Catch ex As Exception

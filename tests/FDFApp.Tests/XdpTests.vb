@@ -101,13 +101,22 @@ Public Class XdpTests
         Assert.Equal("new first", doc.XDPGetValue("line", 0, "form1"))
         Assert.Equal(4, doc.XDPGetFields("form1", "line").Length)
 
-        ' From the unnamed first entry, a number is looked for in every form that has the name.
+        ' From the unnamed first entry, a number is looked for in every form that has the name,
+        ' and the current form stays.
         doc.XDPAddForm("form2", "form.pdf")
         doc.XDPAddField("line[5]", "sixth", "form2", FDFDoc_Class.FieldType.FldTextual, True, False)
         Assert.Null(doc.XDPForm(0).FormName)
         doc.XDPSetValue("line", 5, "SIXTH")
+        Assert.Equal("", doc.XDPFormName)
         Assert.Equal("SIXTH", doc.XDPGetValue("line", 5, "form2"))
         Assert.Equal(4, doc.XDPGetFields("form1", "line").Length)
+
+        ' The first field of an empty form keeps the number in its name.
+        doc.XDPAddForm("form3", "form.pdf")
+        doc.XDPAddField("line[2]", 0, "a")
+        doc.XDPAddField("line[2]", 0, "b")
+        Assert.Equal("b", doc.XDPGetValue("line", 2, "form3"))
+        Assert.Single(doc.XDPGetFields("form3", "line"))
     End Sub
 
     <Fact>
