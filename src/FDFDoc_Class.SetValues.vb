@@ -7,14 +7,14 @@ Partial Public Class FDFDoc_Class
     Implements IDisposable
 
 #Region "Private functions "
-    Private Function FDFCheckCharReverse(strINPUT As [String]) As [String]
+    Private Function FDFCheckCharReverse(strINPUT As String) As String
 
         ' An empty string returns "" before any replacement.
         If strINPUT.Length <= 0 Then
             Return ""
         End If
 
-        Dim strOUTPUT As [String] = strINPUT
+        Dim strOUTPUT As String = strINPUT
 
         ''''''' the order of this is important!!!!
         ' An escaped backslash is held as Chr(0) until the end, so the backslash it leaves is not
@@ -35,16 +35,16 @@ Partial Public Class FDFDoc_Class
         strOUTPUT = strOUTPUT.Replace("\" & "’", "'")
         Return strOUTPUT.Replace(Chr(0), "\")
     End Function
-    Private Function FDFCheckCharReverse2(strINPUT As [String]()) As [String]()
+    Private Function FDFCheckCharReverse2(strINPUT As String()) As String()
         Dim i As Integer
         ' An empty array returns Nothing, not an empty array.
         If strINPUT.Length <= 0 Then
             Return Nothing
         End If
 
-        Dim strOUTPUT(strINPUT.Length - 1) As [String]
+        Dim strOUTPUT(strINPUT.Length - 1) As String
         Dim strOUTPut2 As String
-        For Each strINPUT2 As [String] In strINPUT
+        For Each strINPUT2 As String In strINPUT
             strOUTPut2 = strINPUT2
             ''''''' the order of this is important!!!!
             strOUTPut2 = strOUTPut2.Replace("\\", Chr(0))
@@ -453,11 +453,11 @@ skip2:
             _FDFErrors.FDFAddError(FDFApp.FDFErrors.FDFErc.FDFErcInternalError, ex)
         End Try
     End Sub
-    Private Sub FDFSetValueByte(FieldName As String, FieldValue As [Byte](), Optional FDFEmpty As Boolean = False, Optional FieldEnabled As Boolean = True)
+    Private Sub FDFSetValueByte(FieldName As String, FieldValue As Byte(), Optional FDFEmpty As Boolean = False, Optional FieldEnabled As Boolean = True)
         Dim Found As Boolean = False
         Try
             Dim strFieldValue As New StringBuilder()
-            Dim strFieldValue2 As [String] = ""
+            Dim strFieldValue2 As String = ""
             If _FDF(_CurFDFDoc).struc_FDFFields.Count > 0 Then
                 For Each f As FDFField In _FDF(_CurFDFDoc).struc_FDFFields
                     If f.FieldName = FieldName Then
@@ -489,10 +489,10 @@ skip2:
             _FDFErrors.FDFAddError(FDFApp.FDFErrors.FDFErc.FDFErcInternalError, ex)
         End Try
     End Sub
-    Public Sub FDFSetValues(FieldName As String, FieldValues() As [String], Optional FieldEnabled As Boolean = True)
-        Dim tmpFieldValue As [String]
+    Public Sub FDFSetValues(FieldName As String, FieldValues() As String, Optional FieldEnabled As Boolean = True)
+        Dim tmpFieldValue As String
         Dim Found As Boolean = False
-        Dim strFieldValue As [String] = ""
+        Dim strFieldValue As String = ""
         Try
             ' Existing fields are searched only while the current document has no actions. Once it
             ' holds any action, the call always adds a field, even if the name already exists.

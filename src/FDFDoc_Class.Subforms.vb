@@ -23,7 +23,7 @@ Partial Public Class FDFDoc_Class
     ''' <summary>
     ''' Write FDFDoc to XML format
     ''' </summary>
-    Private Function WriteXMLSubforms(ByVal formLevel As String, ByRef FormIndexSequence As Integer) As [String]
+    Private Function WriteXMLSubforms(ByVal formLevel As String, ByRef FormIndexSequence As Integer) As String
         Try
             Dim subFormCount As Integer = 0
             Dim xmlSubForms As String = ""
@@ -36,7 +36,7 @@ Partial Public Class FDFDoc_Class
             ' Trimming and re-adding the slash makes "form1" and "form1/" look up the same level.
             For Each forms As FDFDoc In Me.XDPGetAllForms_FormLevel(formLevel.TrimEnd("/") & "/")
 
-                If [String].IsNullOrEmpty(forms.FormName & "") Then
+                If String.IsNullOrEmpty(forms.FormName & "") Then
                     forms.FormName = "subform1"
                 End If
 
@@ -50,10 +50,10 @@ Partial Public Class FDFDoc_Class
                         ' The test uses Or, not OrElse, so the level lookup always runs. A form is
                         ' written only if it has fields or shares its level with another form.
                         If forms.struc_FDFFields.Count > 0 Or Me.XDPGetAllForms_FormLevel(forms.FormLevel).Length > 1 Then
-                            If [String].IsNullOrEmpty(forms.FormName & "") Then
+                            If String.IsNullOrEmpty(forms.FormName & "") Then
                                 forms.FormName = "subform" & (subFormCount + 1)
                             End If
-                            If [String].IsNullOrEmpty(forms.FormLevel & "") Then
+                            If String.IsNullOrEmpty(forms.FormLevel & "") Then
                                 forms.FormLevel = forms.FormName & ""
                             End If
                             'Now write out this forms children
@@ -88,7 +88,7 @@ Partial Public Class FDFDoc_Class
                                                     ' defaults to image/jpg when that is empty or missing. The href
                                                     ' attribute stays empty because the image travels
                                                     ' inline as base64 text.
-                                                    xmlSubForms &= "<" & field.FieldName & " contentType=""" & If(field.FieldValue.Count = 0 OrElse [String].IsNullOrEmpty(field.FieldValue.Item(0)), "image/jpg", field.FieldValue.Item(0)) & """ href=""" & """>"
+                                                    xmlSubForms &= "<" & field.FieldName & " contentType=""" & If(field.FieldValue.Count = 0 OrElse String.IsNullOrEmpty(field.FieldValue.Item(0)), "image/jpg", field.FieldValue.Item(0)) & """ href=""" & """>"
                                                     xmlSubForms &= field.ImageBase64
 
                                                     xmlSubForms &= "</" & field.FieldName & ">"
@@ -96,7 +96,7 @@ Partial Public Class FDFDoc_Class
                                             Else
 
                                                 If field.FieldValue.Count > 0 Then
-                                                    If [String].IsNullOrEmpty(field.FieldValue.Item(0).ToString()) Then
+                                                    If String.IsNullOrEmpty(field.FieldValue.Item(0).ToString()) Then
                                                         ' An empty first value still produces an empty
                                                         ' element, so the field stays present in the data.
                                                         xmlSubForms &= "<" & field.FieldName & "></" & field.FieldName & ">"
@@ -110,7 +110,7 @@ Partial Public Class FDFDoc_Class
                                             End If
                                         ElseIf field.FieldType = FieldType.FldLiveCycleImage Then
                                             If Not (field.ImageBase64 Is Nothing) Then
-                                                xmlSubForms &= "<" & field.FieldName & " contentType=""" & If(field.FieldValue.Count = 0 OrElse [String].IsNullOrEmpty(field.FieldValue.Item(0)), "image/jpg", field.FieldValue.Item(0)) & """ href=""" & """>"
+                                                xmlSubForms &= "<" & field.FieldName & " contentType=""" & If(field.FieldValue.Count = 0 OrElse String.IsNullOrEmpty(field.FieldValue.Item(0)), "image/jpg", field.FieldValue.Item(0)) & """ href=""" & """>"
                                                 xmlSubForms &= field.ImageBase64
 
                                                 xmlSubForms &= "</" & field.FieldName & ">"
@@ -165,7 +165,7 @@ Partial Public Class FDFDoc_Class
     ''' Entry point for XML output: the sequence starts at 0, so whichever form comes first is
     ''' accepted. Children then share one sequence through the ByRef overload.
     ''' </summary>
-    Private Function WriteXMLSubforms(ByVal formLevel As String) As [String]
+    Private Function WriteXMLSubforms(ByVal formLevel As String) As String
         Try
             Dim subFormCount As Integer = 0
             Dim xmlSubForms As String = ""
@@ -178,7 +178,7 @@ Partial Public Class FDFDoc_Class
 
             For Each forms As FDFDoc In Me.XDPGetAllForms_FormLevel(formLevel.TrimEnd("/") & "/")
 
-                If [String].IsNullOrEmpty(forms.FormName & "") Then
+                If String.IsNullOrEmpty(forms.FormName & "") Then
                     forms.FormName = "subform1"
                 End If
 
@@ -188,10 +188,10 @@ Partial Public Class FDFDoc_Class
                     If Not forms.WrittenXDP Then
 
                         If forms.struc_FDFFields.Count > 0 Or Me.XDPGetAllForms_FormLevel(forms.FormLevel).Length > 1 Then
-                            If [String].IsNullOrEmpty(forms.FormName & "") Then
+                            If String.IsNullOrEmpty(forms.FormName & "") Then
                                 forms.FormName = "subform" & (subFormCount + 1)
                             End If
-                            If [String].IsNullOrEmpty(forms.FormLevel & "") Then
+                            If String.IsNullOrEmpty(forms.FormLevel & "") Then
                                 forms.FormLevel = forms.FormName & ""
                             End If
                             'Now write out this forms children
@@ -216,7 +216,7 @@ Partial Public Class FDFDoc_Class
                                         If Not (field.FieldName Is Nothing) Then
                                             If field.FieldType = FieldType.FldLiveCycleImage Then
                                                 If Not (field.ImageBase64 Is Nothing) Then
-                                                    xmlSubForms &= "<" & field.FieldName & " contentType=""" & If(field.FieldValue.Count = 0 OrElse [String].IsNullOrEmpty(field.FieldValue.Item(0)), "image/jpg", field.FieldValue.Item(0)) & """ href=""" & """>"
+                                                    xmlSubForms &= "<" & field.FieldName & " contentType=""" & If(field.FieldValue.Count = 0 OrElse String.IsNullOrEmpty(field.FieldValue.Item(0)), "image/jpg", field.FieldValue.Item(0)) & """ href=""" & """>"
                                                     xmlSubForms &= field.ImageBase64
 
                                                     xmlSubForms &= "</" & field.FieldName & ">"
@@ -224,7 +224,7 @@ Partial Public Class FDFDoc_Class
                                             Else
 
                                                 If field.FieldValue.Count > 0 Then
-                                                    If [String].IsNullOrEmpty(field.FieldValue.Item(0).ToString()) Then
+                                                    If String.IsNullOrEmpty(field.FieldValue.Item(0).ToString()) Then
                                                         xmlSubForms &= "<" & field.FieldName & "></" & field.FieldName & ">"
                                                     Else
                                                         xmlSubForms &= "<" & field.FieldName & ">" & XDPCheckChar(field.FieldValue.Item(0)) & "</" & field.FieldName & ">"
@@ -233,7 +233,7 @@ Partial Public Class FDFDoc_Class
                                             End If
                                         ElseIf field.FieldType = FieldType.FldLiveCycleImage Then
                                             If Not (field.ImageBase64 Is Nothing) Then
-                                                xmlSubForms &= "<" & field.FieldName & " contentType=""" & If(field.FieldValue.Count = 0 OrElse [String].IsNullOrEmpty(field.FieldValue.Item(0)), "image/jpg", field.FieldValue.Item(0)) & """ href=""" & """>"
+                                                xmlSubForms &= "<" & field.FieldName & " contentType=""" & If(field.FieldValue.Count = 0 OrElse String.IsNullOrEmpty(field.FieldValue.Item(0)), "image/jpg", field.FieldValue.Item(0)) & """ href=""" & """>"
                                                 xmlSubForms &= field.ImageBase64
 
                                                 xmlSubForms &= "</" & field.FieldName & ">"
@@ -274,7 +274,7 @@ Partial Public Class FDFDoc_Class
     ''' Same walk as WriteXMLSubforms, except the image attribute is written as xfa:contentType. Any
     ''' text containing it therefore needs the xfa prefix declared by an enclosing element.
     ''' </summary>
-    Private Function WriteXDPSubforms(ByVal formLevel As String, ByRef FormIndexSequence As Integer) As [String]
+    Private Function WriteXDPSubforms(ByVal formLevel As String, ByRef FormIndexSequence As Integer) As String
         Try
             Dim subFormCount As Integer = 0
             Dim xmlSubForms As String = ""
@@ -286,7 +286,7 @@ Partial Public Class FDFDoc_Class
             For Each forms As FDFDoc In Me.XDPGetAllForms_FormLevel(formLevel.TrimEnd("/") & "/")
 
 
-                If [String].IsNullOrEmpty(forms.FormName & "") Then
+                If String.IsNullOrEmpty(forms.FormName & "") Then
                     forms.FormName = "subform1"
                 End If
 
@@ -296,10 +296,10 @@ Partial Public Class FDFDoc_Class
                     If Not forms.WrittenXDP Then
 
                         If forms.struc_FDFFields.Count > 0 Or Me.XDPGetAllForms_FormLevel(forms.FormLevel).Length > 1 Then
-                            If [String].IsNullOrEmpty(forms.FormName & "") Then
+                            If String.IsNullOrEmpty(forms.FormName & "") Then
                                 forms.FormName = "subform" & (subFormCount + 1)
                             End If
-                            If [String].IsNullOrEmpty(forms.FormLevel & "") Then
+                            If String.IsNullOrEmpty(forms.FormLevel & "") Then
                                 forms.FormLevel = forms.FormName & ""
                             End If
                             'Now write out this forms children
@@ -324,7 +324,7 @@ Partial Public Class FDFDoc_Class
                                                 If Not (field.ImageBase64 Is Nothing) Then
                                                     ' Same default of image/jpg and empty href as the
                                                     ' XML writer, but with the xfa-prefixed attribute.
-                                                    xmlSubForms &= "<" & field.FieldName & " xfa:contentType=""" & If(field.FieldValue.Count = 0 OrElse [String].IsNullOrEmpty(field.FieldValue.Item(0)), "image/jpg", field.FieldValue.Item(0)) & """ href=""" & """>"
+                                                    xmlSubForms &= "<" & field.FieldName & " xfa:contentType=""" & If(field.FieldValue.Count = 0 OrElse String.IsNullOrEmpty(field.FieldValue.Item(0)), "image/jpg", field.FieldValue.Item(0)) & """ href=""" & """>"
                                                     xmlSubForms &= field.ImageBase64
 
                                                     xmlSubForms &= "</" & field.FieldName & ">"
@@ -332,7 +332,7 @@ Partial Public Class FDFDoc_Class
                                             Else
 
                                                 If field.FieldValue.Count > 0 Then
-                                                    If [String].IsNullOrEmpty(field.FieldValue.Item(0).ToString()) Then
+                                                    If String.IsNullOrEmpty(field.FieldValue.Item(0).ToString()) Then
                                                         xmlSubForms &= "<" & field.FieldName & "></" & field.FieldName & ">"
                                                     Else
                                                         xmlSubForms &= "<" & field.FieldName & ">" & XDPCheckChar(field.FieldValue.Item(0)) & "</" & field.FieldName & ">"
@@ -341,7 +341,7 @@ Partial Public Class FDFDoc_Class
                                             End If
                                         ElseIf field.FieldType = FieldType.FldLiveCycleImage Then
                                             If Not (field.ImageBase64 Is Nothing) Then
-                                                xmlSubForms &= "<" & field.FieldName & " xfa:contentType=""" & If(field.FieldValue.Count = 0 OrElse [String].IsNullOrEmpty(field.FieldValue.Item(0)), "image/jpg", field.FieldValue.Item(0)) & """ href=""" & """>"
+                                                xmlSubForms &= "<" & field.FieldName & " xfa:contentType=""" & If(field.FieldValue.Count = 0 OrElse String.IsNullOrEmpty(field.FieldValue.Item(0)), "image/jpg", field.FieldValue.Item(0)) & """ href=""" & """>"
                                                 xmlSubForms &= field.ImageBase64
 
                                                 xmlSubForms &= "</" & field.FieldName & ">"
@@ -383,7 +383,7 @@ Partial Public Class FDFDoc_Class
     ''' Walks every entry in _FDF in list order instead of looking forms up by level. When it
     ''' finishes, every entry is marked written.
     ''' </summary>
-    Private Function WriteXDPSubforms_3D_Works_Good(ByVal formLevel As String) As [String]
+    Private Function WriteXDPSubforms_3D_Works_Good(ByVal formLevel As String) As String
         Dim xmlSubForms As String = ""
 
         Try
@@ -394,7 +394,7 @@ Partial Public Class FDFDoc_Class
             ' FormIndexStart moves in step with this loop, so _FDF(FormIndexStart) always refers
             ' to the current form.
             For Each forms As FDFDoc In _FDF
-                If [String].IsNullOrEmpty(forms.FormName & "") Then
+                If String.IsNullOrEmpty(forms.FormName & "") Then
                     forms.FormName = "subform1"
                 End If
 
@@ -404,10 +404,10 @@ Partial Public Class FDFDoc_Class
                 If formLevel = forms.FormLevel And FormIndexStart = -100 Then
                     If Not _FDF(FormIndexStart).WrittenXDP Then
                         If forms.struc_FDFFields.Count > 0 Then
-                            If [String].IsNullOrEmpty(forms.FormName & "") Then
+                            If String.IsNullOrEmpty(forms.FormName & "") Then
                                 forms.FormName = "subform" & (subFormCount + 1)
                             End If
-                            If [String].IsNullOrEmpty(forms.FormLevel & "") Then
+                            If String.IsNullOrEmpty(forms.FormLevel & "") Then
                                 forms.FormLevel = forms.FormName & ""
                             End If
 
@@ -424,7 +424,7 @@ Partial Public Class FDFDoc_Class
                                         If Not (field.FieldName Is Nothing) Then
                                             If field.FieldType = FieldType.FldLiveCycleImage Then
                                                 If Not (field.ImageBase64 Is Nothing) Then
-                                                    xmlSubForms &= "<" & field.FieldName & " xfa:contentType=""" & If(field.FieldValue.Count = 0 OrElse [String].IsNullOrEmpty(field.FieldValue.Item(0)), "image/jpg", field.FieldValue.Item(0)) & """ href=""" & """>"
+                                                    xmlSubForms &= "<" & field.FieldName & " xfa:contentType=""" & If(field.FieldValue.Count = 0 OrElse String.IsNullOrEmpty(field.FieldValue.Item(0)), "image/jpg", field.FieldValue.Item(0)) & """ href=""" & """>"
                                                     xmlSubForms &= field.ImageBase64
 
                                                     xmlSubForms &= "</" & field.FieldName & ">"
@@ -432,7 +432,7 @@ Partial Public Class FDFDoc_Class
                                             Else
 
                                                 If field.FieldValue.Count > 0 Then
-                                                    If [String].IsNullOrEmpty(field.FieldValue.Item(0).ToString()) Then
+                                                    If String.IsNullOrEmpty(field.FieldValue.Item(0).ToString()) Then
                                                         xmlSubForms &= "<" & field.FieldName & "></" & field.FieldName & ">"
                                                     Else
                                                         xmlSubForms &= "<" & field.FieldName & ">" & XDPCheckChar(field.FieldValue.Item(0)) & "</" & field.FieldName & ">"
@@ -441,7 +441,7 @@ Partial Public Class FDFDoc_Class
                                             End If
                                         ElseIf field.FieldType = FieldType.FldLiveCycleImage Then
                                             If Not (field.ImageBase64 Is Nothing) Then
-                                                xmlSubForms &= "<" & field.FieldName & " xfa:contentType=""" & If(field.FieldValue.Count = 0 OrElse [String].IsNullOrEmpty(field.FieldValue.Item(0)), "image/jpg", field.FieldValue.Item(0)) & """ href=""" & """>"
+                                                xmlSubForms &= "<" & field.FieldName & " xfa:contentType=""" & If(field.FieldValue.Count = 0 OrElse String.IsNullOrEmpty(field.FieldValue.Item(0)), "image/jpg", field.FieldValue.Item(0)) & """ href=""" & """>"
                                                 xmlSubForms &= field.ImageBase64
 
                                                 xmlSubForms &= "</" & field.FieldName & ">"
@@ -473,10 +473,10 @@ Partial Public Class FDFDoc_Class
                             ' Unlike the other writers, a form without fields is skipped here even
                             ' when it has child forms.
                             If forms.struc_FDFFields.Count > 0 Then
-                                If [String].IsNullOrEmpty(forms.FormName & "") Then
+                                If String.IsNullOrEmpty(forms.FormName & "") Then
                                     forms.FormName = "subform" & (subFormCount + 1)
                                 End If
-                                If [String].IsNullOrEmpty(forms.FormLevel & "") Then
+                                If String.IsNullOrEmpty(forms.FormLevel & "") Then
                                     forms.FormLevel = forms.FormName & ""
                                 End If
 
@@ -494,7 +494,7 @@ Partial Public Class FDFDoc_Class
                                             If Not (field.FieldName Is Nothing) Then
                                                 If field.FieldType = FieldType.FldLiveCycleImage Then
                                                     If Not (field.ImageBase64 Is Nothing) Then
-                                                        xmlSubForms &= "<" & field.FieldName & " xfa:contentType=""" & If(field.FieldValue.Count = 0 OrElse [String].IsNullOrEmpty(field.FieldValue.Item(0)), "image/jpg", field.FieldValue.Item(0)) & """ href=""" & """>"
+                                                        xmlSubForms &= "<" & field.FieldName & " xfa:contentType=""" & If(field.FieldValue.Count = 0 OrElse String.IsNullOrEmpty(field.FieldValue.Item(0)), "image/jpg", field.FieldValue.Item(0)) & """ href=""" & """>"
                                                         xmlSubForms &= field.ImageBase64
 
                                                         xmlSubForms &= "</" & field.FieldName & ">"
@@ -502,7 +502,7 @@ Partial Public Class FDFDoc_Class
                                                 Else
 
                                                     If field.FieldValue.Count > 0 Then
-                                                        If [String].IsNullOrEmpty(field.FieldValue.Item(0).ToString()) Then
+                                                        If String.IsNullOrEmpty(field.FieldValue.Item(0).ToString()) Then
                                                             xmlSubForms &= "<" & field.FieldName & "></" & field.FieldName & ">"
                                                         Else
                                                             xmlSubForms &= "<" & field.FieldName & ">" & XDPCheckChar(field.FieldValue.Item(0)) & "</" & field.FieldName & ">"
@@ -511,7 +511,7 @@ Partial Public Class FDFDoc_Class
                                                 End If
                                             ElseIf field.FieldType = FieldType.FldLiveCycleImage Then
                                                 If Not (field.ImageBase64 Is Nothing) Then
-                                                    xmlSubForms &= "<" & field.FieldName & " xfa:contentType=""" & If(field.FieldValue.Count = 0 OrElse [String].IsNullOrEmpty(field.FieldValue.Item(0)), "image/jpg", field.FieldValue.Item(0)) & """ href=""" & """>"
+                                                    xmlSubForms &= "<" & field.FieldName & " xfa:contentType=""" & If(field.FieldValue.Count = 0 OrElse String.IsNullOrEmpty(field.FieldValue.Item(0)), "image/jpg", field.FieldValue.Item(0)) & """ href=""" & """>"
                                                     xmlSubForms &= field.ImageBase64
 
                                                     xmlSubForms &= "</" & field.FieldName & ">"
