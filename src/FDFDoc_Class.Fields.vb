@@ -519,8 +519,8 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
         Dim convStrBuilder As String = ""
 
         ' Obtain an Encoding object.
-        Dim encoding__1 As Encoding = System.Text.Encoding.GetEncoding(codePage)
-        Dim data As Byte() = encoding__1.GetBytes(str)
+        Dim codePageEncoding As Encoding = System.Text.Encoding.GetEncoding(codePage)
+        Dim data As Byte() = codePageEncoding.GetBytes(str)
         convStrBuilder += String.Format("Byte representation of '{0}' in Code Page  '{1}':", str, codePage)
         For i As Integer = 0 To data.Length - 1
             convStrBuilder += String.Format("Byte {0}: {1}", i, data(i))
@@ -532,11 +532,11 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
 
         ' Obtain an Encoding object.
         Dim convStrBuilder As String = ""
-        Dim encoding__1 As Encoding = System.Text.Encoding.GetEncoding(codePage)
+        Dim codePageEncoding As Encoding = System.Text.Encoding.GetEncoding(codePage)
         ' The bytes are decoded and then encoded again, so the listing shows the round-tripped
         ' bytes. These can differ from the input wherever the code page cannot map a byte.
-        Dim str As String = encoding__1.GetString(data)
-        Dim data2 As Byte() = encoding__1.GetBytes(str)
+        Dim str As String = codePageEncoding.GetString(data)
+        Dim data2 As Byte() = codePageEncoding.GetBytes(str)
         convStrBuilder += String.Format("Byte representation of '{0}' in Code Page  '{1}':", str, codePage)
         For i As Integer = 0 To data2.Length - 1
             convStrBuilder += String.Format("Byte {0}: {1}", i, data2(i))
