@@ -38,7 +38,7 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
                                 ' left unchanged.
                                 Select Case LCase(column.DataType.ToString & "")
                                     Case "system.dbnull" : Dr(wField) = Me.FDFGetValue(wField) & "" 'Already Handled.
-                                    Case "system.sbyte" : If Me.FDFGetValue(wField) = "" Then Dr(wField) = System.DBNull.Value Else Dr(wField) = CSByte(IIf(IsNumeric(Me.FDFGetValue(wField)), Me.FDFGetValue(wField), 0) + CType(0, Integer))
+                                    Case "system.sbyte" : If Me.FDFGetValue(wField) = "" Then Dr(wField) = System.DBNull.Value Else Dr(wField) = CSByte(IIf(IsNumeric(Me.FDFGetValue(wField)), Me.FDFGetValue(wField), 0) + 0)
                                     Case "system.empty" : Dr(wField) = Me.FDFGetValue(wField) & "" 'Already Handled.
                                     Case "system.object" : Dr(wField) = Me.FDFGetValue(wField) 'Already Handled.
                                     Case "system.string" : Dr(wField) = Me.FDFGetValue(wField) & ""
@@ -46,7 +46,7 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
                                     Case "system.character" : Dr(wField) = Me.FDFGetValue(wField) & ""
                                     ' This branch has no empty-to-DBNull step: CheckBoxValue
                                     ' reads "" and "Off" as False and other checkbox states as True.
-                                    Case "system.boolean" : Dr(wField) = CheckBoxValue(Me.FDFGetValue(wField)) + CType(0, Integer)
+                                    Case "system.boolean" : Dr(wField) = CheckBoxValue(Me.FDFGetValue(wField)) + 0
 
                                     Case "system.datetime"
                                         If Me.FDFGetValue(wField) = "" Then
@@ -77,7 +77,7 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
                                             ' parse the string as a Double before the cast. For
                                             ' example, "3.5" + 0 gives 3.5, and CSng then gives
                                             ' 3.5. Text that is not numeric is replaced by 0.
-                                            Dr(wField) = CSng(IIf(IsNumeric(Me.FDFGetValue(wField)), Me.FDFGetValue(wField), 0) + CType(0, Integer))
+                                            Dr(wField) = CSng(IIf(IsNumeric(Me.FDFGetValue(wField)), Me.FDFGetValue(wField), 0) + 0)
                                         End If
                                     Case "system.byte"
                                         If Me.FDFGetValue(wField) = "" Then
@@ -87,19 +87,19 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
                                             ' parsed, so "12.5" stores 12 and "13.5" stores 14. A
                                             ' value outside 0 to 255 throws OverflowException,
                                             ' which is caught below.
-                                            Dr(wField) = CByte(IIf(IsNumeric(Me.FDFGetValue(wField)), Me.FDFGetValue(wField), 0) + CType(0, Integer))
+                                            Dr(wField) = CByte(IIf(IsNumeric(Me.FDFGetValue(wField)), Me.FDFGetValue(wField), 0) + 0)
                                         End If
                                     Case "system.double"
                                         If Me.FDFGetValue(wField) = "" Then
                                             Dr(wField) = System.DBNull.Value
                                         Else
-                                            Dr(wField) = CDbl(IIf(IsNumeric(Me.FDFGetValue(wField)), Me.FDFGetValue(wField), 0) + CType(0, Integer))
+                                            Dr(wField) = CDbl(IIf(IsNumeric(Me.FDFGetValue(wField)), Me.FDFGetValue(wField), 0) + 0)
                                         End If
                                     Case "system.int16"
                                         If Me.FDFGetValue(wField) = "" Then
                                             Dr(wField) = System.DBNull.Value
                                         Else
-                                            Dr(wField) = CInt(IIf(IsNumeric(Me.FDFGetValue(wField)), Me.FDFGetValue(wField), 0) + CType(0, Integer))
+                                            Dr(wField) = CInt(IIf(IsNumeric(Me.FDFGetValue(wField)), Me.FDFGetValue(wField), 0) + 0)
                                         End If
                                     Case "system.int32"
                                         If Me.FDFGetValue(wField) = "" Then
@@ -109,31 +109,31 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
                                             ' "3.5" stores 4. Text that is not numeric stores 0. A
                                             ' value outside the Int32 range throws and is caught
                                             ' below.
-                                            Dr(wField) = CInt(IIf(IsNumeric(Me.FDFGetValue(wField)), Me.FDFGetValue(wField), 0) + CType(0, Integer))
+                                            Dr(wField) = CInt(IIf(IsNumeric(Me.FDFGetValue(wField)), Me.FDFGetValue(wField), 0) + 0)
                                         End If
                                     Case "system.int64"
                                         If Me.FDFGetValue(wField) = "" Then
                                             Dr(wField) = System.DBNull.Value
                                         Else
-                                            Dr(wField) = CLng(IIf(IsNumeric(Me.FDFGetValue(wField)), Me.FDFGetValue(wField), 0) + CType(0, Integer))
+                                            Dr(wField) = CLng(IIf(IsNumeric(Me.FDFGetValue(wField)), Me.FDFGetValue(wField), 0) + 0)
                                         End If
                                     Case "system.uint16"
                                         If Me.FDFGetValue(wField) = "" Then
                                             Dr(wField) = System.DBNull.Value
                                         Else
-                                            Dr(wField) = CInt(IIf(IsNumeric(Me.FDFGetValue(wField)), Me.FDFGetValue(wField), 0) + CType(0, Integer))
+                                            Dr(wField) = CInt(IIf(IsNumeric(Me.FDFGetValue(wField)), Me.FDFGetValue(wField), 0) + 0)
                                         End If
                                     Case "system.uint32"
                                         If Me.FDFGetValue(wField) = "" Then
                                             Dr(wField) = System.DBNull.Value
                                         Else
-                                            Dr(wField) = CUInt(IIf(IsNumeric(Me.FDFGetValue(wField)), Me.FDFGetValue(wField), 0) + CType(0, Integer))
+                                            Dr(wField) = CUInt(IIf(IsNumeric(Me.FDFGetValue(wField)), Me.FDFGetValue(wField), 0) + 0)
                                         End If
                                     Case "system.uint64"
                                         If Me.FDFGetValue(wField) = "" Then
                                             Dr(wField) = System.DBNull.Value
                                         Else
-                                            Dr(wField) = CULng(IIf(IsNumeric(Me.FDFGetValue(wField)), Me.FDFGetValue(wField), 0) + CType(0, Integer))
+                                            Dr(wField) = CULng(IIf(IsNumeric(Me.FDFGetValue(wField)), Me.FDFGetValue(wField), 0) + 0)
                                         End If
                                     Case "system.decimal"
                                         If Me.FDFGetValue(wField) = "" Then
@@ -142,7 +142,7 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
                                             ' CDec keeps the fractional part, so "10.25" stores
                                             ' 10.25. Parsing still goes through the Double
                                             ' produced by adding 0.
-                                            Dr(wField) = CDec(IIf(IsNumeric(Me.FDFGetValue(wField)), Me.FDFGetValue(wField), 0) + CType(0, Integer))
+                                            Dr(wField) = CDec(IIf(IsNumeric(Me.FDFGetValue(wField)), Me.FDFGetValue(wField), 0) + 0)
                                         End If
                                 End Select
                             End If
@@ -183,7 +183,7 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
                             If Me.XDPGetValue(wField) = "" Then
                                 Dr(wField) = System.DBNull.Value
                             Else
-                                Dr(wField) = CSByte(IIf(IsNumeric(Me.XDPGetValue(wField)), Me.XDPGetValue(wField), 0) + CType(0, Integer))
+                                Dr(wField) = CSByte(IIf(IsNumeric(Me.XDPGetValue(wField)), Me.XDPGetValue(wField), 0) + 0)
                             End If
                         Case "system.empty" : Dr(wField) = Me.XDPGetValue(wField) & "" 'Already Handled.
                         Case "system.object" : Dr(wField) = Me.XDPGetValue(wField) 'Already Handled.
@@ -191,7 +191,7 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
                         Case "system.char" : Dr(wField) = Me.XDPGetValue(wField) & ""
                         Case "system.character" : Dr(wField) = Me.XDPGetValue(wField) & ""
                         ' This branch has no empty check: CheckBoxValue reads "" as False.
-                        Case "system.boolean" : Dr(wField) = CheckBoxValue(Me.XDPGetValue(wField)) + CType(0, Integer)
+                        Case "system.boolean" : Dr(wField) = CheckBoxValue(Me.XDPGetValue(wField)) + 0
                         Case "system.datetime"
                             If Me.XDPGetValue(wField) = "" Then
                                 Dr(wField) = System.DBNull.Value
@@ -214,7 +214,7 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
                             If Me.XDPGetValue(wField) = "" Then
                                 Dr(wField) = System.DBNull.Value
                             Else
-                                Dr(wField) = CSng(IIf(IsNumeric(Me.XDPGetValue(wField)), Me.XDPGetValue(wField), 0) + CType(0, Integer))
+                                Dr(wField) = CSng(IIf(IsNumeric(Me.XDPGetValue(wField)), Me.XDPGetValue(wField), 0) + 0)
                             End If
                         Case "system.byte"
                             If Me.XDPGetValue(wField) = "" Then
@@ -223,55 +223,55 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
                                 ' This converts the same way as the FDF version. "12.5" parses to
                                 ' 12.5 and stores 12, and a value above 255 throws and ends the
                                 ' loop.
-                                Dr(wField) = CByte(IIf(IsNumeric(Me.XDPGetValue(wField)), Me.XDPGetValue(wField), 0) + CType(0, Integer))
+                                Dr(wField) = CByte(IIf(IsNumeric(Me.XDPGetValue(wField)), Me.XDPGetValue(wField), 0) + 0)
                             End If
                         Case "system.double"
                             If Me.XDPGetValue(wField) = "" Then
                                 Dr(wField) = System.DBNull.Value
                             Else
-                                Dr(wField) = CDbl(IIf(IsNumeric(Me.XDPGetValue(wField)), Me.XDPGetValue(wField), 0) + CType(0, Integer))
+                                Dr(wField) = CDbl(IIf(IsNumeric(Me.XDPGetValue(wField)), Me.XDPGetValue(wField), 0) + 0)
                             End If
                         Case "system.int16"
                             If Me.XDPGetValue(wField) = "" Then
                                 Dr(wField) = System.DBNull.Value
                             Else
-                                Dr(wField) = CInt(IIf(IsNumeric(Me.XDPGetValue(wField)), Me.XDPGetValue(wField), 0) + CType(0, Integer))
+                                Dr(wField) = CInt(IIf(IsNumeric(Me.XDPGetValue(wField)), Me.XDPGetValue(wField), 0) + 0)
                             End If
                         Case "system.int32"
                             If Me.XDPGetValue(wField) = "" Then
                                 Dr(wField) = System.DBNull.Value
                             Else
-                                Dr(wField) = CInt(IIf(IsNumeric(Me.XDPGetValue(wField)), Me.XDPGetValue(wField), 0) + CType(0, Integer))
+                                Dr(wField) = CInt(IIf(IsNumeric(Me.XDPGetValue(wField)), Me.XDPGetValue(wField), 0) + 0)
                             End If
                         Case "system.int64"
                             If Me.XDPGetValue(wField) = "" Then
                                 Dr(wField) = System.DBNull.Value
                             Else
-                                Dr(wField) = CLng(IIf(IsNumeric(Me.XDPGetValue(wField)), Me.XDPGetValue(wField), 0) + CType(0, Integer))
+                                Dr(wField) = CLng(IIf(IsNumeric(Me.XDPGetValue(wField)), Me.XDPGetValue(wField), 0) + 0)
                             End If
                         Case "system.uint16"
                             If Me.XDPGetValue(wField) = "" Then
                                 Dr(wField) = System.DBNull.Value
                             Else
-                                Dr(wField) = CInt(IIf(IsNumeric(Me.XDPGetValue(wField)), Me.XDPGetValue(wField), 0) + CType(0, Integer))
+                                Dr(wField) = CInt(IIf(IsNumeric(Me.XDPGetValue(wField)), Me.XDPGetValue(wField), 0) + 0)
                             End If
                         Case "system.uint32"
                             If Me.XDPGetValue(wField) = "" Then
                                 Dr(wField) = System.DBNull.Value
                             Else
-                                Dr(wField) = CUInt(IIf(IsNumeric(Me.XDPGetValue(wField)), Me.XDPGetValue(wField), 0) + CType(0, Integer))
+                                Dr(wField) = CUInt(IIf(IsNumeric(Me.XDPGetValue(wField)), Me.XDPGetValue(wField), 0) + 0)
                             End If
                         Case "system.uint64"
                             If Me.XDPGetValue(wField) = "" Then
                                 Dr(wField) = System.DBNull.Value
                             Else
-                                Dr(wField) = CULng(IIf(IsNumeric(Me.XDPGetValue(wField)), Me.XDPGetValue(wField), 0) + CType(0, Integer))
+                                Dr(wField) = CULng(IIf(IsNumeric(Me.XDPGetValue(wField)), Me.XDPGetValue(wField), 0) + 0)
                             End If
                         Case "system.decimal"
                             If Me.XDPGetValue(wField) = "" Then
                                 Dr(wField) = System.DBNull.Value
                             Else
-                                Dr(wField) = CDec(IIf(IsNumeric(Me.XDPGetValue(wField)), Me.XDPGetValue(wField), 0) + CType(0, Integer))
+                                Dr(wField) = CDec(IIf(IsNumeric(Me.XDPGetValue(wField)), Me.XDPGetValue(wField), 0) + 0)
                             End If
                     End Select
                 End If

@@ -307,7 +307,7 @@ Partial Public Class FDFDoc_Class : Implements IDisposable
             If i <> b.Length - 1 Then
                 sb.Append(Chr(b(i)) + " ")
             Else
-                If b(i) <> CType(10, Byte) Then
+                If b(i) <> 10 Then
                     sb.Append(Chr(b(i)))
                 End If
             End If

@@ -151,7 +151,7 @@ Partial Public Class FDFDoc_Class
                         newField.FieldEnabled = FieldEnabled
                 End Select
 
-                _FDF(FormNumber).struc_FDFFields.Add(DirectCast(newField, FDFField))
+                _FDF(FormNumber).struc_FDFFields.Add(newField)
             End If
 
 
@@ -278,7 +278,7 @@ Partial Public Class FDFDoc_Class
                         newField.FieldEnabled = FieldEnabled
                 End Select
 
-                _FDF(CurFDFDoc).struc_FDFFields.Add(DirectCast(newField, FDFField))
+                _FDF(CurFDFDoc).struc_FDFFields.Add(newField)
             End If
 
 
@@ -402,7 +402,7 @@ Partial Public Class FDFDoc_Class
                         newField.FieldEnabled = FieldEnabled
                 End Select
 
-                _FDF(CurFDFDoc).struc_FDFFields.Add(DirectCast(newField, FDFField))
+                _FDF(CurFDFDoc).struc_FDFFields.Add(newField)
             End If
 
 

@@ -41,7 +41,7 @@ Partial Public Class FDFDoc_Class
                             If Not fld.FieldName Is Nothing Then
                                 If fld.FieldType = FDFDoc_Class.FieldType.FldLiveCycleImage Then
                                     If Not fld.ImageBase64 Is Nothing Then ' for Livecycle Designer ES2
-                                        sXDP += "<" & fld.FieldName & " xfa:contentType=""" & (DirectCast(If(fld.FieldValue.Count = 0 OrElse String_IsNullOrEmpty(fld.FieldValue(0)), "image/jpg", fld.FieldValue(0)), String)) & """ href="""">"
+                                        sXDP += "<" & fld.FieldName & " xfa:contentType=""" & If(fld.FieldValue.Count = 0 OrElse String_IsNullOrEmpty(fld.FieldValue(0)), "image/jpg", fld.FieldValue(0)) & """ href="""">"
                                         sXDP += fld.ImageBase64
                                         sXDP += ("</" & fld.FieldName & ">")
                                     End If
@@ -57,7 +57,7 @@ Partial Public Class FDFDoc_Class
                             Else
                                 If fld.FieldType = FDFDoc_Class.FieldType.FldLiveCycleImage Then
                                     If Not fld.ImageBase64 Is Nothing Then ' for Livecycle Designer ES2
-                                        sXDP += "<" & fld.FieldName & " xfa:contentType=""" & (DirectCast(If(fld.FieldValue.Count = 0 OrElse String_IsNullOrEmpty(fld.FieldValue(0)), "image/jpg", fld.FieldValue(0)), String)) & """ href="""">"
+                                        sXDP += "<" & fld.FieldName & " xfa:contentType=""" & If(fld.FieldValue.Count = 0 OrElse String_IsNullOrEmpty(fld.FieldValue(0)), "image/jpg", fld.FieldValue(0)) & """ href="""">"
                                         sXDP += fld.ImageBase64
                                         sXDP += ("</" & fld.FieldName & ">")
                                     End If
@@ -96,7 +96,7 @@ Partial Public Class FDFDoc_Class
                             If Not fld.FieldName Is Nothing Then
                                 If fld.FieldType = FDFDoc_Class.FieldType.FldLiveCycleImage Then
                                     If Not fld.ImageBase64 Is Nothing Then ' for Livecycle Designer ES2
-                                        sXDP += "<" & fld.FieldName & " xfa:contentType=""" & (DirectCast(If(fld.FieldValue.Count = 0 OrElse String_IsNullOrEmpty(fld.FieldValue(0)), "image/jpg", fld.FieldValue(0)), String)) & """ href="""">"
+                                        sXDP += "<" & fld.FieldName & " xfa:contentType=""" & If(fld.FieldValue.Count = 0 OrElse String_IsNullOrEmpty(fld.FieldValue(0)), "image/jpg", fld.FieldValue(0)) & """ href="""">"
                                         sXDP += fld.ImageBase64
                                         sXDP += ("</" & fld.FieldName & ">")
                                     End If
@@ -112,7 +112,7 @@ Partial Public Class FDFDoc_Class
                             Else
                                 If fld.FieldType = FDFDoc_Class.FieldType.FldLiveCycleImage Then
                                     If Not fld.ImageBase64 Is Nothing Then ' for Livecycle Designer ES2
-                                        sXDP += "<" & fld.FieldName & " xfa:contentType=""" & (DirectCast(If(fld.FieldValue.Count = 0 OrElse String_IsNullOrEmpty(fld.FieldValue(0)), "image/jpg", fld.FieldValue(0)), String)) & """ href="""">"
+                                        sXDP += "<" & fld.FieldName & " xfa:contentType=""" & If(fld.FieldValue.Count = 0 OrElse String_IsNullOrEmpty(fld.FieldValue(0)), "image/jpg", fld.FieldValue(0)) & """ href="""">"
                                         sXDP += fld.ImageBase64
                                         sXDP += ("</" & fld.FieldName & ">")
                                     End If
@@ -206,7 +206,7 @@ Partial Public Class FDFDoc_Class
                                     If Not fld.FieldName Is Nothing Then
                                         If fld.FieldType = FDFDoc_Class.FieldType.FldLiveCycleImage Then
                                             If Not fld.ImageBase64 Is Nothing Then ' for Livecycle Designer ES2
-                                                sXDP += "<" & fld.FieldName & " xfa:contentType=""" & (DirectCast(If(fld.FieldValue.Count = 0 OrElse String_IsNullOrEmpty(fld.FieldValue(0)), "image/jpg", fld.FieldValue(0)), String)) & """ href="""">"
+                                                sXDP += "<" & fld.FieldName & " xfa:contentType=""" & If(fld.FieldValue.Count = 0 OrElse String_IsNullOrEmpty(fld.FieldValue(0)), "image/jpg", fld.FieldValue(0)) & """ href="""">"
                                                 sXDP += fld.ImageBase64
                                                 sXDP += ("</" & fld.FieldName & ">")
                                             End If
@@ -222,7 +222,7 @@ Partial Public Class FDFDoc_Class
                                     Else
                                         If fld.FieldType = FDFDoc_Class.FieldType.FldLiveCycleImage Then
                                             If Not fld.ImageBase64 Is Nothing Then ' for Livecycle Designer ES2
-                                                sXDP += "<" & fld.FieldName & " xfa:contentType=""" & (DirectCast(If(fld.FieldValue.Count = 0 OrElse String_IsNullOrEmpty(fld.FieldValue(0)), "image/jpg", fld.FieldValue(0)), String)) & """ href="""">"
+                                                sXDP += "<" & fld.FieldName & " xfa:contentType=""" & If(fld.FieldValue.Count = 0 OrElse String_IsNullOrEmpty(fld.FieldValue(0)), "image/jpg", fld.FieldValue(0)) & """ href="""">"
                                                 sXDP += fld.ImageBase64
                                                 sXDP += ("</" & fld.FieldName & ">")
                                             End If
@@ -353,7 +353,7 @@ Partial Public Class FDFDoc_Class
                                                         ' The XML output uses a plain contentType attribute,
                                                         ' unlike the xfa:contentType of the XDP writers. An
                                                         ' empty or missing first value falls back to "image/jpg".
-                                                        sXDP += "<" & fld.FieldName & " contentType=""" & (DirectCast(If(fld.FieldValue.Count = 0 OrElse String_IsNullOrEmpty(fld.FieldValue(0)), "image/jpg", fld.FieldValue(0)), String)) & """ href="""">"
+                                                        sXDP += "<" & fld.FieldName & " contentType=""" & If(fld.FieldValue.Count = 0 OrElse String_IsNullOrEmpty(fld.FieldValue(0)), "image/jpg", fld.FieldValue(0)) & """ href="""">"
                                                         sXDP += fld.ImageBase64
                                                         sXDP += ("</" & fld.FieldName & ">")
                                                     End If
@@ -371,7 +371,7 @@ Partial Public Class FDFDoc_Class
                                             Else
                                                 If fld.FieldType = FDFDoc_Class.FieldType.FldLiveCycleImage Then
                                                     If Not fld.ImageBase64 Is Nothing Then ' for Livecycle Designer ES2
-                                                        sXDP += "<" & fld.FieldName & " contentType=""" & (DirectCast(If(fld.FieldValue.Count = 0 OrElse String_IsNullOrEmpty(fld.FieldValue(0)), "image/jpg", fld.FieldValue(0)), String)) & """ href="""">"
+                                                        sXDP += "<" & fld.FieldName & " contentType=""" & If(fld.FieldValue.Count = 0 OrElse String_IsNullOrEmpty(fld.FieldValue(0)), "image/jpg", fld.FieldValue(0)) & """ href="""">"
                                                         sXDP += fld.ImageBase64
                                                         sXDP += ("</" & fld.FieldName & ">")
                                                     End If

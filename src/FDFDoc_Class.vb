@@ -81,7 +81,7 @@ Partial Public Class FDFDoc_Class
             pdf_stamper.FormFlattening = Flatten
             ' This must come before Close. With CloseStream False, Close leaves fout open, so
             ' GetUsedBytesOnly can still read it afterwards.
-            DirectCast(pdf_stamper.Writer, iTextSharp.text.pdf.PdfWriter).CloseStream = False
+            pdf_stamper.Writer.CloseStream = False
             pdf_stamper.Close()
 
             If fout IsNot Nothing Then
@@ -161,7 +161,7 @@ Partial Public Class FDFDoc_Class
             Set_PDF_Fields_Merge(pdf_reader, pdf_stamper)
             pdf_stamper.FormFlattening = Flatten
             ' Keeps fout open after Close so its bytes can be read.
-            DirectCast(pdf_stamper.Writer, iTextSharp.text.pdf.PdfWriter).CloseStream = False
+            pdf_stamper.Writer.CloseStream = False
             pdf_stamper.Close()
 
             If fout IsNot Nothing Then
@@ -228,7 +228,7 @@ Partial Public Class FDFDoc_Class
             Set_PDF_Fields_Merge(FDFDocument, pdf_reader, pdf_stamper)
             pdf_stamper.FormFlattening = Flatten
             ' Keeps fout open after Close so its bytes can be read.
-            DirectCast(pdf_stamper.Writer, iTextSharp.text.pdf.PdfWriter).CloseStream = False
+            pdf_stamper.Writer.CloseStream = False
             pdf_stamper.Close()
 
             If fout IsNot Nothing Then
@@ -299,7 +299,7 @@ Partial Public Class FDFDoc_Class
 
             Set_PDF_Fields_Merge(FDFDocument, pdf_reader, pdf_stamper)
             pdf_stamper.FormFlattening = Flatten
-            DirectCast(pdf_stamper.Writer, iTextSharp.text.pdf.PdfWriter).CloseStream = False
+            pdf_stamper.Writer.CloseStream = False
             pdf_stamper.Close()
 
             If fout IsNot Nothing Then
@@ -696,7 +696,7 @@ Partial Public Class FDFDoc_Class
             Set_PDF_Fields_Merge(pdf_reader, pdf_stamper)
             pdf_stamper.FormFlattening = Flatten
             ' Keeps fout open after Close so its bytes can be read.
-            DirectCast(pdf_stamper.Writer, iTextSharp.text.pdf.PdfWriter).CloseStream = False
+            pdf_stamper.Writer.CloseStream = False
             pdf_stamper.Close()
 
             If fout IsNot Nothing Then
@@ -767,7 +767,7 @@ Partial Public Class FDFDoc_Class
             Set_PDF_Fields_Merge(pdf_reader, pdf_stamper)
             pdf_stamper.FormFlattening = Flatten
             ' Keeps fout open after Close so its bytes can be read.
-            DirectCast(pdf_stamper.Writer, iTextSharp.text.pdf.PdfWriter).CloseStream = False
+            pdf_stamper.Writer.CloseStream = False
             pdf_stamper.Close()
 
             If fout IsNot Nothing Then
